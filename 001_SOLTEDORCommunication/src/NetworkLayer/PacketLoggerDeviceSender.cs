@@ -1,0 +1,35 @@
+using NLog;
+using SOLTEDOR.Dialogs.Packet;
+using SOLTEDOR.HelpFunctions.Tools;
+
+namespace SOLTEDOR.Communication.NetworkLayer
+{
+    public class PacketLoggerDeviceSender : IDeviceSender
+    {
+        private static readonly Logger logger = LogManager.GetCurrentClassLogger();
+        private IDeviceSender sender;
+        
+        public PacketLoggerDeviceSender(IDeviceSender deviceSender)
+        {
+            this.sender = deviceSender;
+        }
+
+        public SoltedorResponse SendRequest(SoltedorPacket packet, bool waitForResponse = true)
+        {
+            // The lambda builds the hex string only when Debug logging is enabled.
+            logger.Debug(()=>"Packet to be sent: " + packet.RawPacket.ByteArrayToHexString(false, '.'));
+            SoltedorResponse response = sender.SendRequest(packet, waitForResponse);
+            // This assumes a response carrying a Packet, which a sender can return even when it
+            // did not wait for a reply.
+            logger.Debug(() => "Packet received: " + response.Packet.RawPacket.ByteArrayToHexString(false, '.'));
+
+            return response;
+        }
+
+        public void Disconnect()
+        {
+            this.sender.Disconnect();
+        }
+    }
+
+}

@@ -1,0 +1,56 @@
+namespace Soltedor.Communication.BluetoothDongle
+{
+    /// <summary>
+    /// Advertising data type codes; the repeated values are aliases of the same code under
+    /// different names.
+    /// </summary>
+    public enum BleDataType
+    {
+        Flags = 0x01,
+        IncompleteListof16_bitServiceClassUUIDs = 0x02,
+        CompleteListof16_bitServiceClassUUIDs = 0x03,
+        IncompleteListof32_bitServiceClassUUIDs = 0x04,
+        CompleteListof32_bitServiceClassUUIDs = 0x05,
+        IncompleteListof128_bitServiceClassUUIDs = 0x06,
+        CompleteListof128_bitServiceClassUUIDs = 0x07,
+        ShortenedLocalName = 0x08,
+        CompleteLocalName = 0x09,
+        TxPowerLevel = 0x0A,
+        ClassofDevice = 0x0D,
+        SimplePairingHashC_192 = 0x0E,
+        SimplePairingHashC = 0x0E,
+        SimplePairingRandomizerR_192 = 0x0F,
+        SimplePairingRandomizerR = 0x0F,
+        SecurityManagerTKValue = 0x10,
+        DeviceID = 0x10,
+        SecurityManagerOutofBandFlags = 0x11,
+        SlaveConnectionIntervalRange = 0x12,
+        Listof16_bitServiceSolicitationUUIDs = 0x14,
+        Listof128_bitServiceSolicitationUUIDs = 0x15,
+        ServiceData_16_bitUUID = 0x16,
+        ServiceData = 0x16,
+        PublicTargetAddress = 0x17,
+        RandomTargetAddress = 0x18,
+        Appearance = 0x19,
+        AdvertisingInterval = 0x1A,
+        LEBluetoothDeviceAddress = 0x1B,
+        LERole = 0x1C,
+        SimplePairingHashC_256 = 0x1D,
+        SimplePairingRandomizerR_256 = 0x1E,
+        Listof32_bitServiceSolicitationUUIDs = 0x1F,
+        ServiceData_32_bitUUID = 0x20,
+        ServiceData_128_bitUUID = 0x21,
+        LESecureConnectionsConfirmationValue = 0x22,
+        LESecureConnectionsRandomValue = 0x23,
+        URI = 0x24,
+        IndoorPositioning = 0x25,
+        TransportDiscoveryData = 0x26,
+        LESupportedFeatures = 0x27,
+        ChannelMapUpdateIndication = 0x28,
+        PB_ADV = 0x29,
+        MeshMessage = 0x2A,
+        MeshBeacon = 0x2B,
+        ThreeDInformationData = 0x3D,
+        ManufacturerSpecificData = 0xFF,
+    }
+}

@@ -1,0 +1,41 @@
+using System.Collections.Generic;
+using System.Linq;
+using System.Management;
+
+using SOLTEDOR.HelpFunctions.Tools;
+
+namespace Soltedor.Communication.BluetoothDongle
+{
+    public static class BluetoothDongleComPortHelper
+    {
+        private const string BleDongleDevicePath = @"USB\\VID_2458&PID_0001\\%";
+
+        public static IEnumerable<ManagementObject> GetUsbBle112Dongles()
+        {
+            return SOLTEDOR.HelpFunctions.Tools.ComPortHelper.GetComPortsByDeviceId(BleDongleDevicePath);
+        }
+
+        public static string GetFirstComPortForDongle()
+        {
+            var firstObject = GetUsbBle112Dongles().First();
+            string comport = SOLTEDOR.HelpFunctions.Tools.ComPortHelper.GetComPortFromManagementObject(firstObject);
+
+            return comport;
+        }
+
+        public static IEnumerable<string> GetComPortsForDongles()
+        {
+            foreach (var mo in GetUsbBle112Dongles())
+            {
+                string comport = SOLTEDOR.HelpFunctions.Tools.ComPortHelper.GetComPortFromManagementObject(mo);
+                if (string.IsNullOrEmpty(comport) == false)
+                {
+                    yield return comport;
+                }
+            }
+        }
+
+
+    }
+
+}

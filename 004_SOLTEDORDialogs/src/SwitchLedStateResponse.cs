@@ -1,0 +1,20 @@
+using SOLTEDOR.Enums.Firmware;
+
+namespace SOLTEDOR.Dialogs
+{
+    /// <summary>
+    /// Response to command 72: only the status byte is read.
+    /// </summary>
+    public class SwitchLedStateResponse : SoltedorDialog
+    {
+        public SwitchLedStateResponse()
+            : base(72, SoltedorDialogAccessRightFlags.Master)
+        {
+        }
+
+        public override void FillFromByteData(HelpFunctions.Tools.Binary.SoltedorBinaryReader reader)
+        {
+            this.ReadStatusByte(reader);
+        }
+    }
+}

@@ -1,0 +1,17 @@
+using System;
+using SOLTEDOR.HelpFunctions.Tools;
+using SOLTEDOR.Transponders.Interfaces;
+using NLog;
+
+namespace SOLTEDOR.Transponders.AccessRight
+{
+    /// <summary>
+    /// Same data as BassAccessRight. Only the type tells the kind of right apart.
+    /// </summary>
+    public class AreaInheritedAccessRight : BassAccessRight
+    {
+        public AreaInheritedAccessRight(DateTime fromDateTime, DateTime toDateTime, int weekModel)
+            : base(fromDateTime, toDateTime, weekModel) { }
+
+    }
+}

@@ -1,0 +1,14 @@
+using DrareRio.Entities;
+using DrareRio.ViewModel;
+using System.Windows;
+using System.Windows.Controls;
+
+namespace DrareRio.View
+{
+    /// <summary>
+    /// Логика взаимодействия для HolidayPanelView.xaml
+    /// </summary>
+    public partial class HolidayPanelView : UserControl
+    {
+    }
+}

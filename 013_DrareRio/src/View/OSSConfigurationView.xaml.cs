@@ -1,0 +1,15 @@
+using DrareRio.Entities;
+using DrareRio.ViewModel;
+using System.Windows;
+using System.Windows.Controls;
+
+namespace DrareRio.View
+{
+    /// <summary>
+    /// Логика взаимодействия для OSSConfigurationView.xaml
+    /// </summary>
+    public partial class OSSConfigurationView : UserControl
+    {
+
+    }
+}

@@ -1,0 +1,10 @@
+namespace FendeLor
+{
+    /// <summary>
+    /// Implemented by types that can restore their own default settings.
+    /// </summary>
+    public interface IDefaultValues
+    {
+        void ResetToDefault();
+    }
+}
