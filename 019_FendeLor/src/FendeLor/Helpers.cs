@@ -89,7 +89,7 @@ namespace FendeLor
             foreach (FieldInfo mem in members)
             {
                 if (mem.IsPublic)
-                    if (!vh(mem.Name, mem.ReflectedType, mem.GetValue(o)))
+                    if (!vh(mem.Name, mem.FieldType, mem.GetValue(o)))
                         return;
             }
         }

@@ -79,6 +79,11 @@ namespace Seal.Tools
 
                         buffer = new Byte[4096];
                         int len = stream.Read(buffer, (int)0, buffer.Length);
+                        if (len == 0)
+                        {
+                            // The peer closed the connection: no more data can come.
+                            break;
+                        }
 
                         // Chunks are appended because a matching reply may be split across several
                         // reads.
