@@ -16,7 +16,7 @@ namespace SOLTEDOR.HelpFunctions.Tools
             return temp;
         }
 
-        public static T[] SliceArrayToEnd<T>(T[] arr, int from)
+        public static T[] SliceArrayToEnd<T>(this T[] arr, int from)
         {
             // Example: a 5-element array from 2 gives elements 2, 3 and 4.
             return SliceArrayFromTo(arr, from, arr.Length - 1);

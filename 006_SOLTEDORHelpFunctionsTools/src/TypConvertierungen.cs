@@ -158,7 +158,7 @@ namespace SOLTEDOR.HelpFunctions.Tools
         /// <param name="bytes">Input-Daten</param>
         /// <param name="insertChars">Trennzeichen einfügen</param>
         /// <returns></returns>
-        public static string ByteArrayToHexString(byte[] bytes, bool insertChars = false, char charToInsert = '.')
+        public static string ByteArrayToHexString(this byte[] bytes, bool insertChars = false, char charToInsert = '.')
         {
             // Both null and empty input return "", which also keeps the length formula
             // bytes.Length * 3 - 1 from going negative.

@@ -10,7 +10,7 @@ namespace SOLTEDOR.HelpFunctions.Tools.Sicherheit
     /// </summary>
     public static class SecureStringHelper
     {
-        public static SecureString ConvertToSecureString(string clearTextString)
+        public static SecureString ConvertToSecureString(this string clearTextString)
         {
             SecureString _tmpString = new SecureString();
             // Null or empty input gives an empty SecureString, never null.

@@ -52,8 +52,8 @@ namespace SOLTEDOR.Transponders.TransponderSOLTEDORFiles
             writer.Write((byte)FileTransponder.TypeIdentifier);
             writer.Write(FileTransponder.UID);
             writer.Write(AuthMode);
-            writer.Write(Valid_From);
-            writer.Write(Valid_To);
+            writer.Write(TransponderHelpers.CreateInvertByteArray(Valid_From));
+            writer.Write(TransponderHelpers.CreateInvertByteArray(Valid_To));
             writer.Write(Week_Shedule);
             writer.Write(SF_Byte);
             writer.Write(SPS);
@@ -68,8 +68,7 @@ namespace SOLTEDOR.Transponders.TransponderSOLTEDORFiles
             // must not be null.
             this.FileTransponder.FillFromByteData(reader);
             this.AuthMode = reader.ReadByte();
-            // The dates are byte-reversed on read, but BuildByteDataWithoutCrc writes them
-            // unreversed, so a read-then-write changes their byte order.
+            // The dates are stored byte-reversed on the card, as BuildByteDataWithoutCrc writes them.
             this.Valid_From = TransponderHelpers.CreateInvertByteArray(reader.ReadBytes(3));
             this.Valid_To = TransponderHelpers.CreateInvertByteArray(reader.ReadBytes(3));
             this.Week_Shedule = reader.ReadByte();
