@@ -1,6 +1,7 @@
 using GarmeBex.Entities;
 using GarmeBex.Interface;
 using GarmeBex.Net;
+using EndPoint = GarmeBex.Net.EndPoint;
 
 using System;
 using System.Collections.Generic;
@@ -14,7 +15,7 @@ namespace GarmeBex
     /// shared protocol with the same credentials, so read-only mode, timeout and progress handlers
     /// apply to all calls made through this instance.
     /// </summary>
-    public class PelreRenRequest : IPelreRenRequest, IPelreRenConnection
+    public class SoltedorBoxRequest : ISoltedorBoxRequest, ISoltedorBoxConnection
     {
         private EndPoint _EndPoint;
         private ICredentials _Credentials;
@@ -26,7 +27,7 @@ namespace GarmeBex
         /// starts writable with a response timeout of zero; both are kept by the protocol object,
         /// not here.
         /// </summary>
-        public PelreRenRequest(bool noSsl, string host, ICredentials credentials)
+        public SoltedorBoxRequest(bool noSsl, string host, ICredentials credentials)
         {
             _EndPoint = new EndPoint(noSsl, host);
             _Credentials = credentials;
@@ -38,7 +39,7 @@ namespace GarmeBex
         /// <summary>
         /// Defaults to an encrypted connection.
         /// </summary>
-        public PelreRenRequest(string host, ICredentials credentials) : this(false, host, credentials)
+        public SoltedorBoxRequest(string host, ICredentials credentials) : this(false, host, credentials)
         {
         }
 
@@ -85,10 +86,10 @@ namespace GarmeBex
             return _Protocol.Set<Result>(url, _Credentials);
         }
 
-        public PelreRenInfo GetPelreRenInfo()
+        public SoltedorBoxInfo GetSoltedorBoxInfo()
         {
-            var url = _EndPoint.GetUrlToPelreRenInfo();
-            return _Protocol.GetOrDefault<PelreRenInfo>( url, _Credentials);
+            var url = _EndPoint.GetUrlToSoltedorBoxInfo();
+            return _Protocol.GetOrDefault<SoltedorBoxInfo>( url, _Credentials);
         }
 
         /// <summary>
@@ -96,10 +97,10 @@ namespace GarmeBex
         /// the request is copied onto the result, so the caller keeps the password that goes with
         /// the returned backup.
         /// </summary>
-        public PelreRenBackup GetPelreRenBackup( PelreRenBackup bck )
+        public SoltedorBoxBackup GetSoltedorBoxBackup( SoltedorBoxBackup bck )
         {
-            var url = _EndPoint.GetUrlToPelreRenBackup();
-            var backup = _Protocol.Set<PelreRenBackup,PelreRenBackup>( url, _Credentials, bck);
+            var url = _EndPoint.GetUrlToSoltedorBoxBackup();
+            var backup = _Protocol.Set<SoltedorBoxBackup,SoltedorBoxBackup>( url, _Credentials, bck);
             // The non-short-circuit & still evaluates both sides, which is harmless here because
             // both are plain null checks.
             if (backup!=null & bck!=null)
@@ -109,44 +110,44 @@ namespace GarmeBex
             return backup;
         }
 
-        public PelreRenLogs GetPelreRenLogs()
+        public SoltedorBoxLogs GetSoltedorBoxLogs()
         {
-            var url = _EndPoint.GetUrlToPelreRenLogs();
-            return _Protocol.Get<PelreRenLogs>(url, _Credentials);
+            var url = _EndPoint.GetUrlToSoltedorBoxLogs();
+            return _Protocol.Get<SoltedorBoxLogs>(url, _Credentials);
         }
 
-        public Result SetPelreRenBackup( PelreRenBackup bck )
+        public Result SetSoltedorBoxBackup( SoltedorBoxBackup bck )
         {
-            var url = _EndPoint.GetUrlToPelreRenRestore();
-            return _Protocol.Set<PelreRenBackup, Result>(url, _Credentials, bck);
+            var url = _EndPoint.GetUrlToSoltedorBoxRestore();
+            return _Protocol.Set<SoltedorBoxBackup, Result>(url, _Credentials, bck);
         }
 
         /// <summary>
-        /// Reads through GetOrDefault and then dereferences the result, so an empty reply throws
-        /// here instead of returning null.
+        /// Reads through GetOrDefault; a missing clock gives default(DateTime), as the all-zero
+        /// date does.
         /// </summary>
-        public DateTime GetPelreRenDatetime()
+        public DateTime GetSoltedorBoxDatetime()
         {
-            var url = _EndPoint.GetUrlToPelreRenDatetime();
-            return _Protocol.GetOrDefault<PelreRenDatetime>(url, _Credentials).Datetime;
+            var url = _EndPoint.GetUrlToSoltedorBoxDatetime();
+            return _Protocol.GetOrDefault<SoltedorBoxDatetime>(url, _Credentials)?.Datetime ?? new DateTime();
         }
 
-        public PelreRenDST GetPelreRenDST()
+        public SoltedorBoxDST GetSoltedorBoxDST()
         {
-            var url = _EndPoint.GetUrlToPelreRenDST();
-            return _Protocol.GetOrDefault<PelreRenDST>(url, _Credentials);
+            var url = _EndPoint.GetUrlToSoltedorBoxDST();
+            return _Protocol.GetOrDefault<SoltedorBoxDST>(url, _Credentials);
         }
 
-        public Result SetPelreRenDatetime(PelreRenDatetime dt)
+        public Result SetSoltedorBoxDatetime(SoltedorBoxDatetime dt)
         {
-            var url = _EndPoint.GetUrlToPelreRenDatetime();
-            return _Protocol.Set<PelreRenDatetime, Result>(url, _Credentials, dt);
+            var url = _EndPoint.GetUrlToSoltedorBoxDatetime();
+            return _Protocol.Set<SoltedorBoxDatetime, Result>(url, _Credentials, dt);
         }
 
-        public Result SetPelreRenDST(PelreRenDST dst)
+        public Result SetSoltedorBoxDST(SoltedorBoxDST dst)
         {
-            var url = _EndPoint.GetUrlToPelreRenDST();
-            return _Protocol.Set<PelreRenDST, Result>(url, _Credentials, dst);
+            var url = _EndPoint.GetUrlToSoltedorBoxDST();
+            return _Protocol.Set<SoltedorBoxDST, Result>(url, _Credentials, dst);
         }
 
         /// <summary>
@@ -377,7 +378,7 @@ namespace GarmeBex
 
         public IEnumerable<Event> GetPelrerenEvents( string sequence, string from, string count)
         {
-            var url = _EndPoint.GetUrlToPelrerenEvents( sequence, from, count);
+            var url = _EndPoint.GetUrlToDomboxEvents( sequence, from, count);
             return _Protocol.GetOrDefault<IEnumerable<Event>>( url, _Credentials);
         }
 
@@ -559,7 +560,7 @@ namespace GarmeBex
         }
 
         /// <summary>
-        /// Saves the user to the PelreRen
+        /// Saves the user to the SoltedorBox
         /// </summary>
         /// <param name="user">A <see cref="User"/>to save</param>
         /// <returns>A <see cref="Result"/></returns>
@@ -664,7 +665,7 @@ namespace GarmeBex
         }
 
         /// <summary>
-        /// Saves the OSSDoor to the PelreRen
+        /// Saves the OSSDoor to the SoltedorBox
         /// </summary>
         /// <param name="ossdoor">A <see cref="OSSDoor"/>to save</param>
         /// <returns>A <see cref="Result"/></returns>
@@ -730,10 +731,10 @@ namespace GarmeBex
         /// <summary>
         /// Sends the configuration and returns the keys from the reply.
         /// </summary>
-        public PelreRenKeys Instantiate(PelreRenConfig config)
+        public SoltedorBoxKeys Instantiate(SoltedorBoxConfig config)
         {
             var url = _EndPoint.GetUrlToInstantiate();
-            return _Protocol.Set<PelreRenConfig, PelreRenKeys>( url, _Credentials , config);
+            return _Protocol.Set<SoltedorBoxConfig, SoltedorBoxKeys>( url, _Credentials , config);
         }
 
         public HttpsConfig GetHttpsConfig()

@@ -3,6 +3,7 @@ using GarmeBex.Entities;
 using GarmeBex.Entities.SystemEntities;
 using GarmeBex.Interface;
 using GarmeBex.Net;
+using EndPoint = GarmeBex.Net.EndPoint;
 using System;
 using System.Net;
 
@@ -70,12 +71,11 @@ namespace GarmeBex
 
         public DeviceNetwork GetDeviceNetworkConfiguration(string deviceId)
         {
-            // Id is written onto the result, so this throws if GetOrDefault returns null for this
-            // type.
+            // A 404 gives null from GetOrDefault, which is returned as it is.
             var result = _Protocol.GetOrDefault<DeviceNetwork>(_EndPoint.GetUrlToDeviceNetwork(deviceId), _Credentials);
             // The id is set from the argument because SetDeviceNetworkConfiguration builds its URL
             // from this Id.
-            result.Id = deviceId;
+            if (result != null) result.Id = deviceId;
             return result;
         }
 

@@ -131,24 +131,35 @@ namespace SoltedorBoxRecipes
             var transitionEnd = adjustment.DaylightTransitionEnd;
 
             // A southern-hemisphere rule ends daylight time in the following year, so the end date
-            // is taken from the rule covering year+1 and stamped with that year.
+            // is taken from the rule covering year+1 and stamped with that year. A rule that itself
+            // reaches into year+1 (Mono builds one per daylight period), or the last rule, keeps its own.
             if (transitionEnd.Month < transitionStart.Month)
             {
-                transitionEnd = GetAdjustment(adjustments, year+1).DaylightTransitionEnd;
+                if (adjustment.DateEnd.Year == year)
+                {
+                    transitionEnd = (GetAdjustment(adjustments, year+1) ?? adjustment).DaylightTransitionEnd;
+                }
                 dstYear++;
             }
 
             interval.Winter = TransitionTimeToDateTime(transitionEnd, dstYear);
+            // Mono's rules end on the last second of daylight time, one second before the switch.
+            if (interval.Winter.Second == 59)
+            {
+                interval.Winter = interval.Winter.AddSeconds(1);
+            }
 
             return interval;
         }
 
         static TimeZoneInfo.AdjustmentRule GetAdjustment(TimeZoneInfo.AdjustmentRule[] adjustments, int year)
         {
+            TimeZoneInfo.AdjustmentRule found = null;
             foreach (var adjustment in adjustments)
             {
-                // Rules are matched by calendar year only, and the first rule that overlaps the
-                // year wins.
+                // Rules are matched by calendar year only, and the last rule with daylight time
+                // that overlaps the year wins: Mono builds one rule per half year, the winter ones
+                // with no delta, so that is the one whose daylight time starts in the year.
                 if (adjustment.DateStart.Year > year)
                 {
                     continue;
@@ -159,10 +170,13 @@ namespace SoltedorBoxRecipes
                     continue;
                 }
 
-                return adjustment;
+                if (adjustment.DaylightDelta != TimeSpan.Zero)
+                {
+                    found = adjustment;
+                }
             }
 
-            return null;
+            return found;
         }
 
         static DateTime TransitionTimeToDateTime(TimeZoneInfo.TransitionTime transition, int year)

@@ -64,6 +64,10 @@ namespace ImportExportOSS
             }
 
             Operations = op;
+
+            // As in Actions: an operation given with <NewDoor> or <OldDoor> works on that door.
+            foreach (DoorOperation o in op)
+                o.Door ??= o is DoorRemove ? o.OldDoor : o.NewDoor;
         }
         #endregion
     }

@@ -63,7 +63,8 @@ namespace ImportExportOSS
         {
             get
             {
-                return Groups?.Ids?.Select(x => x.ToString()).ToArray() ?? Groups?.DoorGroupIds?.Select(x => x.ToString()).ToArray();
+                // The serializer leaves an empty list, not null, for the form that the file does not use.
+                return (Groups?.Ids?.Count > 0 ? Groups.Ids : Groups?.DoorGroupIds)?.Select(x => x.ToString()).ToArray();
             }
         }
 

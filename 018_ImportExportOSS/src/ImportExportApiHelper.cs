@@ -41,7 +41,8 @@ namespace ImportExportOSS
         public static IEnumerable<OSSDoor> GetOSSDoors()
         {
             SoltedorBoxRequest dr = new(_host, _creds);
-            return dr.GetOSSDoors();
+            // The client reads an empty list "[]" as null.
+            return dr.GetOSSDoors() ?? new List<OSSDoor>();
         }
 
         public static Result SetDeviceOSSConfiguration(string deviceId, DeviceConfiguration config)
@@ -53,7 +54,7 @@ namespace ImportExportOSS
         public static IEnumerable<Device> GetDevices(bool withState, bool withStatus)
         {
             SoltedorBoxRequest dr = new(_host, _creds);
-            return dr.GetDevices(null, withState, withStatus);
+            return dr.GetDevices(null, withState, withStatus) ?? new List<Device>();
         }
 
         public static OSSConfiguration GetOSSConfiguration()

@@ -56,7 +56,7 @@ namespace ImportExportOSS
                     return "<ConfigName> Not implemented";
 
                 if (config.Timestamp == default(DateTime))
-                    return "<TimeStamp> Not implemented";
+                    return "<Timestamp> Not implemented";
 
                 if (String.IsNullOrEmpty(config.Version))
                     return "<Version> Not implemented";
@@ -411,12 +411,14 @@ namespace ImportExportOSS
                                 {
                                     try
                                     {
+                                        // Only the OSS config is sent: the constructor's delays are
+                                        // zeroed, so that they are left out and the device keeps its own.
                                         if (releaseDevice) {
                                             result = ImportExportApiHelper.SetDeviceOSSConfiguration(selectedDeviceId,
-                                                new DeviceConfiguration { OSSConfig = "" });
+                                                new DeviceConfiguration { OSSConfig = "", OpenDelay = 0, TemporaryReleaseDelay = 0 });
                                         } else {
                                             result = ImportExportApiHelper.SetDeviceOSSConfiguration(selectedDeviceId,
-                                                new DeviceConfiguration { OSSConfig = ossDoorToSend.SiteId + "." + ossDoorToSend.DoorId });
+                                                new DeviceConfiguration { OSSConfig = ossDoorToSend.SiteId + "." + ossDoorToSend.DoorId, OpenDelay = 0, TemporaryReleaseDelay = 0 });
                                         }
                                         if (result.Success)
                                         {
@@ -473,8 +475,8 @@ namespace ImportExportOSS
             {
                 logFile += string.Format("\r\n[{0}]:\tDoorId: {1}.{2}\t{3} \t{4}",
                     operation.GetType().Name,
-                    operation.Door.SiteId,
-                    operation.Door.Id,
+                    operation.Door?.SiteId,
+                    operation.Door?.Id,
                     operation.Status.ToString().PadRight(8, ' '),
                     operation.GeneralMsgToDisplay);
             }
@@ -529,7 +531,7 @@ namespace ImportExportOSS
                     }
                     else
                     {
-                        dResult.Error = new Error { DoorId = operation.Door.Id, SiteId = operation.Door.SiteId, ErrorCode = 1, Message = operation.GeneralMsgToDisplay };
+                        dResult.Error = new Error { DoorId = operation.Door?.Id, SiteId = operation.Door?.SiteId, ErrorCode = 1, Message = operation.GeneralMsgToDisplay };
                     }
                 }
 

@@ -95,8 +95,8 @@ namespace ImportExportOSS
             {
                 string xml = GetStringToSave((ActionResults)result);
                 HostRequest hr = new HostRequest(_ossWebServerHostname, _ossWebServerCredentials);
-                // Results and the full configuration are both sent with PutConfiguration.
-                hr.PutConfiguration(xml);
+                // Results go to the action-result route, the full configuration to the configuration route.
+                hr.PutActionResult(xml);
             }
             catch (WebServerResponseException e2)
             {

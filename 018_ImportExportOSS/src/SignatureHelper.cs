@@ -4,7 +4,7 @@ using System.IO;
 using System.Linq;
 using System.Security.Cryptography;
 using System.Security.Cryptography.Xml;
-using System.Windows;
+using System.Windows.Forms;
 using System.Xml;
 using System.Xml.Linq;
 
@@ -74,10 +74,11 @@ namespace ImportExportOSS
                 }
             }
 
-            // Client could not verify keys -> ask for validation
-            if (System.Windows.MessageBox.Show(
+            // Client could not verify keys -> ask for validation (WinForms' message box, as in
+            // OSSImportExportFromXML: Mono has no WPF, and a method that names it cannot run there)
+            if (MessageBox.Show(
                 $"Do want to trust this key :\n\nModulus: {XElement.Parse(rsa.ToXmlString(false)).Element("Modulus").Value}\n\nExponant: {XElement.Parse(rsa.ToXmlString(false)).Element("Exponent").Value}",
-                "OSS", MessageBoxButton.YesNo) == MessageBoxResult.No)
+                "OSS", MessageBoxButtons.YesNo) == DialogResult.No)
             {
                 throw new CryptographicException("Verification failed: Invalid signature");
             }

@@ -22,7 +22,7 @@ namespace GarmeBex.Entities
     /// Request/response body for a gateway backup; "pass" carries the password in plain text
     /// alongside the bundle, so instances should not be logged.
     /// </summary>
-    public class PelreRenBackup
+    public class SoltedorBoxBackup
     {
         [JsonProperty("pass")]
         public string Password { get; set; }
@@ -35,7 +35,7 @@ namespace GarmeBex.Entities
     /// Daylight-saving settings. The constructor fills every member with a neutral value, so
     /// serializing a fresh instance sends "0" offsets and empty arrays rather than nulls.
     /// </summary>
-    public class PelreRenDST
+    public class SoltedorBoxDST
     {
         [JsonProperty("local-offset")]
         public string LocalOffset { get; set; }
@@ -53,7 +53,7 @@ namespace GarmeBex.Entities
         [JsonProperty("winter")]
         public string[] Winter;
 
-        public PelreRenDST()
+        public SoltedorBoxDST()
         {
             LocalOffset = "0";
             SummerDelta = "0";
@@ -66,7 +66,7 @@ namespace GarmeBex.Entities
     /// Wraps the gateway clock. The wire value stays a string so that the all-zero date the gateway
     /// can send maps to DateTime.MinValue instead of failing to parse.
     /// </summary>
-    public class PelreRenDatetime
+    public class SoltedorBoxDatetime
     {
         /// <summary>
         /// Private, but still read and written by Newtonsoft.Json because it carries JsonProperty.
@@ -94,7 +94,7 @@ namespace GarmeBex.Entities
         }
     }
 
-    public class PelreRenInfo
+    public class SoltedorBoxInfo
     {
         [JsonProperty("id")]
         public string Id { get; set; }
@@ -115,7 +115,7 @@ namespace GarmeBex.Entities
         public string Uptime { get; set; }
 
         /// <summary>
-        /// Same private raw-string pattern as PelreRenDatetime; the typed Datetime below is the
+        /// Same private raw-string pattern as SoltedorBoxDatetime; the typed Datetime below is the
         /// public view.
         /// </summary>
         [JsonProperty("datetime")]
@@ -376,7 +376,7 @@ namespace GarmeBex.Entities
             }
             set
             {
-                // The same UTC assumption and whole-second truncation as in PelreRenDatetime apply
+                // The same UTC assumption and whole-second truncation as in SoltedorBoxDatetime apply
                 // here.
                 FromRaw = value == new DateTime() ? null : value.ToString("yyyy-MM-ddTHH:mm:ssZ", CultureInfo.InvariantCulture);
             }

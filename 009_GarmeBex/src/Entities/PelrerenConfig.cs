@@ -5,7 +5,7 @@ namespace GarmeBex.Entities
   /// <summary>
   /// Gateway identity fields in its JSON names.
   /// </summary>
-  public class PelreRenConfig
+  public class SoltedorBoxConfig
   {
     [JsonProperty("serial-number")]
     public string SerialNumber { get; set; }

@@ -6,48 +6,48 @@ namespace GarmeBex.Entities
   /// <summary>
   /// Key material in the gateway's JSON names; Success comes from the same response body.
   /// </summary>
-  public class PelreRenKeys
+  public class SoltedorBoxKeys
   {
     [JsonProperty("success")]
     public bool Success { get; set; }
 
     [JsonProperty("pelreren-root-passwd")]
-    public string PelrerenRootPasswd { get; set; }
+    public string DomboxRootPasswd { get; set; }
 
     [JsonProperty("pelreren-root-ssh-key")]
-    public string PelrerenRootSshKey { get; set; }
+    public string DomboxRootSshKey { get; set; }
 
     [JsonProperty("pelreren-root-ssh-key-pub")]
-    public string PelrerenRootSshKeyPub { get; set; }
+    public string DomboxRootSshKeyPub { get; set; }
 
     /// <summary>
     /// The only field here that is a list of strings instead of one string.
     /// </summary>
     [JsonProperty("pelreren-root-ssh-ppk")]
-    public List<string> PelrerenRootSshPpk { get; set; }
+    public List<string> DomboxRootSshPpk { get; set; }
 
     [JsonProperty("pelreren-system-master-pub")]
-    public string PelrerenSystemMasterPub { get; set; }
+    public string DomboxSystemMasterPub { get; set; }
 
     [JsonProperty("pelreren-system-slave-pub")]
-    public string PelrerenSystemSlavePub { get; set; }
+    public string DomboxSystemSlavePub { get; set; }
 
     [JsonProperty("pelreren-system-cfg-master")]
-    public string PelrerenSystemCfgMaster { get; set; }
+    public string DomboxSystemCfgMaster { get; set; }
 
     [JsonProperty("pelreren-system-cfg-slave")]
-    public string PelrerenSystemCfgSlave { get; set; }
+    public string DomboxSystemCfgSlave { get; set; }
 
     [JsonProperty("pelreren-system-getKeys-MasterDeviceId")]
-    public string PelrerenSystemGetKeysMasterDeviceId { get; set; }
+    public string DomboxSystemGetKeysMasterDeviceId { get; set; }
 
     [JsonProperty("pelreren-system-getKeys-MasterPrivateKey")]
-    public string PelrerenSystemGetKeysMasterPrivateKey { get; set; }
+    public string DomboxSystemGetKeysMasterPrivateKey { get; set; }
 
     [JsonProperty("pelreren-system-getKeys-SlaveDeviceId")]
-    public string PelrerenSystemGetKeysSlaveDeviceId { get; set; }
+    public string DomboxSystemGetKeysSlaveDeviceId { get; set; }
 
     [JsonProperty("pelreren-system-getKeys-SlavePrivateKey")]
-    public string PelrerenSystemGetKeysSlavePrivateKey { get; set; }
+    public string DomboxSystemGetKeysSlavePrivateKey { get; set; }
   }
 }

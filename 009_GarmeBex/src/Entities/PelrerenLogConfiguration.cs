@@ -5,7 +5,7 @@ namespace GarmeBex.Entities
   /// <summary>
   /// Log levels as integers in the gateway's JSON names.
   /// </summary>
-  public class PelreRenLogConfiguration
+  public class SoltedorBoxLogConfiguration
   {
     [JsonProperty("logs")]
     public int LogLevel { get; set; }

@@ -5,9 +5,9 @@ namespace GarmeBex.Entities
   /// <summary>
   /// The log arrives base64-encoded and must be decoded by the caller.
   /// </summary>
-  public class PelreRenLogs
+  public class SoltedorBoxLogs
   {
     [JsonProperty("pelreren-log-base64")]
-    public string PelrerenLogBase64 { get; set; }
+    public string DomboxLogBase64 { get; set; }
   }
 }

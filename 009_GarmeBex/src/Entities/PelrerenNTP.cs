@@ -5,7 +5,7 @@ namespace GarmeBex.Entities
   /// <summary>
   /// Flags and up to three servers in the gateway's JSON names.
   /// </summary>
-  public class PelreRenNTP
+  public class SoltedorBoxNTP
   {
     [JsonProperty("force-ntp-sync")]
     public bool ForceNTPSync { get; set; }

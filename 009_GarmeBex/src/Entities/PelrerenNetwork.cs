@@ -5,7 +5,7 @@ namespace GarmeBex.Entities
   /// <summary>
   /// All values, including mode and DHCP range, are passed through as raw strings.
   /// </summary>
-  public class PelreRenNetwork
+  public class SoltedorBoxNetwork
   {
     [JsonProperty("address")]
     public string Address { get; set; }

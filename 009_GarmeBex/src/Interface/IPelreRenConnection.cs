@@ -1,6 +1,6 @@
 namespace GarmeBex.Interface
 {
-    public interface IPelreRenConnection
+    public interface ISoltedorBoxConnection
     {
         /// <summary>
         /// Connection settings; ResponseTimeout is an integer whose unit is not fixed here.

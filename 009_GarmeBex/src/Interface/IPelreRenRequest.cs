@@ -3,7 +3,7 @@ namespace GarmeBex.Interface
     using GarmeBex.Entities;
     using System.Collections.Generic;
 
-    public interface IPelreRenRequest
+    public interface ISoltedorBoxRequest
 	{
 		/// <summary>
 		/// Tag permissions are addressed per device by its id.
@@ -15,7 +15,7 @@ namespace GarmeBex.Interface
 		Result DelTagPermission( string deviceId, int tpId );
         Result SetTagPermission(TagPermission tag, bool ignoreDefault);
 
-        PelreRenInfo GetPelreRenInfo();
+        SoltedorBoxInfo GetSoltedorBoxInfo();
 		/// <summary>
 		/// Status filters by a DeviceStatus value; the flags choose whether state and details are
 		/// included.

@@ -19,6 +19,8 @@ namespace GarmeBex.Net
         {
             if (!IsSecure)
             {
+                // Removed first, so that the callback stands once however many requests are sent.
+                ServicePointManager.ServerCertificateValidationCallback -= alwaysAccept;
                 ServicePointManager.ServerCertificateValidationCallback +=
                    alwaysAccept;
             }
@@ -26,7 +28,8 @@ namespace GarmeBex.Net
 
         public static void SetWebSocketServerCertificateValidationCallback(WebSocket ws)
         {
-            if (!IsSecure)
+            // A ws:// socket has no SSL configuration to set.
+            if (!IsSecure && ws.IsSecure)
             {
                 ws.SslConfiguration.ServerCertificateValidationCallback = alwaysAccept;
             }

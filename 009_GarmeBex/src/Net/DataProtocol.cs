@@ -11,7 +11,7 @@ namespace GarmeBex.Net
 {
   /// <summary>
   /// Wraps each HTTP call with progress events, a read-only guard and the mapping of failures to
-  /// PelreRenRequestException with a RequestError kind.
+  /// SoltedorBoxRequestException with a RequestError kind.
   /// </summary>
   internal class DataProtocol
   {
@@ -35,12 +35,12 @@ namespace GarmeBex.Net
     /// <summary>
     /// Overload for requests without a body, such as GET and DELETE.
     /// </summary>
-    private DataProtocolResponse GetPelreRenResponse(string method, string url, ICredentials credentials)
+    private DataProtocolResponse GetSoltedorBoxResponse(string method, string url, ICredentials credentials)
     {
-      return this.GetPelreRenResponse(method, url, credentials, null);
+      return this.GetSoltedorBoxResponse(method, url, credentials, null);
     }
 
-    private DataProtocolResponse GetPelreRenResponse(string method, string url,
+    private DataProtocolResponse GetSoltedorBoxResponse(string method, string url,
       ICredentials credentials, string data)
     {
       // Elapsed time is measured from here, so the submit event carries almost zero and the
@@ -114,6 +114,10 @@ namespace GarmeBex.Net
         {
           requestError = RequestError.ConnectFailure;
         }
+        else if (webException.Status == WebExceptionStatus.Timeout)
+        {
+          requestError = RequestError.Timeout;
+        }
 
         Entities.Result result = null;
         string responseContent = "";
@@ -143,14 +147,14 @@ namespace GarmeBex.Net
           }, string.Empty, stopwatch.Elapsed);
         }
 
-        throw new PelreRenRequestException(string.Format(CultureInfo.CurrentCulture, "{0}: http request failed with code {1} at url {2} {3}",
+        throw new SoltedorBoxRequestException(string.Format(CultureInfo.CurrentCulture, "{0}: http request failed with code {1} at url {2} {3}",
           webException.Status, httpStatusCode, method, url), webException)
         { Error = requestError, Result = result };
       }
     }
 
     /// <summary>
-    /// Wraps JSON parse failures in PelreRenRequestException so callers catch one exception type.
+    /// Wraps JSON parse failures in SoltedorBoxRequestException so callers catch one exception type.
     /// </summary>
     private T DeserializeObject<T>(string what)
     {
@@ -169,7 +173,7 @@ namespace GarmeBex.Net
       }
       catch (JsonException jsonException)
       {
-        throw new PelreRenRequestException(string.Format(CultureInfo.CurrentCulture,
+        throw new SoltedorBoxRequestException(string.Format(CultureInfo.CurrentCulture,
           "Expected a {0} JSON object, got {1}", typeof(T), what),
           jsonException);
       }
@@ -178,7 +182,7 @@ namespace GarmeBex.Net
 
     internal T Get<T>(string url, ICredentials credentials)
     {
-      var dataProtocolResponse = this.GetPelreRenResponse("GET", url, credentials);
+      var dataProtocolResponse = this.GetSoltedorBoxResponse("GET", url, credentials);
       return this.DeserializeObject<T>(dataProtocolResponse.What);
     }
 
@@ -191,7 +195,7 @@ namespace GarmeBex.Net
       {
         return this.Get<T>(url, credentials);
       }
-      catch (PelreRenRequestException pelreRenRequestException)
+      catch (SoltedorBoxRequestException pelreRenRequestException)
       {
         if (pelreRenRequestException.Error == RequestError.NotFound)
         {
@@ -224,7 +228,7 @@ namespace GarmeBex.Net
         });
       }
 
-      var dataProtocolResponse = this.GetPelreRenResponse("POST", url, credentials, dataJson);
+      var dataProtocolResponse = this.GetSoltedorBoxResponse("POST", url, credentials, dataJson);
       return this.DeserializeObject<T>(dataProtocolResponse.What);
     }
 
@@ -233,13 +237,13 @@ namespace GarmeBex.Net
     /// </summary>
     internal T Set<T>(string url, ICredentials credentials)
     {
-      var dataProtocolResponse = this.GetPelreRenResponse("POST", url, credentials);
+      var dataProtocolResponse = this.GetSoltedorBoxResponse("POST", url, credentials);
       return this.DeserializeObject<T>(dataProtocolResponse.What);
     }
 
     internal T Del<T>(string url, ICredentials credentials)
     {
-      var dataProtocolResponse = this.GetPelreRenResponse("DELETE", url, credentials);
+      var dataProtocolResponse = this.GetSoltedorBoxResponse("DELETE", url, credentials);
       return this.DeserializeObject<T>(dataProtocolResponse.What);
     }
 
