@@ -65,7 +65,7 @@ namespace SOLTEDOR.Dialogs
             EventAlarmCodes = new byte[4];
             EventAlarmInfo = new byte[4];
             EventAlarmTime = new byte[4];
-            DeviceTypSnr = Enumerable.Repeat(new SoltedorAddress(), 8).ToArray();
+            DeviceTypSnr = Enumerable.Range(0, 8).Select(i => new SoltedorAddress()).ToArray();
             // Both inputs default to normally open until a configuration is read.
             this.Input1SwitchingCharacteristic = IoConfigInputCharacteristic.NormallyOpen;
             this.Input2SwitchingCharacteristic = IoConfigInputCharacteristic.NormallyOpen;
@@ -121,10 +121,10 @@ namespace SOLTEDOR.Dialogs
             EventAlarmInfo = reader.ReadBytes(4);
             EventAlarmTime = reader.ReadBytes(4);
 
-            for (int i = 0; i < 7; i++)
+            for (int i = 0; i < 8; i++)
             {
-                // Each address is parsed from a 5-character string.
-                DeviceTypSnr[i] = new SoltedorAddress(reader.ReadString(5));
+                // Each address is 5 bytes, type and serial, as BuildByteData writes it.
+                DeviceTypSnr[i] = reader.ReadObject(new SoltedorAddress()) as SoltedorAddress;
             }
 
             AliveDiffTime = reader.ReadUInt32();

@@ -2,7 +2,6 @@ using System;
 using System.Text;
 using SOLTEDOR.HelpFunctions.Tools;
 using SOLTEDOR.HelpFunctions.Tools.Binary;
-using SOLTEDOR.Enums.PK2;
 using SOLTEDOR.Enums;
 
 namespace SOLTEDOR.Dialogs

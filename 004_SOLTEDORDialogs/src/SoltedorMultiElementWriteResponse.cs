@@ -11,5 +11,10 @@ namespace SOLTEDOR.Dialogs
             : base(command, accessRights)
         {
         }
+
+        protected SoltedorMultiElementWriteResponse(byte command)
+            : this(command, SoltedorDialogAccessRightFlags.None)
+        {
+        }
     }
 }

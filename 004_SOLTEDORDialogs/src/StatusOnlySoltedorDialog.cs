@@ -19,6 +19,14 @@ namespace SOLTEDOR.Dialogs
         }
 
         /// <summary>
+        /// Für Antworten ohne eigene Zugriffsrechte (SoltedorDialogAccessRightFlags.None).
+        /// </summary>
+        protected StatusOnlySoltedorDialog(byte command)
+            : this(command, SoltedorDialogAccessRightFlags.None)
+        {
+        }
+
+        /// <summary>
         /// Liest den Status aus einer byte-Array aus. Andere Daten des Dialogs gibt es bei diesem Dialog nicht.
         /// </summary>
         public override void FillFromByteData(SoltedorBinaryReader reader)

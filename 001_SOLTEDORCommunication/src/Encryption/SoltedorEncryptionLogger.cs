@@ -3,6 +3,7 @@ using System.Linq;
 using System.Text;
 using SOLTEDOR.Dialogs.Packet;
 using SOLTEDOR.Dialogs;
+using SOLTEDOR.Enums.Firmware;
 using SOLTEDOR.HelpFunctions.Tools;
 
 namespace SOLTEDOR.Communication.Encryption

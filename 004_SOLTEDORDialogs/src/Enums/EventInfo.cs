@@ -2,7 +2,7 @@ using System.Collections;
 using SOLTEDOR.HelpFunctions.Extensions;
 using SOLTEDOR.HelpFunctions.Tools;
 
-namespace SOLTEDOR.Dialogs.Enums
+namespace SOLTEDOR.Enums
 {
     /// <summary>
     /// Dialogklasse für die Enum-Info der Event-Codes.

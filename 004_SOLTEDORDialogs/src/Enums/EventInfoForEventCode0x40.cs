@@ -1,7 +1,7 @@
 using System;
 using SOLTEDOR.HelpFunctions;
 
-namespace SOLTEDOR.Dialogs.Enums
+namespace SOLTEDOR.Enums
 {
 	/// <summary>
 	/// The event info for a SoltedorEvent with code 0x40 has the following meaning:

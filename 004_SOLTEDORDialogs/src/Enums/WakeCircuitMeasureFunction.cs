@@ -1,6 +1,6 @@
 using SOLTEDOR.HelpFunctions;
 
-namespace SOLTEDOR.Dialogs.Enums
+namespace SOLTEDOR.Enums
 {
 	/// <summary>
 	/// Selects the wake-circuit measurement mode. The numbers are the values sent to the device.

@@ -1,4 +1,4 @@
-using SOLTEDOR.Dialogs.Enums;
+using SOLTEDOR.Enums;
 using SOLTEDOR.HelpFunctions.Extensions;
 using SOLTEDOR.HelpFunctions.Tools.Binary;
 

@@ -1,5 +1,5 @@
 using System.Text;
-using SOLTEDOR.Dialogs.Enums;
+using SOLTEDOR.Enums;
 using SOLTEDOR.HelpFunctions.Extensions;
 using SOLTEDOR.HelpFunctions.Tools;
 using SOLTEDOR.HelpFunctions.Tools.Binary;

@@ -1,7 +1,5 @@
 using System.Text;
-using SOLTEDOR.Dialogs.Mifare.Tag;
 using SOLTEDOR.Enums.Firmware;
-using SOLTEDOR.Transponders.Common;
 using SOLTEDOR.HelpFunctions.Extensions;
 using SOLTEDOR.HelpFunctions.Tools.Binary;
 

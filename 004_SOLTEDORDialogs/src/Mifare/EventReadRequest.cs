@@ -1,7 +1,5 @@
 using System;
-using SOLTEDOR.Dialogs.Mifare.Tag;
 using SOLTEDOR.Enums.Firmware;
-using SOLTEDOR.Transponders.Common;
 using SOLTEDOR.HelpFunctions.Tools.Binary;
 
 namespace SOLTEDOR.Dialogs.Mifare

@@ -1,4 +1,3 @@
-using SOLTEDOR.Dialogs.Mifare.Tag;
 using SOLTEDOR.Enums.Firmware;
 
 namespace SOLTEDOR.Dialogs.Mifare

@@ -1,6 +1,4 @@
-using SOLTEDOR.Dialogs.Mifare.Tag;
 using SOLTEDOR.Enums.Firmware;
-using SOLTEDOR.Transponders.Common;
 
 namespace SOLTEDOR.Dialogs.Mifare
 {

@@ -1,5 +1,4 @@
-using SOLTEDOR.Dialogs.Enums;
-using SOLTEDOR.Dialogs.Mifare.Tag;
+using SOLTEDOR.Enums;
 using SOLTEDOR.Enums.Firmware;
 
 

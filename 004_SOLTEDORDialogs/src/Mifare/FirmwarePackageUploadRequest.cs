@@ -1,5 +1,4 @@
 using System;
-using SOLTEDOR.Dialogs.Mifare.Tag;
 using SOLTEDOR.Enums.Firmware;
 using SOLTEDOR.HelpFunctions.Tools.Binary;
 

@@ -1,9 +1,7 @@
-using SOLTEDOR.Dialogs.Mifare.Tag;
 using SOLTEDOR.Enums.Firmware;
 using SOLTEDOR.HelpFunctions.Extensions;
 using SOLTEDOR.HelpFunctions.Tools;
 using SOLTEDOR.HelpFunctions.Tools.Binary;
-using SOLTEDOR.Transponders.Common;
 
 namespace SOLTEDOR.Dialogs.Mifare
 {

@@ -1,8 +1,6 @@
-using SOLTEDOR.Dialogs.Mifare.Tag;
 using SOLTEDOR.Enums.Firmware;
 using SOLTEDOR.HelpFunctions.Tools.Binary;
 using SOLTEDOR.HelpFunctions.Extensions;
-using SOLTEDOR.Transponders.Common;
 
 namespace SOLTEDOR.Dialogs.Mifare
 {

@@ -93,9 +93,8 @@ namespace SOLTEDOR.Dialogs.Mifare
             EventAlarmInfo = new byte[4];
             EventAlarmTime = new byte[4];
 
-            // Enumerable.Repeat puts the same instance into all 8 slots, so changing one entry in
-            // place changes all of them. Assign a new address per slot instead.
-            DeviceTypSnr = Enumerable.Repeat(new SoltedorAddress(), 8).ToArray();
+            // One address instance per slot, so changing one entry in place changes only that one.
+            DeviceTypSnr = Enumerable.Range(0, 8).Select(i => new SoltedorAddress()).ToArray();
         }
 
         public override void BuildByteData(SoltedorBinaryWriter writer)
@@ -132,7 +131,7 @@ namespace SOLTEDOR.Dialogs.Mifare
             EventAlarmInfo = reader.ReadBytes(4);
             EventAlarmTime = reader.ReadBytes(4);
             for (int i = 0; i < DeviceTypSnr.Length; i++)
-                DeviceTypSnr[i] = new SoltedorAddress(reader.ReadString(5));
+                DeviceTypSnr[i] = reader.ReadObject(new SoltedorAddress()) as SoltedorAddress;
             AliveDiffTime = reader.ReadUInt32();
             AliveOffsetTime = reader.ReadUInt32();
             WakeTimeAutoAlive = reader.ReadUInt32();

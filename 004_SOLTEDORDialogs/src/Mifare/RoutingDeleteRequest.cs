@@ -19,6 +19,7 @@ namespace SOLTEDOR.Dialogs.Mifare
             : base(DialogCommand, SoltedorDialogAccessRightFlags.Ausloeser | SoltedorDialogAccessRightFlags.Parameter | SoltedorDialogAccessRightFlags.Admin | SoltedorDialogAccessRightFlags.Wartung)
         {
             Art = RoutingDeleteArt.AlleEintraege;
+            TypUID = new SoltedorAddress();
         }
         
         private RoutingDeleteRequest(byte command, SoltedorDialogAccessRightFlags accessRights)

@@ -3,7 +3,7 @@ namespace SOLTEDOR.Dialogs.Mifare
     /// <summary>
     /// Requests the miscellaneous special-function settings with command 0xA5.
     /// </summary>
-    public class SpecialFunctionDivReadRequest : StatusOnlySoltedorDialog
+    public class SpecialFunctionDivReadRequest : CommandOnlySOLTEDORDialog
     {
         public static byte DialogCommand = 0xA5;
 

@@ -102,10 +102,10 @@ namespace SOLTEDOR.Dialogs.ProductionData
 
         public override void BuildByteData(HelpFunctions.Tools.Binary.SoltedorBinaryWriter writer)
         {
-            writer.WriteNumberAsAsciiDigits(HardwareVersionMajor.ToString(), 1);
-            writer.WriteNumberAsAsciiDigits(HardwareVersionMinor.ToString(), 1);
-            writer.WriteNumberAsAsciiDigits(MechatronikVersionMajor.ToString(), 1);
-            writer.WriteNumberAsAsciiDigits(MechatronikVersionMinor.ToString(), 1);
+            writer.WriteNumberAsAsciiDigits(HardwareVersionMajor.ToString("X"), 1);
+            writer.WriteNumberAsAsciiDigits(HardwareVersionMinor.ToString("X"), 1);
+            writer.WriteNumberAsAsciiDigits(MechatronikVersionMajor.ToString("X"), 1);
+            writer.WriteNumberAsAsciiDigits(MechatronikVersionMinor.ToString("X"), 1);
             // Years outside 2000 to 2099 do not fit the two digits.
             writer.WriteNumberAsAsciiDigits((Produktionsjahr - 2000).ToString(), 2);
             writer.WriteNumberAsAsciiDigits(Produktionstag.ToString(), 3);

@@ -13,6 +13,8 @@ namespace SOLTEDOR.Dialogs.ProductionData
         public ProductionDataSecurityPcbReadResponse()
             : base(ProductionDataSecurityPcbReadRequest.DialogCommand, default(SoltedorDialogAccessRightFlags))
         {
+            // This layout has 2 reserved bytes, not the 3 of the SOLTEDOR layout.
+            Data.FutureUse = new byte[2];
         }
 
         private ProductionDataSecurityPcbReadResponse(byte command, SoltedorDialogAccessRightFlags accessRights)
@@ -60,7 +62,7 @@ namespace SOLTEDOR.Dialogs.ProductionData
             WriteStatusByte(writer);
             writer.Write(Data);
             writer.WriteNumberAsAsciiDigits(Data.GeraeteTyp.ToString("X2"), 2);
-            writer.WriteNumberAsAsciiDigits(Data.ProduktionsSerienNummer.ToString(), 4);
+            writer.WriteNumberAsAsciiDigits(Data.ProduktionsSerienNummer.ToString("X"), 4);
             Data.BuildLengthsAndVariantsData(writer);
             writer.WriteAsciiAsBytes(KoerperBeschriftungRawBytes, 8);
             writer.Write(Data.FutureUse);

@@ -34,7 +34,7 @@ namespace SOLTEDOR.Dialogs.ProductionData
         {
             base.BuildByteData(writer);
             writer.WriteNumberAsAsciiDigits(GeraeteTyp.ToString("X2"), 2);
-            writer.WriteNumberAsAsciiDigits(ProduktionsSerienNummer.ToString(), 3);
+            writer.WriteNumberAsAsciiDigits(ProduktionsSerienNummer.ToString("X"), 3);
             // Only the low hex digit of the identifier is sent. For example, 0x3C is written as
             // "C".
             writer.WriteNumberAsAsciiDigits(KennungRFID.ToString("X2").Substring(1,1), 1);
