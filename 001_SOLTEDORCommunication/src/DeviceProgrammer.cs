@@ -1,6 +1,7 @@
 using SOLTEDOR.Communication.Connection;
 using SOLTEDOR.Dialogs;
 using SOLTEDOR.Dialogs.Mifare;
+using SOLTEDOR.Dialogs.ProductionData;
 using SOLTEDOR.HelpFunctions.Tools;
 using System;
 using System.Collections;
@@ -362,6 +363,9 @@ namespace SOLTEDOR.Communication
                 }
 
                 EventReadResponse response = Connection.SendDialog(request, true) as EventReadResponse;
+
+                // A reply without events moves neither bound, so paging ends here.
+                if (response.Elemente.Count == 0) break;
 
                 foreach (SoltedorDataset dat in response.Elemente)
                 {

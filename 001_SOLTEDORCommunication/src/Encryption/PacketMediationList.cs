@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using SOLTEDOR.Dialogs;
 using SOLTEDOR.Dialogs.Packet;
 using SOLTEDOR.Enums.Firmware;
 using NLog;

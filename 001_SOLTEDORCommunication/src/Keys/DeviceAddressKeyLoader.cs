@@ -56,8 +56,8 @@ namespace SOLTEDOR.Communication.Keys
             var dt = this.ClearValue(parts[3]);
             var privKey = this.ClearValue(parts[4]);
             var shrKey = this.ClearValue(parts[5]);
-            SoltedorAddress deviceAddress = new SoltedorAddress(da, dt);
-            SoltedorAddress sourceAddress = new SoltedorAddress(sa, st);
+            SoltedorAddress deviceAddress = new SoltedorAddress(dt, da);
+            SoltedorAddress sourceAddress = new SoltedorAddress(st, sa);
 
             DeviceKeyLine keyLine = new DeviceKeyLine()
                 {

@@ -176,6 +176,7 @@ namespace SOLTEDOR.Communication.NetworkLayer
         /// <param name="tempClient">the client</param>
         private static void SetUdpClientToIgnoreIcmpMessages(UdpClient tempClient)
         {
+            if (Environment.OSVersion.Platform != PlatformID.Win32NT) return; // Winsock only; elsewhere an unconnected socket gets no ICMP errors
             // The Winsock IOCTL code SIO_UDP_CONNRESET. An all-zero input turns connection reset
             // reporting off.
             const int SIO_UDP_CONNRESET = -1744830452;
