@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using SOLTEDOR.Communication;
 using SOLTEDOR.Dialogs.Mifare;
+using SOLTEDOR.Dialogs.ProductionData;
 using SOLTEDOR.Communication.Keys;
 using SOLTEDOR.HelpFunctions.Tools;
 using System.IO;

@@ -2669,7 +2669,10 @@ Public Class sollebex
         If xData.Length <> 208 Then
             Err.Raise(10003, , "Valid data length for Data208 is 208 and not " & xData.Length)
         End If
-        bPacket = CONSTS_FCTS.StringToByteArray(xData)
+        ReDim bPacket(xData.Length \ 2 - 1)
+        For i As Integer = 0 To bPacket.Length - 1
+            bPacket(i) = CONSTS_FCTS.valHexStrB(Mid(xData, 2 * i + 1, 2))
+        Next
         xData = ByteArrayToHexAscii(bPacket, False)
 
         ToV = CByte((2000 \ 50))

@@ -88,7 +88,7 @@ Public Class dalbevio52
         End If
 
         xsock1 = New sylevio.xsock
-        xsock1.xProtocol = sylevio.xsock.ProtocolEnum.UDP
+        xsock1.xProtocol = sylevio.xsock.ProtocolEnum.sckUDPProtocol
         dalbevio5.Socket_Object = xsock1
 
         If _Use_IP_only Then
