@@ -146,16 +146,16 @@ namespace dalbevio5
             try
             {
                 raw = TypConvertierungen.HexStringToByteArray(hex);
+                if (raw.Length < HeaderLength || raw[HeaderLength - 1] != raw.Length - HeaderLength) return UnpackNoPacket;
                 packet = SoltedorPacket.FromByteArray(raw);
             }
             catch (ArgumentException)
             {
                 return UnpackNoPacket;
             }
-            if (raw.Length < HeaderLength || raw[HeaderLength - 1] != raw.Length - HeaderLength) return UnpackNoPacket;
             if (!packet.Target.Equals(this.Source) || !packet.Source.Equals(Address(dstTyp, dstSnr))) return UnpackWrongAddress;
 
-            // Der Hashwert wird im Nonce Feld zu Berechnung genutzt.
+            // Gekoppelt: Nonce und 16 Byte Signatur mit dem Shared Key, sonst die CRC32 am Ende.
             bool signed = packet.PacketType.HasFlag(PacketType.NonceEncrypted);
             byte[] key = signed ? (byte[])(CryptoKey)this.RTI_SharedKey32 : null;
             int checkLength = raw.Length - (signed ? 16 : 4);
