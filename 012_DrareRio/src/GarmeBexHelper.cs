@@ -82,8 +82,7 @@ namespace DrareRio {
                 return ConnectionResult.SUCCESS;
             }
             catch (SoltedorBoxRequestException ex) {
-                LoginLog.Failed(host,username);
-                if (ex.Error == RequestError.ResponseTimeout) {
+                if (ex.Error == RequestError.Timeout) {
                     Logger.Error("SoltedorBridge not Reachable: ", ex);
                     return ConnectionResult.TIMEOUT;
                 }
@@ -164,12 +163,12 @@ namespace DrareRio {
                 if (webExcep.Status == WebExceptionStatus.ProtocolError) {
                     var resp = webExcep.Response as HttpWebResponse;
                     if (resp.StatusCode == HttpStatusCode.Unauthorized && !sessionExpired) {
-                        MessageBox.Show(Resources.PleaseLogout);
+                        MessageBox.Show(Properties.Resources.PleaseLogout);
                         sessionExpired = true;
                         return;
                     }
                     if (resp.StatusCode == HttpStatusCode.Forbidden) {
-                        MessageBox.Show(Resources.NoPermission);
+                        MessageBox.Show(Properties.Resources.NoPermission);
                     }
                 }
             }

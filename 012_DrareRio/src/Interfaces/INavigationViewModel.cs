@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.ComponentModel;
 
 using Caliburn.Micro;
+using Action = System.Action;
 
 namespace DrareRio.Interfaces
 {

@@ -9,6 +9,8 @@ using Seal.Logging;
 
 namespace DrareRio.Manager
 {
+    using Resources = DrareRio.Properties.Resources;
+
     /// <summary>
     /// Object that keeps filters for <see cref="DeviceEntity"/>
     /// </summary>

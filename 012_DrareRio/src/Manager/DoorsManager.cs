@@ -39,7 +39,7 @@ namespace DrareRio.Manager {
       
       // Host must be present in IPs; IndexOf returns -1 otherwise and the indexer throws. The file
       // name is bound to whichever host is current when the singleton is first created.
-      FileName = Properties.Settings.Default.DoorFile[Properties.Settings.Default.IPs.IndexOf(DomBridgeModel.Instance.Host)];
+      FileName = Properties.Settings.Default.DoorFile[Properties.Settings.Default.IPs.IndexOf(SoltedorBridgeModel.Instance.Host)];
     }
 
     /// <summary>
@@ -116,7 +116,7 @@ namespace DrareRio.Manager {
 
     private void SaveDoorFileName()
     {
-      Properties.Settings.Default.DoorFile[Properties.Settings.Default.IPs.IndexOf(DomBridgeModel.Instance.Host)] = FileName;
+      Properties.Settings.Default.DoorFile[Properties.Settings.Default.IPs.IndexOf(SoltedorBridgeModel.Instance.Host)] = FileName;
       Properties.Settings.Default.Save();
     }
 

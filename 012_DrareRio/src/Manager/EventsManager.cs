@@ -13,7 +13,7 @@ using Seal.Logging;
 namespace DrareRio.Manager {
   /// <summary>
   /// Follows the bridge event stream. A two-minute watchdog raises OnConnectionLost whenever no
-  /// DomBoxAlive has arrived within that time.
+  /// SoltedorBoxAlive has arrived within that time.
   /// </summary>
   public class EventsManager {
     private static EventsManager _instance;
@@ -22,9 +22,9 @@ namespace DrareRio.Manager {
     /// </summary>
     private List<string> StatusEvent = new List<string>()
     {
-      "DomDeviceDeniedUnauthorised",
-      "DomDeviceAccessPoActiveUnauthorised",
-      "DomDeviceDeniedPcActiveUnauthorised"
+      "SoltedorDeviceDeniedUnauthorised",
+      "SoltedorDeviceAccessPoActiveUnauthorised",
+      "SoltedorDeviceDeniedPcActiveUnauthorised"
     };
 
     private CancellationTokenSource _cancelToken;
@@ -125,7 +125,7 @@ namespace DrareRio.Manager {
 
       // Stop followed by Start restarts the full interval, so each keep-alive postpones the
       // connection-lost signal.
-      if (evt.What == "DomBoxAlive") {
+      if (evt.What == "SoltedorBoxAlive") {
         _timer.Stop();
         _timer.Start();
       }

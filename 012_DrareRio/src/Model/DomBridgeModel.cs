@@ -11,11 +11,11 @@ namespace DrareRio.Model {
   /// Singleton for the bridge connection state; while connected, a timer repeats UpdateRoutine
   /// every minute.
   /// </summary>
-  public class DomBridgeModel {
+  public class SoltedorBridgeModel {
     public event EventHandler OnGeneralInfosUpdated;
 
-    private static DomBridgeModel _instance;
-    public static DomBridgeModel Instance => _instance ??= new DomBridgeModel();
+    private static SoltedorBridgeModel _instance;
+    public static SoltedorBridgeModel Instance => _instance ??= new SoltedorBridgeModel();
 
     private DispatcherTimer _timer;
     public string Host { get; private set; }
@@ -29,7 +29,7 @@ namespace DrareRio.Model {
     public bool Upgrading { get; set; }
     public bool IsVirtual { get; set; }
 
-    private DomBridgeModel() {
+    private SoltedorBridgeModel() {
       _timer = new DispatcherTimer();
       _timer.Interval = TimeSpan.FromMinutes(1);
       _timer.Tick += timer_Tick;
@@ -99,7 +99,7 @@ namespace DrareRio.Model {
       UpdateRoutine();
     }
 
-    private void UpdateGeneralInfo(DomBoxInfo info) {
+    private void UpdateGeneralInfo(SoltedorBoxInfo info) {
       if (info == null) {
         return;
       }

@@ -68,7 +68,7 @@ namespace DrareRio.Resources
                 listAlarmEvent.Add(alarmEvent.ToString());
             }
 
-            return String.Join(',', listAlarmEvent.ToArray());
+            return String.Join(",", listAlarmEvent.ToArray());
         }
 
         public object ConvertBack(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture)

@@ -27,6 +27,12 @@ namespace DrareRio.View
             {
                 throw new InvalidOperationException("CylinderView: can't get vm on loaded.");
             }
+            _vm.OnWindowLoaded();
+        }
+
+        private void Window_Unloaded(object sender, RoutedEventArgs e)
+        {
+            _vm?.WindowUnloadedCommand.Execute(null);
         }
 
         private void Normal_Click(object sender, RoutedEventArgs e)

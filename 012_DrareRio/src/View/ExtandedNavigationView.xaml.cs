@@ -7,6 +7,11 @@ namespace DrareRio.View
 {
     public partial class ExtandedNavigationView : UserControl
     {
+        public ExtandedNavigationView()
+        {
+            InitializeComponent();
+        }
+
         /// <summary>
         /// A ContextMenu attached to an element opens on right click by default. Setting IsOpen
         /// here opens it on a left click as well.

@@ -8,6 +8,13 @@ namespace DrareRio.View {
     /// RfnmView
     /// </summary>
     public partial class RfnmView : System.Windows.Window {
+
+        /// <summary>
+        /// Loads the input configuration once the window shows.
+        /// </summary>
+        private void Window_Loaded(object sender, RoutedEventArgs e) {
+            (DataContext as ViewModel.RfnmViewModel)?.OnWindowLoaded();
+        }
         
         /// <summary>
         /// Selects all text when a text box gains keyboard focus, so typing replaces the whole

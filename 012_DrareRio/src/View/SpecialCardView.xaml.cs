@@ -15,6 +15,19 @@ namespace DrareRio.View
         {
             InitializeComponent();
         }
+
+        /// <summary>
+        /// Loading reads the cards and starts listening for refused badges; unloading stops it.
+        /// </summary>
+        private void UserControl_Loaded(object sender, RoutedEventArgs e)
+        {
+            (DataContext as SpecialCardViewModel)?.WindowLoadedCommand.Execute(null);
+        }
+
+        private void UserControl_Unloaded(object sender, RoutedEventArgs e)
+        {
+            (DataContext as SpecialCardViewModel)?.WindowUnloadedCommand.Execute(null);
+        }
         /// <summary>
         /// Selects the whole text when a field gains keyboard focus, so typing replaces the value;
         /// the cast assumes only TextBoxes use this handler.

@@ -17,6 +17,14 @@ namespace DrareRio.View
         }
 
         /// <summary>
+        /// Closing the window stops it listening for refused badges.
+        /// </summary>
+        private void Window_Unloaded(object sender, RoutedEventArgs e)
+        {
+            (DataContext as TagPanelViewModel)?.WindowUnloadedCommand.Execute(null);
+        }
+
+        /// <summary>
         /// Every text field in the panel selects all on keyboard focus; the cast requires the
         /// sender to be a TextBox.
         /// </summary>

@@ -17,6 +17,14 @@ namespace DrareRio.View
         }
 
         /// <summary>
+        /// The panel reads the week schedules when it shows.
+        /// </summary>
+        private void UserControl_Loaded(object sender, RoutedEventArgs e)
+        {
+            (DataContext as WeekScheduleViewModel)?.WindowLoadedCommand.Execute(null);
+        }
+
+        /// <summary>
         /// Each schedule field selects all on keyboard focus; the cast assumes TextBox senders
         /// only.
         /// </summary>

@@ -11,6 +11,14 @@ namespace DrareRio.View
     public partial class DateTimeView : UserControl
     {
         /// <summary>
+        /// The panel reads the box's clock, NTP and DST settings when it shows.
+        /// </summary>
+        void UserControl_Loaded(object sender, RoutedEventArgs e)
+        {
+            (DataContext as ViewModel.DateTimeViewModel)?.WindowLoadedCommand.Execute(null);
+        }
+
+        /// <summary>
         /// select all text in textbox for easy overwriting
         /// </summary>
         /// <param name="sender"></param>

@@ -8,5 +8,12 @@ namespace DrareRio.View
     /// </summary>
     public partial class DayScheduleView : UserControl
     {
+        /// <summary>
+        /// The panel reads the day schedules when it shows.
+        /// </summary>
+        private void UserControl_Loaded(object sender, RoutedEventArgs e)
+        {
+            (DataContext as ViewModel.DayScheduleViewModel)?.WindowLoadedCommand.Execute(null);
+        }
     }
 }

@@ -17,13 +17,15 @@ using Microsoft.Win32;
 
 namespace DrareRio.ViewModel
 {
+    using Resources = DrareRio.Properties.Resources;
+
     public class ConfigureRFNMViewModel : Screen, IDisposable
     {
         /// <summary>
-        /// Configure writes this as the first line and COMMENT as the second. ReadFile skips both.
+        /// Configure writes this as the first line, which ReadFile skips. SyteNo reads the file
+        /// by this header and takes every other line as an entry.
         /// </summary>
         private const string HEADER = "SerialNumber;Dhcp;IpAddress;Subnetmask;Gateway;ServerIp";
-        private const string COMMENT = "// Device with Dhcp and fallback IP";
         private const string FILETESTPATH = "device.csv";
         private const string EXECPATH = "SyteNo\\SyteNo.exe";
         private const string DEFAULTNETMASK = "255.255.255.0";
@@ -434,7 +436,7 @@ namespace DrareRio.ViewModel
                 // A non-empty value appends COMPLETEEXECPATH after the file name.
                 if (!string.IsNullOrEmpty(addArgument))
                 {
-                    _soltedorDevice.StartInfo.Arguments += "\"" + filename + "\"" + COMPLETEEXECPATH + "\"";
+                    _soltedorDevice.StartInfo.Arguments += "\"" + filename + "\"" + COMPLETEEXECPATH;
                 }
                 else
                 {
@@ -597,10 +599,8 @@ namespace DrareRio.ViewModel
                     // finally from disposing it again. If the StreamReader constructor throws,
                     // finally still releases the stream.
                     stream = null;
-                    // Assumes the layout Configure writes: HEADER on the first line and COMMENT on
-                    // the second. Whatever the second line holds is dropped, so a file whose
-                    // entries start there loses its first entry.
-                    reader.ReadLine();
+                    // Assumes the layout Configure writes: HEADER on the first line, then one
+                    // entry per line.
                     reader.ReadLine();
                     string line;
                     while ((line = reader.ReadLine()) != null)
@@ -622,13 +622,12 @@ namespace DrareRio.ViewModel
 
         public void Configure()
         {
-            // File.CreateText truncates the file. The whole list is rewritten as HEADER, COMMENT
-            // and one line per entry. This happens before the tool starts, because the tool reads
+            // File.CreateText truncates the file. The whole list is rewritten as HEADER and one
+            // line per entry. This happens before the tool starts, because the tool reads
             // this file.
             using (StreamWriter outputFile = File.CreateText(FileName))
             {
                 outputFile.WriteLine(HEADER);
-                outputFile.WriteLine(COMMENT);
 
                 foreach (RFNMConfiguration config in Configs)
                 {
@@ -733,7 +732,7 @@ namespace DrareRio.ViewModel
             {
                 Configs.Add(deviceConfig);
             }
-            else if (_modificationIndex <= Configs.Count)
+            else if (_modificationIndex < Configs.Count)
             {
                 Configs[_modificationIndex] = deviceConfig;
             }

@@ -15,6 +15,8 @@ using Caliburn.Micro;
 
 namespace DrareRio.ViewModel
 {
+    using Resources = DrareRio.Properties.Resources;
+
     /// <summary>
     /// The view model for the controller's date, time, time server and DST settings screen. It also
     /// keeps the computer's clock running beside the controller's.

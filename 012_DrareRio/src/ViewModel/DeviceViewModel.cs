@@ -15,7 +15,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Media;
 using System.Windows.Threading;
-using DrareRio.Helper;
 
 namespace DrareRio.ViewModel
 {

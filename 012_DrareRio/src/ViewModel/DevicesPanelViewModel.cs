@@ -8,7 +8,6 @@ using DrareRio.Properties;
 using DrareRio.Resources;
 using DrareRio.ViewModel.Popups;
 using ExpressionBuilder.Generics;
-using ImportExportOSS.OSSConfigStructures;
 using Microsoft.Win32;
 using Seal.Logging;
 using System;

@@ -1,13 +1,11 @@
 using Caliburn.Micro;
 using GarmeBex.Entities;
-using SoltedorBoxRecipes.Entities;
 using DrareRio.Entities;
 using DrareRio.Events;
 using DrareRio.Interfaces;
 using DrareRio.Manager;
 using DrareRio.Model;
 using DrareRio.Resources;
-using Prism.Ioc;
 using Seal.Logging;
 using System;
 using System.ComponentModel;

@@ -1,4 +1,5 @@
 using Caliburn.Micro;
+using Action = System.Action;
 using DrareRio.Entities;
 using DrareRio.Interfaces;
 using DrareRio.Manager;

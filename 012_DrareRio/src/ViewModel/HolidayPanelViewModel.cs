@@ -298,16 +298,21 @@ namespace DrareRio.ViewModel
         }
 
         /// <summary>
-        /// Copies the chosen holiday's Id and class into the form and shows the edit form. Class
-        /// must parse as an integer, or int.Parse throws. Both dates start at now, and the hour,
-        /// minute and second fields are not touched here.
+        /// Copies the chosen holiday's Id, class, dates and times into the form and shows the edit
+        /// form. Class must parse as an integer, or int.Parse throws.
         /// </summary>
         public void ModifyHoliday(HolidayViewModel holiday)
         {
             HolidayIndex = holiday.HolidayData.Id;
             SelectedClass = int.Parse(holiday.HolidayData.Class);
-            DateFrom = DateTime.Now;
-            DateTo = DateTime.Now;
+            DateFrom = holiday.HolidayData.From;
+            DateTo = holiday.HolidayData.To;
+            HourFrom = DateFrom.Hour;
+            MinuteFrom = DateFrom.Minute;
+            SecondFrom = DateFrom.Second;
+            HourTo = DateTo.Hour;
+            MinuteTo = DateTo.Minute;
+            SecondTo = DateTo.Second;
             ListVisibility = Visibility.Collapsed;
         }
 

@@ -1,8 +1,6 @@
-using DrareRio.CommonTools;
 using DrareRio.LoggerHelper;
 using DrareRio.Manager;
 using DrareRio.Model;
-using DrareRio.ViewModel.Base;
 using DrareRio.ViewModel.Popups;
 using Microsoft.Win32;
 using System;
@@ -18,7 +16,7 @@ using System.ComponentModel;
 
 namespace DrareRio.ViewModel
 {
-    public class LoginViewModel : Caliburn.Micro.Screen
+    public class LoginViewModel : Screen
     {
         #region CTOR
         public LoginViewModel()

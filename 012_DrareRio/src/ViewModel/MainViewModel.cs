@@ -197,9 +197,17 @@ namespace DrareRio.ViewModel
             var passwordNeedToBeChanged = CheckIfPasswordNeedsToBeChanged();
             InitApp();
 
+            // The -a/--apilogs option opens the API log window with the main window.
+            if (ArgumentManager.Instance.Args?.ApiLogs == true)
+            {
+                OpenAPILogs();
+            }
+
             if (passwordNeedToBeChanged)
             {
-                NavManager.Instance.ShowDialog(new ChangeMasterPasswordViewModel());
+                var changeMasterPasswordVM = new ChangeMasterPasswordViewModel();
+                changeMasterPasswordVM.OnPasswordChanged += LogoutOnPasswordChanged;
+                NavManager.Instance.ShowDialog(changeMasterPasswordVM);
             }
         }
 

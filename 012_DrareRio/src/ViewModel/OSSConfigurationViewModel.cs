@@ -14,6 +14,8 @@ using Action = System.Action;
 
 namespace DrareRio.ViewModel
 {
+    using Resources = DrareRio.Properties.Resources;
+
     /// <summary>
     /// View model for the offline card standard settings. It loads the configuration, edits the
     /// application and key, and sends key pair generation or host key removal through

@@ -24,6 +24,8 @@ using MessageBox = System.Windows.MessageBox;
 
 namespace DrareRio.ViewModel
 {
+    using Resources = DrareRio.Properties.Resources;
+
     /// <summary>
     /// Screen with two modes, a door list and an add/edit form. The mode is switched by the
     /// visibility properties. Each door is linked to devices through the OSSConfig key

@@ -1,9 +1,7 @@
 using System.ComponentModel;
 using Caliburn.Micro;
-using DrareRio.Model.LoadModel;
 using DrareRio.View;
 using System.Windows;
-using DrareRio.Command;
 
 namespace DrareRio.ViewModel
 {

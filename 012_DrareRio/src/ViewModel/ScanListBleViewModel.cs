@@ -17,7 +17,7 @@ namespace DrareRio.ViewModel
     /// Dialog that lists the modules seen by the box for one device and couples the chosen one to
     /// it.
     /// </summary>
-    public class ScanListBleViewModel : Caliburn.Micro.Screen
+    public class ScanListBleViewModel : Screen
     {
         DeviceViewModel _device;
         ICollectionView _onlineRfnms;

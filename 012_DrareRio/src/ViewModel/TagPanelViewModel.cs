@@ -47,7 +47,7 @@ namespace DrareRio.ViewModel
             _isEditing = false;
             _device = deviceId;
             SlotId = defaultId;
-            SelectedRole = "normal";
+            SelectedRole = Properties.Resources.Normal;
             WeekId = 1;
             TagId = string.Empty;
             DateFrom = DateTime.UtcNow;
@@ -70,7 +70,7 @@ namespace DrareRio.ViewModel
             // fields. SetTag joins them again, so any sub-second part of the stored time is
             // dropped.
             SlotId = tag.Id;
-            SelectedRole = tag.Role;
+            SelectedRole = _roleList.FirstOrDefault(role => role.Value == tag.Role).Key;
             WeekId = tag.WeekId;
             TagId = tag.TagId;
             DateFrom = tag.From;

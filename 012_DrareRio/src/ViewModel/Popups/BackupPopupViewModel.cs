@@ -2,6 +2,7 @@ using Caliburn.Micro;
 using DrareRio.Entities;
 using DrareRio.Model;
 using DrareRio.Properties;
+using PropertyNames = DrareRio.Properties.ViewModelPropertyNames.BackupPopupViewModelPropertyNames;
 using Microsoft.Win32;
 using Seal.Logging;
 using System;

@@ -1,5 +1,6 @@
 using Caliburn.Micro;
 using DrareRio.Properties;
+using PropertyNames = DrareRio.Properties.ViewModelPropertyNames.ChangeLanguagePopupViewModelPropertyNames;
 using DrareRio.Resources;
 using System.Collections.Generic;
 using System.Windows.Media;

@@ -7,11 +7,13 @@ using System.Windows;
 
 namespace DrareRio.ViewModel.Popups
 {
+	using Resources = DrareRio.Properties.Resources;
+
 	/// <summary>
 	/// Loads the box's three log levels, lets the user change them and sends them back; on success
 	/// the service restarts and the popup closes.
 	/// </summary>
-	public class ConfigLogPopupViewModel : Caliburn.Micro.Screen
+	public class ConfigLogPopupViewModel : Screen
 	{
 		public ConfigLogPopupViewModel()
 		{

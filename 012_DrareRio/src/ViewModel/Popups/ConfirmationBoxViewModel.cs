@@ -4,7 +4,7 @@ namespace DrareRio.ViewModel.Popups
 	/// The caller sets the titles and messages before showing the popup; Confirm is the only action
 	/// here and closes it with a true result.
 	/// </summary>
-	public class ConfirmationBoxViewModel : Caliburn.Micro.Screen
+	public class ConfirmationBoxViewModel : Screen
 	{
 		public ConfirmationBoxViewModel()
 		{

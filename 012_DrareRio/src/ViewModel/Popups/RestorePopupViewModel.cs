@@ -5,7 +5,6 @@ using DrareRio.Model;
 using System;
 using System.ComponentModel;
 using System.IO;
-using System.Text.Json;
 using System.Windows;
 using Microsoft.Win32;
 using Seal.Logging;
