@@ -231,7 +231,7 @@ namespace DrareRio {
 
         public static void GetPackId(string deviceId, Action<PackId> callback) { ExecuteRequest<PackId>("GetPackId", callback, deviceId); }
 
-        public static void DelPackId(Action<Result> callback) { ExecuteRequest<Result>("DelPackId", callback); }
+        public static void DelPackId(string deviceId, Action<Result> callback) { ExecuteRequest<Result>("DeletePackId", callback, deviceId); }
 
         public static void SetMultiUser(string deviceId, MultiUserConfig multiUserConfig, Action<Result> callback) { ExecuteRequest<Result>("SetMultiUser", callback, deviceId, multiUserConfig); }
 

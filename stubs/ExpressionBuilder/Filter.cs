@@ -1,13 +1,12 @@
 // Stands in for the ExpressionBuilder library (not served): the members that DrareRio's filter
-// managers call. A Filter<T> holds groups of statements, each testing one property of T, read by
-// reflection, against a value. A statement's connector joins it to the next statement; the last
-// statement of a group joins its group to the next group. Statements and groups are joined from
-// left to right in the order they were added, with no precedence of And over Or, so that
-// "dead Or low, then synced" reads (dead Or low) And synced. A filter without statements lets
-// everything through.
+// managers call. A Filter<T> holds statements, each testing one property of T, read by
+// reflection, against a value. A statement's connector joins it to the next one, and Or binds
+// tighter than And: the statements read as clauses joined by And, a clause being true when one of
+// its statements is. So "dead Or low, then synced" reads (dead or low) and synced, and the event
+// filters' "not alive And not login And device Or door" reads not alive and not login and
+// (device or door). A filter without statements lets everything through.
 using System;
 using System.Collections.Generic;
-using System.Linq;
 using System.Reflection;
 using ExpressionBuilder.Common;
 using ExpressionBuilder.Operations;
@@ -95,17 +94,16 @@ namespace ExpressionBuilder.Generics
 
     public class Filter<T>
     {
-        readonly List<List<FilterStatement<T>>> _Groups = new List<List<FilterStatement<T>>>();
+        readonly List<FilterStatement<T>> _Statements = new List<FilterStatement<T>>();
 
-        public void Clear() => _Groups.Clear();
+        public void Clear() => _Statements.Clear();
 
-        /// <summary>Starts a new group: the statements added from now on are tested together.</summary>
+        /// <summary>
+        /// Marks where the caller starts a new set of statements; the connectors alone say how the
+        /// sets join, so nothing needs keeping here.
+        /// </summary>
         public void StartGroup()
         {
-            if (_Groups.Count == 0 || _Groups[_Groups.Count - 1].Count > 0)
-            {
-                _Groups.Add(new List<FilterStatement<T>>());
-            }
         }
 
         public FilterStatementConnection<T> By(string propertyId, Operation operation, object value, object value2 = null, Connector connector = Connector.And)
@@ -116,32 +114,25 @@ namespace ExpressionBuilder.Generics
                 Value = value, Value2 = value2, Connector = connector,
                 Property = typeof(T).GetProperty(propertyId) ?? throw new ArgumentException(typeof(T).Name + " has no property " + propertyId, nameof(propertyId)),
             };
-            if (_Groups.Count == 0)
-            {
-                StartGroup();
-            }
-            _Groups[_Groups.Count - 1].Add(statement);
+            _Statements.Add(statement);
             return new FilterStatementConnection<T>(this, statement);
         }
 
         public bool Matches(T item)
         {
-            bool? result = null;
-            var connector = Connector.And;
-            foreach (var group in _Groups.Where(g => g.Count > 0))
+            bool clause = false;
+            foreach (var statement in _Statements)
             {
-                bool groupResult = group[0].Matches(item);
-                for (int i = 1; i < group.Count; i++)
+                clause = clause || statement.Matches(item);
+                if (statement.Connector == Connector.And)
                 {
-                    groupResult = Join(groupResult, group[i - 1].Connector, group[i].Matches(item));
+                    if (!clause) return false;
+                    clause = false;
                 }
-                result = result == null ? groupResult : Join(result.Value, connector, groupResult);
-                connector = group[group.Count - 1].Connector;
             }
-            return result ?? true;
+            // Only a last statement joined by Or leaves a clause open.
+            return clause || _Statements.Count == 0 || _Statements[_Statements.Count - 1].Connector == Connector.And;
         }
-
-        static bool Join(bool left, Connector connector, bool right) => connector == Connector.Or ? left || right : left && right;
 
         public static implicit operator Func<T, bool>(Filter<T> filter) => filter.Matches;
     }

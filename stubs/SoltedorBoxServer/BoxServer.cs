@@ -63,6 +63,7 @@ namespace SoltedorBoxServer
 
         readonly object _Lock = new object();
         readonly HttpServer _Server;
+        readonly System.Threading.Timer _Heartbeat;
         readonly string _OssFolder;
         readonly DateTime _Started = DateTime.UtcNow;
         readonly StringBuilder _Log = new StringBuilder();
@@ -99,11 +100,28 @@ namespace SoltedorBoxServer
             _Server.OnPost += Answer;
             _Server.OnPut += Answer;
             _Server.OnDelete += Answer;
+            int interval = (int)_State["info"]["heartbeat-interval"] * 1000;
+            _Heartbeat = new System.Threading.Timer(Heartbeat, null, interval, interval);
         }
 
         public void Start() => _Server.Start();
 
-        public void Dispose() => _Server.Stop();
+        public void Dispose()
+        {
+            _Heartbeat.Dispose();
+            _Server.Stop();
+        }
+
+        /// <summary>
+        /// The box tells its listeners every heartbeat interval that it is alive; the event is not
+        /// kept with the others.
+        /// </summary>
+        void Heartbeat(object state)
+        {
+            if (!_Server.IsListening) return;
+            var alive = new JObject { ["sequence"] = 0, ["id"] = 0, ["when"] = Now(), ["code"] = SystemEvent, ["what"] = "SoltedorBoxAlive" };
+            _Server.WebSocketServices["/api/events"].Sessions.BroadcastAsync(alive.ToString(Formatting.None), null);
+        }
 
         /// <summary>
         /// Loads the server certificate, first making a self-signed one with openssl when the file
@@ -172,6 +190,9 @@ namespace SoltedorBoxServer
             }
             string text = reply is JToken json ? json.ToString(Formatting.None) : (string)reply;
             e.Response.StatusCode = status;
+            // Each request gets its own connection: a client that reuses one which the server has
+            // let go sends its request a second time.
+            e.Response.KeepAlive = false;
             e.Response.ContentType = text.StartsWith("<") ? "application/xml" : "application/json";
             byte[] bytes = Encoding.UTF8.GetBytes(text);
             e.Response.ContentLength64 = bytes.Length;

@@ -24,12 +24,12 @@ namespace DrareRio.ViewModel
         {
             if (string.IsNullOrEmpty(password))
             {
-                MessageBox.Show(Properties.Resources.MsgProvidePassword);
+                Tell(Properties.Resources.MsgProvidePassword);
                 return;
             }
             if (password != confirm)
             {
-                MessageBox.Show(Properties.Resources.MsgConfirmPassword);
+                Tell(Properties.Resources.MsgConfirmPassword);
                 return;
             }
 
@@ -40,16 +40,21 @@ namespace DrareRio.ViewModel
         {
             if (result == null || !result.Success)
             {
-                MessageBox.Show(string.Format(Properties.Resources.ErrorWithMessage, result?.ErrorReason));
+                Tell(string.Format(Properties.Resources.ErrorWithMessage, result?.ErrorReason));
                 return;
             }
 
             TryCloseAsync(true);
             if (GarmeBexHelper.GetUserName() == MASTER)
             {
-                MessageBox.Show(Properties.Resources.MsgPasswordChanged);
+                Tell(Properties.Resources.MsgPasswordChanged);
                 OnPasswordChanged?.Invoke(this, EventArgs.Empty);
             }
+        }
+
+        private static void Tell(string message)
+        {
+            MessageBox.Show(message);
         }
     }
 }

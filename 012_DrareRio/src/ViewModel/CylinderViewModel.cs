@@ -1960,11 +1960,11 @@ namespace DrareRio.ViewModel
                 // does. It is replaced by the fixed value below before sending.
                 if ((TokenKey1.Length != 0 && TokenKey1.Length != 32))
                 {
-                    TokenKey1 = "000000000000000000000000000000000";
+                    TokenKey1 = "00000000000000000000000000000000";
                 }
                 if ((TokenKey2.Length != 0 && TokenKey2.Length != 32))
                 {
-                    TokenKey2 = "000000000000000000000000000000000";
+                    TokenKey2 = "00000000000000000000000000000000";
                 }
                 // Booleans travel as the strings "true" and "false".
                 GarmeBexHelper.SetPackId(_device.Id, new PackId()
