@@ -14,6 +14,7 @@ using SOLTEDOR.Dialogs;
 using SOLTEDOR.Dialogs.Packet;
 using SOLTEDOR.Enums.Firmware;
 using SOLTEDOR.HelpFunctions.Tools;
+using STKCom2;
 
 namespace dalbevio5
 {
@@ -28,7 +29,7 @@ namespace dalbevio5
     public class dalbevio
     {
         // Send_PacketData: die Schnittstellen (1 und 2 wie in dalbevio52) und die Fehler (0 = Antwort da).
-        const byte InterfaceSerial = 0, InterfaceUsb = 1, InterfaceUdp = 3;
+        const byte InterfaceSerial = 0, InterfaceUsb = 1, InterfaceRf = 2, InterfaceUdp = 3;
         const int SendNoInterface = 1, SendFailed = 2, SendNoReply = 3;
 
         // Unpack_PacketData: 0 = ok, sonst kein ganzes Paket, falsche Adressen oder falsche Prüfsumme/Signatur.
@@ -36,6 +37,11 @@ namespace dalbevio5
 
         // Kopf bis einschließlich Len; Len zählt die Bytes danach.
         const int HeaderLength = 13;
+
+        // Funkrahmen: Länge, 7 Byte Kopf (0x80, Flags, Zieltyp, Paketnummer, Sync-Wort der Quelle low/high,
+        // Protokollversion), dann das Paket; so liest dalbevio52 die Broadcasts der Schlösser.
+        const int RadioHeaderLength = 8;
+        byte RadioPacketNumber;
 
         SoltedorAddress Source = new SoltedorAddress();
         int DataLength;
@@ -57,7 +63,7 @@ namespace dalbevio5
 
         /// <summary>
         /// Die Schnittstellen für Send_PacketData: talteria.xcomm (seriell, 0), DOMHID.DeviceComm (USB, 1),
-        /// STKCom2Dll (Funk, 2; dessen Funkrahmen kommen mit dem Funk-Stick), sylevio.xsock (UDP, 3).
+        /// STKCom2Dll (Funk, 2: der Stick auf dem Sync-Wort, das dalbevio52 gesetzt hat), sylevio.xsock (UDP, 3).
         /// </summary>
         public object Comm_Object { get; set; }
         public object USB_Object { get; set; }
@@ -212,6 +218,9 @@ namespace dalbevio5
                     case InterfaceUsb when this.USB_Object is DeviceComm usb:
                         reply = usb.Write(packet) ? usb.Read(wait) : null;
                         break;
+                    case InterfaceRf when this.RF_Object is STKCom2Dll:
+                        reply = SendRadio(packet, wait);
+                        break;
                     case InterfaceUdp when this.Socket_Object is sylevio.xsock sock:
                         if (!sock.PortOpen) sock.PortOpen = true;
                         sock.Output = Chars(packet);
@@ -249,6 +258,27 @@ namespace dalbevio5
                 reply.Append(comm.Input);
             }
             return complete() ? Bytes(reply.ToString()) : null;
+        }
+
+        /// <summary>
+        /// Schickt das Paket in einem Funkrahmen und gibt das Paket aus dem Antwortrahmen zurück; null ohne Antwort.
+        /// </summary>
+        byte[] SendRadio(byte[] packet, int wait)
+        {
+            byte[] frame = new byte[RadioHeaderLength + packet.Length];
+            frame[0] = (byte)(frame.Length - 1);
+            frame[1] = 0x80;
+            frame[3] = packet[0];
+            frame[4] = ++this.RadioPacketNumber;
+            frame[5] = (byte)this.RF_SyncWord16;
+            frame[6] = (byte)(this.RF_SyncWord16 >> 8);
+            frame[7] = 1;
+            packet.CopyTo(frame, RadioHeaderLength);
+
+            byte[] received = new byte[256];
+            uint result = STKCom2Dll.STK_SetRFPacketAndSendAndWait(ref frame[0], (ushort)frame.Length, (uint)wait, ref received[0], false, false);
+            if (result != 0 || received[0] < RadioHeaderLength) return null;
+            return ArrayHelper.SliceArray(received, RadioHeaderLength, received[0] + 1 - RadioHeaderLength);
         }
 
         static SoltedorAddress Address(byte typ, int snr)

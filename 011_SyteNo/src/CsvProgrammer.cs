@@ -37,6 +37,11 @@ namespace SyteNo
             // The response read here is reused as the write payload, so fields not replaced below
             // are sent back as read.
             RoutingReadResponse response = connection.SendDialog(new RoutingReadRequest { Index = 1 }, true) as RoutingReadResponse;
+            if (response == null)
+            {
+                UserMessage.PrintError("Didn't get the routing...");
+                return;
+            }
             RoutingEthernetInterfaceDataset routing = response.Daten.InterfaceDaten as RoutingEthernetInterfaceDataset;
             if (routing != null)
             {

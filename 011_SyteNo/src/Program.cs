@@ -34,7 +34,7 @@ namespace SyteNo
                 // Help is printed both when asked for and when the filename is missing.
                 if (config.Help || String.IsNullOrEmpty(config.Filename))
                 {
-                    userMessage.Print("First Parameter Filename is missing");
+                    if (String.IsNullOrEmpty(config.Filename)) userMessage.Print("First Parameter Filename is missing");
                     PrintHelp<CsvDeviceConfiguratorParameters>();
                     return 0;
                 }
