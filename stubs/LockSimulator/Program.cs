@@ -12,7 +12,7 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
-using System.Threading;
+using System.Threading.Tasks;
 using SOLTEDOR.HelpFunctions.Tools;
 
 namespace LockSimulator
@@ -66,7 +66,7 @@ namespace LockSimulator
             int generation = listening.TryGetValue(stick, out int g) ? g + 1 : 1;
             listening[stick] = generation;
             if (syncWord != BroadcastSyncWord) return;
-            new Timer(_ =>
+            Task.Delay(BroadcastDelayMs).ContinueWith(_ =>
             {
                 lock (listening)
                 {
@@ -76,7 +76,7 @@ namespace LockSimulator
                     Console.WriteLine($"{next.Address}: broadcast to {next.Master}");
                     Transmit(air, stick, BroadcastSyncWord, 0, next, next.Broadcast());
                 }
-            }, null, BroadcastDelayMs, Timeout.Infinite);
+            });
         }
 
         static void Transmit(UdpClient air, IPEndPoint stick, int syncWord, byte flags, SimulatedLock sender, byte[] packet)
