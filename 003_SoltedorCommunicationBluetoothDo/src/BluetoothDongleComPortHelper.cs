@@ -25,7 +25,22 @@ namespace Soltedor.Communication.BluetoothDongle
 
         public static IEnumerable<string> GetComPortsForDongles()
         {
-            foreach (var mo in GetUsbBle112Dongles())
+            IEnumerable<ManagementObject> dongles = Enumerable.Empty<ManagementObject>();
+            string portsWithoutWmi = "";
+            try
+            {
+                dongles = GetUsbBle112Dongles();
+            }
+            catch (System.NotImplementedException)
+            {
+                // Mono has no WMI: there the dongles' ports are the ones the setting BLE_DONGLE_PORTS names, ';' between.
+                portsWithoutWmi = System.Environment.GetEnvironmentVariable("BLE_DONGLE_PORTS") ?? "";
+            }
+            foreach (var port in portsWithoutWmi.Split(';').Where(p => p.Length > 0))
+            {
+                yield return port;
+            }
+            foreach (var mo in dongles)
             {
                 string comport = SOLTEDOR.HelpFunctions.Tools.ComPortHelper.GetComPortFromManagementObject(mo);
                 if (string.IsNullOrEmpty(comport) == false)

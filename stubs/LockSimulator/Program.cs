@@ -3,15 +3,18 @@
 // length, a 7-byte header (0x80, flags, target type, packet number, the sender's sync word low/high, protocol
 // version) and a SOLTEDOR packet. A lock hears only the frames on its own sync word, the low 16 bits of its serial,
 // and answers on it. A stick that listens on sync word FFFF (the broadcast channel) hears the next lock that has not
-// yet announced itself; each lock broadcasts once, half a second after a stick started to listen.
+// yet announced itself; each lock broadcasts once, half a second after a stick started to listen. The same locks are on
+// the Bluetooth air of the dongle stand-in too (BluetoothAir).
 //
-//     LockSimulator.exe <locks file> [port]      (port 47120 unless given, as STKCOM_RADIO_PORT says to the stick)
+//     LockSimulator.exe <locks file> [port] [Bluetooth port]      (47120 and 47121 unless given, as STKCOM_RADIO_PORT
+//                                                                  says to the stick and BGAPI_RADIO_PORT to the dongle)
 using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
+using System.Threading;
 using System.Threading.Tasks;
 using SOLTEDOR.HelpFunctions.Tools;
 
@@ -30,13 +33,15 @@ namespace LockSimulator
         {
             if (args.Length < 1)
             {
-                Console.WriteLine("LockSimulator.exe <locks file> [port]");
+                Console.WriteLine("LockSimulator.exe <locks file> [port] [Bluetooth port]");
                 return -1;
             }
             var locks = LoadLocks(args[0]);
             int port = args.Length > 1 ? int.Parse(args[1]) : 47120;
+            int bluetoothPort = args.Length > 2 ? int.Parse(args[2]) : 47121;
             var air = new UdpClient(new IPEndPoint(IPAddress.Loopback, port));
-            Console.WriteLine($"{locks.Count} locks on 127.0.0.1:{port}: {string.Join(", ", locks.Select(l => l.Address + (l.Alive.Crypto == 1 ? " (coupled)" : "")))}");
+            new Thread(new BluetoothAir(bluetoothPort, locks).Run) { IsBackground = true }.Start();
+            Console.WriteLine($"{locks.Count} locks on 127.0.0.1:{port}, by Bluetooth on {bluetoothPort}: {string.Join(", ", locks.Select(l => l.Address + (l.Alive.Crypto == 1 ? " (coupled)" : "")))}");
 
             while (true)
             {

@@ -88,9 +88,15 @@ namespace LockSimulator
         }
 
         /// <summary>
-        /// The reply packet to a request packet, or null when the request is not for this lock or fails its checks.
+        /// The reply packet to a request packet, or null when the request is not for this lock or fails its checks. By radio
+        /// and by Bluetooth one request at a time.
         /// </summary>
         public byte[] Handle(byte[] requestPacket)
+        {
+            lock (this) return HandleOne(requestPacket);
+        }
+
+        byte[] HandleOne(byte[] requestPacket)
         {
             var packet = SoltedorPacket.FromByteArray(requestPacket);
             if (!packet.Target.Equals(Address)) return null;
@@ -99,6 +105,11 @@ namespace LockSimulator
             try
             {
                 request = encryption.DecryptPacket(packet, false);
+            }
+            catch (NotImplementedException) when (packet.Data[0] == AliveRequest.DialogCommand)
+            {
+                // 004's AliveRequest is only built, never read: its command tells the lock to answer its alive.
+                request = new AliveRequest();
             }
             catch (Exception ex)
             {
@@ -118,7 +129,8 @@ namespace LockSimulator
                 case FirmwareVersionReadRequest _:
                     return new FirmwareVersionReadResponse { Data = { MainVersion = (byte)version.Major, SubVersion = (byte)version.Minor } };
                 case AliveRequest _:
-                    return Alive;
+                    // Its reply reads a status byte before the alive data, which AliveResponse does not write.
+                    return Raw(request, Alive.BuildByteData());
                 case RoutingReadRequest _:
                     return Raw(request, routing.BuildByteData());
                 case RoutingWriteRequest write:

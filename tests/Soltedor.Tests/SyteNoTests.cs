@@ -22,8 +22,10 @@ namespace Soltedor.Tests
     /// <summary>
     /// SyteNo's jobs as the README starts them: the lock simulator and SyteNo as processes under Mono, the radio between
     /// them through 005's RF stick classes, 015 dalbevio52, dalbevio5, 020 STKCom2Dll and the stick stand-in on UDP.
-    /// Radio mode never ends: a run is stopped once SyteNo waits again after the last lock.
+    /// Radio mode never ends: a run is stopped once SyteNo waits again after the last lock. Bluetooth mode reaches the
+    /// simulated locks through 002, 003 and the dongle stand-in, on the UDP port after the radio's.
     /// </summary>
+    [Collection("Lock simulator")]
     public class SyteNoTests
     {
         static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
@@ -38,18 +40,21 @@ namespace Soltedor.Tests
             }
         }
 
-        sealed class Running : IDisposable
+        internal sealed class Running : IDisposable
         {
             readonly Process process;
             readonly List<string> lines = new List<string>();
 
-            public Running(string exe, string arguments, string dir, int port)
+            /// <summary>A program of the build under Mono; the radio on the UDP port given, Bluetooth on the next, the dongles on the ports named.</summary>
+            public Running(string exe, string arguments, string dir, int port, string donglePorts = "")
             {
                 var start = new ProcessStartInfo("mono", $"\"{Path.Combine(Bin, exe)}\" {arguments}")
                 {
                     WorkingDirectory = dir, UseShellExecute = false, RedirectStandardOutput = true,
                 };
                 start.EnvironmentVariables["STKCOM_RADIO_PORT"] = port.ToString();
+                start.EnvironmentVariables["BGAPI_RADIO_PORT"] = (port + 1).ToString();
+                start.EnvironmentVariables["BLE_DONGLE_PORTS"] = donglePorts;
                 process = Process.Start(start);
                 process.OutputDataReceived += (s, e) => { if (e.Data != null) lock (lines) lines.Add(e.Data); };
                 process.BeginOutputReadLine();
@@ -67,6 +72,7 @@ namespace Soltedor.Tests
 
             public int ExitCode()
             {
+                if (!process.WaitForExit(60000)) process.Kill();
                 process.WaitForExit();
                 return process.ExitCode;
             }
@@ -78,13 +84,20 @@ namespace Soltedor.Tests
             }
         }
 
-        static int FreePort()
+        internal static Running Simulator(string dir, int port)
+        {
+            var simulator = new Running("LockSimulator.exe", $"locks.csv {port} {port + 1}", dir, port);
+            simulator.WaitFor(o => o.Contains("locks on"));
+            return simulator;
+        }
+
+        internal static int FreePort()
         {
             using (var probe = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0))) return ((IPEndPoint)probe.Client.LocalEndPoint).Port;
         }
 
         /// <summary>A working folder with the sample CSV and a locks file holding the sample's locks that are named.</summary>
-        static string Folder(params string[] locks)
+        internal static string Folder(params string[] locks)
         {
             string dir = Path.Combine(Path.GetTempPath(), "syteno-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(dir);
@@ -101,13 +114,23 @@ namespace Soltedor.Tests
         {
             string dir = Folder(locks);
             int port = FreePort();
-            using (var simulator = new Running("LockSimulator.exe", "locks.csv " + port, dir, port))
+            using (var simulator = Simulator(dir, port))
+            using (var syteNo = new Running("SyteNo.exe", "devices.csv " + switches, dir, port))
             {
-                simulator.WaitFor(o => o.Contains("locks on"));
-                using (var syteNo = new Running("SyteNo.exe", "devices.csv " + switches, dir, port))
-                {
-                    return (syteNo.WaitFor(o => Count(o, "Wait 30 Seconds for Broadcast...") > locks.Length), simulator.Output);
-                }
+                return (syteNo.WaitFor(o => Count(o, "Wait 30 Seconds for Broadcast...") > locks.Length), simulator.Output);
+            }
+        }
+
+        /// <summary>The simulator with the named locks, and SyteNo in Bluetooth mode with a dongle until it ends.</summary>
+        static (string syteNo, string simulator, int exitCode) Bluetooth(string switches, params string[] locks)
+        {
+            string dir = Folder(locks);
+            int port = FreePort();
+            using (var simulator = Simulator(dir, port))
+            using (var syteNo = new Running("SyteNo.exe", "devices.csv /b /s 2000 " + switches, dir, port, "COM7"))
+            {
+                int exitCode = syteNo.ExitCode();
+                return (syteNo.Output, simulator.Output, exitCode);
             }
         }
 
@@ -178,6 +201,61 @@ namespace Soltedor.Tests
             Assert.DoesNotContain("refused", simulator);
         }
 
+        [Fact]
+        public void Bluetooth_TwoListedLocks_EachConnectedConfiguredDisconnected_UntilAScanFindsNoMore()
+        {
+            var (syteNo, simulator, exitCode) = Bluetooth("", "62.0012AB34", "66.00ABCDEF");
+
+            Assert.Equal(0, exitCode);
+            Assert.Contains("Scanning for Bluetooth devices...\nDevice 62.0012AB34 found...\nCurrent Interface-Data: 10.0.0.1:47119", syteNo);
+            Assert.Contains("Device 66.00ABCDEF configured.", syteNo);
+            Assert.Equal(2, Count(syteNo, "Updated routing ServerIp to 127.0.0.5:47119."));
+            Assert.Contains("New Data:\nDHCP: off\nMAC: 00:00:00:00:00:00\nDevice_IP: 127.0.0.20\nDevice_Subnetmask: 255.0.0.0\nDevice_Gateway: 127.0.0.1", syteNo);
+            Assert.EndsWith("Scanning for Bluetooth devices...\nSearching finished. No more devices to configure were found.", syteNo);
+
+            Assert.Contains("62.0012AB34: connected by Bluetooth\n62.0012AB34: AliveRequest from 01.FFFFFFFF", simulator);
+            Assert.Contains("62.0012AB34: online config now DHCP: off, MAC: 00:00:00:00:00:00, Device_IP: 127.0.0.20", simulator);
+            Assert.Contains("66.00ABCDEF: routing 1 now 127.0.0.5:47119", simulator);
+            Assert.Equal(2, Count(simulator, "disconnected"));
+        }
+
+        [Fact]
+        public void Bluetooth_ReadOnlyMode_ReadsAndPrintsButWritesNothing()
+        {
+            var (syteNo, simulator, exitCode) = Bluetooth("/r", "66.00ABCDEF");
+
+            Assert.Equal(0, exitCode);
+            Assert.Contains("Current Interface-Data: 10.0.0.1:47119", syteNo);
+            Assert.Contains("Old Data:\nDHCP: off\nMAC: 00:00:00:00:00:00\nDevice_IP: 10.0.0.66", syteNo);
+            Assert.Equal(2, Count(syteNo, "Not writing because of ReadOnlyMode ..."));
+            Assert.DoesNotContain(" now ", simulator);
+        }
+
+        [Fact]
+        public void Bluetooth_CoupledAndUnlistedLocks_ReportedOnceAndNotConnected()
+        {
+            var (syteNo, simulator, exitCode) = Bluetooth("", "62.00C0FFEE", "62.00BEEF01");
+
+            Assert.Equal(0, exitCode);
+            Assert.Equal(1, Count(syteNo, "Device 62.00C0FFEE found, but no Data to configure."));
+            Assert.Equal(1, Count(syteNo, "Device 62.00BEEF01 found, but it is coupled."));
+            Assert.DoesNotContain("connected", simulator);
+        }
+
+        [Fact]
+        public void Bluetooth_NoDongle_ErrorThroughTheProgramsCatch_ExitMinusTwo()
+        {
+            string dir = Folder("62.0012AB34");
+            int port = FreePort();
+            using (var simulator = Simulator(dir, port))
+            using (var syteNo = new Running("SyteNo.exe", "devices.csv /b", dir, port))
+            {
+                Assert.Equal(254, syteNo.ExitCode());
+                Assert.StartsWith("Fehler aufgetreten!\nObject reference not set to an instance of an object", syteNo.Output);
+                Assert.DoesNotContain("connected", simulator.Output);
+            }
+        }
+
         class Messages : IUserMessage
         {
             public readonly List<string> Lines = new List<string>();
@@ -204,9 +282,8 @@ namespace Soltedor.Tests
         {
             string dir = Folder("62.0012AB34");
             int port = FreePort();
-            using (var simulator = new Running("LockSimulator.exe", "locks.csv " + port, dir, port))
+            using (var simulator = Simulator(dir, port))
             {
-                simulator.WaitFor(o => o.Contains("locks on"));
                 Environment.SetEnvironmentVariable("STKCOM_RADIO_PORT", port.ToString());
                 BroadcastResponse broadcast = new RFStickBroadcaster().WaitForBroadcast(10);
 
