@@ -50,7 +50,7 @@ namespace Soltedor.Communication.BluetoothDongle
 
         public override int GetHashCode()
         {
-            return this.Address.GetHashCode();
+            return this.AddressString.GetHashCode();
         }
 
         public override string ToString()

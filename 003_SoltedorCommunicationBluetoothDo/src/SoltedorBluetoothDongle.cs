@@ -726,9 +726,8 @@ namespace Soltedor.Communication.BluetoothDongle
             // void the other gap procedures first.
             var rspEndProcedure = ble_cmd_gap_end_procedure();
             var rspStatus = ble_cmd_connection_get_status(0);
-            // DefaultScanInterval is used here, not the ScanInterval property; the window comes
-            // from ScanWindow.
-            var rspScanParams = ble_cmd_gap_set_scan_parameters(DefaultScanInterval, ScanWindow, ActiveScanning);
+            // The interval comes from ScanInterval, the window from ScanWindow.
+            var rspScanParams = ble_cmd_gap_set_scan_parameters(ScanInterval, ScanWindow, ActiveScanning);
             var rspGapDiscover = ble_cmd_gap_discover(1 /* Observation Procedure */);
         }
 

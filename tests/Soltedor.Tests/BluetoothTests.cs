@@ -1,5 +1,7 @@
 using System;
+using System.Collections.Generic;
 using System.Linq;
+using BgApiDriver;
 using Soltedor.Communication.Bluetooth;
 using Soltedor.Communication.BluetoothDongle;
 using Xunit;
@@ -39,6 +41,35 @@ namespace Soltedor.Tests
                     dongle.Close();
                 }
             }
+        }
+
+        class RecordingDongle : SoltedorBluetoothDongle
+        {
+            public readonly List<string> Commands = new List<string>();
+            public RecordingDongle() : base("COM7", false) { }
+            protected override void log(string msg) => Commands.Add(msg);
+        }
+
+        [Fact]
+        public void Scanning_UsesTheScanIntervalSet()
+        {
+            var dongle = new RecordingDongle { ScanInterval = 0x40 };
+            dongle.StartListeningForAdvertisements();
+            dongle.Close();
+
+            Assert.Contains(dongle.Commands, c => c.StartsWith("Command gap_set_scan_parameters interval 64 window 600 "));
+        }
+
+        [Fact]
+        public void BleDevice_EqualAddresses_OneDeviceInASet()
+        {
+            var devices = new HashSet<BleDevice>
+            {
+                new BleDevice { Address = new bd_addr { Address = new byte[] { 1, 2, 3, 4, 5, 6 } } },
+                new BleDevice { Address = new bd_addr { Address = new byte[] { 1, 2, 3, 4, 5, 6 } } },
+            };
+
+            Assert.Single(devices);
         }
     }
 }
