@@ -3,7 +3,7 @@
 // leading arguments without a switch go, in order, to the properties marked [ArgsMemberSwitch(n)]; every other
 // property is a switch, "/" (or "-") with its name or any prefix of it that no other switch shares, in any case. A
 // bool switch takes no value and sets true; any other takes the next argument, converted to the property's type.
-// A property that is not given keeps its initial value. Help comes from each property's DescriptionAttribute.
+// A property that is not given keeps its initial value, a positional one too. Help comes from each property's DescriptionAttribute.
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -50,16 +50,16 @@ namespace Args
         }
 
         /// <summary>
-        /// Throws InvalidOperationException for a wrong count of positional arguments, an unknown or ambiguous switch
+        /// Throws InvalidOperationException for more positional arguments than declared, an unknown or ambiguous switch
         /// or a switch without its value, and the conversion's exception for a value of the wrong form.
         /// </summary>
         public T CreateAndBind(string[] args)
         {
             T model = Activator.CreateInstance<T>();
             int ordinals = args.TakeWhile(a => !IsSwitch(a)).Count();
-            if (ordinals != Ordinals.Count)
+            if (ordinals > Ordinals.Count)
             {
-                throw new InvalidOperationException($"Wrong number of ordinal arguments: {ordinals} given, {Ordinals.Count} expected.");
+                throw new InvalidOperationException($"Too many ordinal arguments: {ordinals} given, {Ordinals.Count} expected.");
             }
             for (int i = 0; i < ordinals; i++)
             {

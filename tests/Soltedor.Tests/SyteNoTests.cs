@@ -135,15 +135,28 @@ namespace Soltedor.Tests
         }
 
         [Theory]
-        [InlineData("")]
-        [InlineData("devices.csv /s abc")]
-        public void NoArgumentsOrABadValue_ErrorAndHelp_ExitMinusOne(string arguments)
+        [InlineData("/h", 0, "First Parameter Filename is missing\nUsage:")]
+        [InlineData("", 0, "First Parameter Filename is missing\nUsage:")]
+        [InlineData("devices.csv /s abc", 255, "Error while parsing arguments:")]
+        [InlineData("devices.csv more.csv", 255, "Error while parsing arguments:")]
+        public void NoFileNameOrBadArguments_MessageAndHelp(string arguments, int exitCode, string start)
         {
             using (var syteNo = new Running("SyteNo.exe", arguments, Folder(), FreePort()))
             {
-                Assert.Equal(255, syteNo.ExitCode());
-                Assert.StartsWith("Error while parsing arguments:", syteNo.Output);
+                Assert.Equal(exitCode, syteNo.ExitCode());
+                Assert.StartsWith(start, syteNo.Output);
                 Assert.Contains("/S, /ScanTime <Int32>", syteNo.Output);
+            }
+        }
+
+        [Fact]
+        public void DrareRiosBuild_HoldsSyteNoWhereTheRfModuleConfigurationStartsIt()
+        {
+            string exe = Path.Combine(Repo, "012_DrareRio", "src", "bin", "Debug", "net48", "SyteNo", "SyteNo.exe");
+            using (var syteNo = new Running(exe, "/h", Folder(), FreePort()))
+            {
+                Assert.Equal(0, syteNo.ExitCode());
+                Assert.Contains("Usage: SyteNo.exe <Filename>", syteNo.Output);
             }
         }
 
