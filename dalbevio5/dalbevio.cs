@@ -32,6 +32,9 @@ namespace dalbevio5
         const byte InterfaceSerial = 0, InterfaceUsb = 1, InterfaceRf = 2, InterfaceUdp = 3;
         const int SendNoInterface = 1, SendFailed = 2, SendNoReply = 3;
 
+        // xsock meldet eine ausgebliebene Antwort als Fehler: seine Basis plus WSAETIMEDOUT.
+        const int XsockTimedOut = unchecked((int)0x80040000) + 10060;
+
         // Unpack_PacketData: 0 = ok, sonst kein ganzes Paket, falsche Adressen oder falsche Prüfsumme/Signatur.
         const int UnpackNoPacket = 1, UnpackWrongAddress = 2, UnpackBadCheck = 3;
 
@@ -229,6 +232,10 @@ namespace dalbevio5
                     default:
                         return SendNoInterface;
                 }
+            }
+            catch (Exception) when (bInterface == InterfaceUdp && Information.Err().Number == XsockTimedOut)
+            {
+                return SendNoReply;
             }
             catch (Exception)
             {

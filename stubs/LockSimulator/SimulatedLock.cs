@@ -127,7 +127,7 @@ namespace LockSimulator
             switch (request)
             {
                 case FirmwareVersionReadRequest _:
-                    return new FirmwareVersionReadResponse { Data = { MainVersion = (byte)version.Major, SubVersion = (byte)version.Minor } };
+                    return new FirmwareVersionReadResponse { Status = StatusCode.OK, Data = { MainVersion = (byte)version.Major, SubVersion = (byte)version.Minor } };
                 case AliveRequest _:
                     // Its reply reads a status byte before the alive data, which AliveResponse does not write.
                     return Raw(request, Alive.BuildByteData());

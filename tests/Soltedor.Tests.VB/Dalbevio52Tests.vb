@@ -1,3 +1,6 @@
+Imports System.Collections.Generic
+Imports System.Diagnostics
+Imports System.IO
 Imports System.Linq
 Imports System.Net
 Imports System.Net.Sockets
@@ -38,34 +41,34 @@ Friend Class TestLock
 End Class
 
 ''' <summary>
-''' The lock on a UDP socket at 127.0.0.1, answering each datagram to its sender.
+''' The lock simulator (stubs/LockSimulator) as a process under Mono with its locks file, its radio, Bluetooth and UDP
+''' sides on free ports of 127.0.0.1, and, when given the device's end, on the stand-in serial device.
 ''' </summary>
-Friend NotInheritable Class UdpLock
+Friend NotInheritable Class Simulator
     Implements IDisposable
 
-    Public ReadOnly Socket As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+    Private ReadOnly Process As Process
+    Public ReadOnly UdpPort As Integer
 
-    Public Sub New(ByVal lock As TestLock)
-        Task.Run(Sub()
-                     Try
-                         While True
-                             Dim from As New IPEndPoint(IPAddress.Any, 0)
-                             Dim reply As Byte() = lock.Handle(Socket.Receive(from))
-                             Socket.Send(reply, reply.Length, from)
-                         End While
-                     Catch ex As Exception ' closed
-                     End Try
-                 End Sub)
+    Public Sub New(Optional ByVal serialDevice As String = Nothing)
+        Dim probes As List(Of UdpClient) = Enumerable.Range(0, 3).Select(Function(i) New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))).ToList()
+        Dim ports As List(Of Integer) = probes.Select(Function(p) CType(p.Client.LocalEndPoint, IPEndPoint).Port).ToList()
+        probes.ForEach(Sub(p) p.Close())
+        UdpPort = ports(2)
+        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not File.Exists(Path.Combine(dir.FullName, "Soltedor.sln"))
+            dir = dir.Parent
+        End While
+        Dim arguments As String = String.Format("""{0}"" ""{1}"" {2} {3} {4}", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LockSimulator.exe"),
+                                                Path.Combine(dir.FullName, "stubs", "LockSimulator", "locks.csv"), ports(0), ports(1), ports(2))
+        If serialDevice IsNot Nothing Then arguments &= " --serial " & serialDevice
+        Process = Process.Start(New ProcessStartInfo("mono", arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Process.StandardOutput.ReadLine() ' its locks, once it listens
     End Sub
 
-    Public ReadOnly Property Port As Integer
-        Get
-            Return CType(Socket.Client.LocalEndPoint, IPEndPoint).Port
-        End Get
-    End Property
-
     Public Sub Dispose() Implements IDisposable.Dispose
-        Socket.Close()
+        Process.Kill()
+        Process.WaitForExit()
     End Sub
 End Class
 
@@ -87,24 +90,34 @@ Public Class Dalbevio52Tests
         Return TypConvertierungen.ByteArrayToHexString(sol.Build_AnyPacketData("U", New Byte() {}))
     End Function
 
+    ''' <summary>The firmware version 2.6 of the simulator's lock 62.0012AB34.</summary>
     Private Shared Sub AssertFirmwareReply(ByVal sol As sollebex.sollebex, ByVal reply As String)
         Dim command As Byte
         Dim info As String = ""
         Assert.Equal(0, sol.Unpack_Packet(reply, command, info))
         Assert.Equal(&H55, command)
-        Assert.StartsWith("000301", info)
+        Assert.StartsWith("000206", info)
     End Sub
 
-    <Fact>
-    Public Sub SendPacket_OverUdp_InIpOnlyMode()
+    ''' <summary>The request to an address that no lock of the simulator has.</summary>
+    Private Shared Function RequestToNoLock() As String
         Dim sol As sollebex.sollebex = Master()
-        Using lock As New UdpLock(New TestLock())
+        sol.RTI_iDstDeviceSNr = &H999999
+        Return FirmwareRequest(sol)
+    End Function
+
+    <Fact>
+    Public Sub SendPacket_OverUdp_InIpOnlyMode_ReturnsTheReplyOrNoReply()
+        Dim sol As sollebex.sollebex = Master()
+        Using simulator As New Simulator()
             Dim d52 As New dalbevio52.dalbevio52(True)
             d52.IP_Address = "127.0.0.1"
-            d52.IP_Port = lock.Port
+            d52.IP_Port = simulator.UdpPort
             Dim reply As String = ""
             Assert.Equal(0, d52.Send_Packet(FirmwareRequest(sol), 3, reply))
             AssertFirmwareReply(sol, reply)
+            ' No lock answers: xsock's receive times out.
+            Assert.Equal(3, d52.Send_Packet(RequestToNoLock(), 3, reply))
             ' IP-only mode has no USB.
             Assert.Contains("IP-Mode only", Assert.ThrowsAny(Of Exception)(Function() d52.Send_Packet(FirmwareRequest(sol), 1, reply)).Message)
             d52.CleanUp()
@@ -114,23 +127,15 @@ Public Class Dalbevio52Tests
     <Fact>
     Public Sub SendPacket_OverTheStandInSerialDevice_ReturnsTheReplyOrNoReply()
         Dim sol As sollebex.sollebex = Master()
-        Dim lock As New TestLock()
-        Using device As New SerialDevice(8)
+        Using device As New SerialDevice(8, False), simulator As New Simulator(device.Link & "-device")
             Dim d52 As New dalbevio52.dalbevio52()
             d52.COMPort = 8
-            Dim answer As Task = Task.Run(Sub()
-                                              Dim head As Byte() = device.Receive(13)
-                                              Dim reply As Byte() = lock.Handle(head.Concat(device.Receive(head(12))).ToArray())
-                                              device.Port.Write(reply, 0, reply.Length)
-                                          End Sub)
             Dim retinfo As String = ""
             Assert.Equal(0, d52.Send_Packet(FirmwareRequest(sol), 0, retinfo))
-            answer.Wait()
             AssertFirmwareReply(sol, retinfo)
-            Assert.IsType(Of FirmwareVersionReadRequest)(lock.Request)
 
-            ' The device stays silent: no reply after the packet's timeout and a second.
-            Assert.Equal(3, d52.Send_Packet(FirmwareRequest(sol), 0, retinfo))
+            ' No lock answers: no reply after the packet's timeout and a second.
+            Assert.Equal(3, d52.Send_Packet(RequestToNoLock(), 0, retinfo))
             Assert.Equal("", retinfo)
             d52.CleanUp()
         End Using
@@ -144,8 +149,8 @@ Public Class Dalbevio52Tests
         Environment.SetEnvironmentVariable("DOMHID_DEVICE_PORTS", Nothing)
         Assert.Contains("No USB Devices found", Assert.ThrowsAny(Of Exception)(Function() d52.Send_Packet(FirmwareRequest(sol), 1, retinfo)).Message)
 
-        Using lock As New UdpLock(New TestLock())
-            Environment.SetEnvironmentVariable("DOMHID_DEVICE_PORTS", CStr(lock.Port))
+        Using simulator As New Simulator()
+            Environment.SetEnvironmentVariable("DOMHID_DEVICE_PORTS", CStr(simulator.UdpPort))
             Try
                 Assert.True(d52.USB_Available())
                 Assert.Equal(0, d52.Send_Packet(FirmwareRequest(sol), 1, retinfo))

@@ -15,17 +15,20 @@ Friend NotInheritable Class SerialDevice
 
     Private ReadOnly Socat As Process
     Public ReadOnly Port As SerialPort
+    Public ReadOnly Link As String
 
-    Public Sub New(ByVal n As Integer)
-        Dim link As String = Path.Combine(Environment.CurrentDirectory, "COM" & n)
-        File.Delete(link)
-        File.Delete(link & "-device")
-        Socat = Process.Start(New ProcessStartInfo("socat", String.Format("pty,raw,echo=0,link={0} pty,raw,echo=0,link={0}-device", link)) With {.UseShellExecute = False})
+    ''' <summary>With openDevice False the device's end is left to another program.</summary>
+    Public Sub New(ByVal n As Integer, Optional ByVal openDevice As Boolean = True)
+        Link = Path.Combine(Environment.CurrentDirectory, "COM" & n)
+        File.Delete(Link)
+        File.Delete(Link & "-device")
+        Socat = Process.Start(New ProcessStartInfo("socat", String.Format("pty,raw,echo=0,link={0} pty,raw,echo=0,link={0}-device", Link)) With {.UseShellExecute = False})
         For i As Integer = 1 To 250
-            If File.Exists(link) AndAlso File.Exists(link & "-device") Then Exit For
+            If File.Exists(Link) AndAlso File.Exists(Link & "-device") Then Exit For
             Thread.Sleep(20)
         Next
-        Port = New SerialPort(link & "-device") With {.ReadTimeout = 3000}
+        If Not openDevice Then Return
+        Port = New SerialPort(Link & "-device") With {.ReadTimeout = 3000}
         Port.Open()
     End Sub
 
@@ -39,7 +42,7 @@ Friend NotInheritable Class SerialDevice
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Port.Close()
+        Port?.Close()
         Socat.Kill()
         Socat.WaitForExit()
     End Sub

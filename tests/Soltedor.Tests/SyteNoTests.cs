@@ -10,8 +10,10 @@ using System.Threading;
 using SOLTEDOR.Communication;
 using SOLTEDOR.Communication.Connection;
 using SOLTEDOR.Communication.Keys;
+using SOLTEDOR.Communication.NetworkLayer;
 using SOLTEDOR.Dialogs;
 using SOLTEDOR.Dialogs.Mifare;
+using SOLTEDOR.Enums.Firmware;
 using SOLTEDOR.HelpFunctions.Tools;
 using SOLTEDOR.ZalraTia;
 using SyteNo;
@@ -23,7 +25,8 @@ namespace Soltedor.Tests
     /// SyteNo's jobs as the README starts them: the lock simulator and SyteNo as processes under Mono, the radio between
     /// them through 005's RF stick classes, 015 dalbevio52, dalbevio5, 020 STKCom2Dll and the stick stand-in on UDP.
     /// Radio mode never ends: a run is stopped once SyteNo waits again after the last lock. Bluetooth mode reaches the
-    /// simulated locks through 002, 003 and the dongle stand-in, on the UDP port after the radio's.
+    /// simulated locks through 002, 003 and the dongle stand-in, on the UDP port after the radio's; the simulator's UDP
+    /// side is on the one after that.
     /// </summary>
     [Collection("Lock simulator")]
     public class SyteNoTests
@@ -86,7 +89,7 @@ namespace Soltedor.Tests
 
         internal static Running Simulator(string dir, int port)
         {
-            var simulator = new Running("LockSimulator.exe", $"locks.csv {port} {port + 1}", dir, port);
+            var simulator = new Running("LockSimulator.exe", $"locks.csv {port} {port + 1} {port + 2}", dir, port);
             simulator.WaitFor(o => o.Contains("locks on"));
             return simulator;
         }
@@ -288,6 +291,29 @@ namespace Soltedor.Tests
             programmer.ReadAndUpdateConfigOnline(device.Connect(), "62.0012AB34", entry);
 
             Assert.Equal(new[] { "Didn't get the routing...", "Didn't get the online config..." }, messages.Lines);
+        }
+
+        [Fact]
+        public void Udp_DeviceProgrammerReadsTheCoupledLockEncrypted_APacketForNoLockGetsNoReply()
+        {
+            int port = FreePort();
+            using (var simulator = Simulator(Folder("62.00BEEF01"), port))
+            {
+                var factory = new DeviceConnectionFactory(new GeneratedKeyProvider { PrivateKey = TestDevice.MasterKey });
+                var sender = new SimpleUdpSender("127.0.0.1", port + 2) { ReceiveTimeout = 2000 };
+                // The lock's alive, asked for over a plain connection as 002's BluetoothFixedDeviceBroadcaster does.
+                Func<SoltedorAddress, AliveResponse> alive = address => new DeviceProgrammer(factory.CreateConnection(DeviceConnectionFactory.CreateEncryption(
+                    TestDevice.Master, new SoltedorDevice { Version = "2.6", Routing = new SoltedorRouting { Address = address } }), sender)).SendAliveRequest(address);
+                var connection = factory.CreateConnection(TestDevice.Master, alive("62.00BEEF01"), sender);
+
+                Assert.Equal(6, new DeviceProgrammer(connection).ReadFirmwareVersion(connection.Device).SubVersion);
+                var routing = (RoutingReadResponse)connection.SendDialog(new RoutingReadRequest { Index = 1 }, true);
+                Assert.Equal("10.0.0.1:47119", routing.Daten.InterfaceDaten.ToString());
+                Assert.True(routing.CorrespondingPacket.PacketType.HasFlag(PacketType.Encrypted));
+                Assert.Contains("62.00BEEF01: RoutingReadRequest from 01.00000001", simulator.Output);
+
+                Assert.Throws<SocketException>(() => alive("62.0012AB34"));
+            }
         }
 
         [Fact]
