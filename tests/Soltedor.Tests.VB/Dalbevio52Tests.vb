@@ -4,8 +4,6 @@ Imports System.IO
 Imports System.Linq
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Threading
-Imports System.Threading.Tasks
 Imports SOLTEDOR.Communication
 Imports SOLTEDOR.Communication.Encryption
 Imports SOLTEDOR.Dialogs
