@@ -19,9 +19,10 @@ namespace SOLTEDOR.Communication.NetworkLayer
             // The lambda builds the hex string only when Debug logging is enabled.
             logger.Debug(()=>"Packet to be sent: " + packet.RawPacket.ByteArrayToHexString(false, '.'));
             SoltedorResponse response = sender.SendRequest(packet, waitForResponse);
-            // This assumes a response carrying a Packet, which a sender can return even when it
-            // did not wait for a reply.
-            logger.Debug(() => "Packet received: " + response.Packet.RawPacket.ByteArrayToHexString(false, '.'));
+            // A sender can return no response, or one without a Packet, when it did not wait
+            // for a reply.
+            if (response != null && response.Packet != null)
+                logger.Debug(() => "Packet received: " + response.Packet.RawPacket.ByteArrayToHexString(false, '.'));
 
             return response;
         }
