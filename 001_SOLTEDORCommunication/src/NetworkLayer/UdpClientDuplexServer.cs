@@ -195,6 +195,7 @@ namespace SOLTEDOR.Communication.NetworkLayer
             IPEndPoint sourceEndpoint = iar.AsyncState as IPEndPoint;
             byte[] packetData = new byte[0];
             SoltedorPacket packet = new SoltedorPacket();
+            bool receiveRestarted = false;
             try
             {
                 // The source endpoint comes from EndReceive, not from the state object.
@@ -211,6 +212,7 @@ namespace SOLTEDOR.Communication.NetworkLayer
                 // The next receive is restarted before the packet is handled, so a slow or
                 // throwing handler does not stop reception.
                 this._Client.BeginReceive(this.RecievePacketFromGeraet, new object());
+                receiveRestarted = true;
 
                 // Only datagrams of 10 to 255 bytes are passed on. Others are logged and dropped.
                 if (packetData.Length < 256 && packetData.Length >= 10)
@@ -232,6 +234,19 @@ namespace SOLTEDOR.Communication.NetworkLayer
             catch (Exception e)
             {
                 logger.Fatal("Error when receiving a udp packet.", e);
+
+                // Keep the receiving loop alive if the error came before the next receive was started.
+                if (!receiveRestarted && !this.Disposed)
+                {
+                    try
+                    {
+                        this._Client.BeginReceive(this.RecievePacketFromGeraet, new object());
+                    }
+                    catch (Exception restartError)
+                    {
+                        logger.Fatal("Error when restarting the udp receive.", restartError);
+                    }
+                }
             }
         }
 
