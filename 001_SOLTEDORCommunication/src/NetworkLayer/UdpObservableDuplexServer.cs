@@ -157,9 +157,10 @@ namespace SOLTEDOR.Communication.NetworkLayer
             }
             catch (Exception e)
             {
-                // After any other error execution falls through. The sourceEndpoint may then still
-                // be null, and reading its Address throws, which ends the stream through OnError.
+                // After any other error an empty UdpPacket is passed on, as on dispose, and
+                // Repeat keeps on looping.
                 logger.Fatal("Error when receiving a udp packet.", e);
+                return new UdpPacket();
             }
             return new UdpPacket { SourceIPAddress = sourceEndpoint.Address, Paket = packet };
         }
@@ -211,7 +212,7 @@ namespace SOLTEDOR.Communication.NetworkLayer
             try
             {
                 // Unlike the callback server, ICMP reset reporting is not turned off here, so a
-                // connection reset can end the stream.
+                // connection reset shows up as a receive error.
                 if (address.ToString().Contains("127.0.0.1"))
                 {
                     client = new UdpClient(port);
