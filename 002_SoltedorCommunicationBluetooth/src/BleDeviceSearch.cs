@@ -29,6 +29,7 @@ namespace Soltedor.Communication.Bluetooth
         {
             FoundDevice = null;
             SearchAddress = address;
+            DeviceFoundEvent.Reset();
             Dongle.StartListeningForAdvertisements();
             // The wait result is ignored; on timeout FoundDevice stays null, which is what the
             // caller gets.

@@ -29,8 +29,12 @@ namespace Soltedor.Tests
                 try
                 {
                     // Scanned actively, as by default: a device is reported once its scan response came too.
-                    BleDevice device = new BleDeviceSearch(dongle).SearchBySoltedorAddress("66.00ABCDEF");
+                    var search = new BleDeviceSearch(dongle);
+                    BleDevice device = search.SearchBySoltedorAddress("66.00ABCDEF");
                     Assert.Equal("66.00ABCDEF;EF-CD-AB-00-66-C0;01.FFFFFFFF;00000000000000;none;0", device.ToCsvString());
+                    // An advertisement of the device found that comes after the wait does not end the next search.
+                    dongle.DeviceAdvertisementFound(device);
+                    Assert.Equal("62.0012AB34", search.SearchBySoltedorAddress("62.0012AB34").SoltedorAddress.ToString());
 
                     var seen = dongle.FindSoltedorDevices(1000).ToList();
                     Assert.Equal(new[] { "62.0012AB34 01.FFFFFFFF", "62.00BEEF01 01.00000001", "66.00ABCDEF 01.FFFFFFFF" },
