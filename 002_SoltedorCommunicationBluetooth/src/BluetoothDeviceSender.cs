@@ -65,6 +65,16 @@ namespace Soltedor.Communication.Bluetooth
                     };
                 }
 
+                // Without waiting, no reply is read, and the connection makes an empty dialog of it.
+                if (!waitForResponse)
+                {
+                    return new SoltedorResponse
+                    {
+                        Fehlercode = DatenpaketFehlercode.RequiresResponseButNoResponseRequested,
+                        Packet = null
+                    };
+                }
+
                 // Blocks for the packet's own timeout while still holding the dongle lock.
                 return Connection.WaitForResponseFromDevice(packet.TimeoutInMilliseconds);
             }
