@@ -35,6 +35,10 @@ namespace Soltedor.Communication.Bluetooth
             // The device is addressed from the fixed source address 01.FFFFFFFF set on
             // SourceAddress.
             var aliveFromDevice = GetAliveFromDevice(Connection, SourceAddress, DeviceToFind.SoltedorAddress);
+            if (aliveFromDevice == null)
+            {
+                return null;
+            }
             var aliveSendByDeviceDestination = new SoltedorAddress("01", "FFFFFFFF");
             // A routing entry number of 0xff keeps the default destination 01.FFFFFFFF; any other
             // value takes the target of the packet the device answered with.
