@@ -328,6 +328,8 @@ namespace Soltedor.Communication.BluetoothDongle
             // Cleared before sending, so a response still held from an earlier exchange is not
             // returned for this one.
             LastReceivedResponsePacket = null;
+            ResponseReceivedEvent.Reset();
+            ReceiveAcknowledgementEvent.Reset();
             var packets = BlePacketCollector.GenerateBlePackets(data);
             // Chunks are written one after another as write commands; one acknowledgement is
             // awaited only after the last chunk.
@@ -346,9 +348,8 @@ namespace Soltedor.Communication.BluetoothDongle
         /// <param name="maxWaitTime">The maximum time to wait for the Receive Acknowledgement.</param>
         private bool WaitForReceiveAcknowledgement(int maxWaitTime = 1000)
         {
-            // The manual-reset event is reset before waiting, so only an acknowledgement arriving
-            // after this reset ends the wait; one received during the chunk writes is discarded.
-            ReceiveAcknowledgementEvent.Reset();
+            // The manual-reset event is reset before the chunks are written, so an acknowledgement
+            // received during or after the chunk writes ends the wait.
             if (!ReceiveAcknowledgementEvent.WaitOne(maxWaitTime))
             {
                 logger.Debug("Timeout: Receive Acknowledgement is missing.");
@@ -359,15 +360,15 @@ namespace Soltedor.Communication.BluetoothDongle
         public SoltedorResponse WaitForResponseFromDevice(int maxWaitTime = 1050)
         {
             SoltedorResponse response = new SoltedorResponse();
-            // Reset before waiting, so a response signalled before this call is not seen; the wait
-            // needs a response arriving afterwards.
-            ResponseReceivedEvent.Reset();
+            // Reset when sending, so a response signalled after the send but before this call is
+            // still seen; it is reset again once consumed.
             if (!ResponseReceivedEvent.WaitOne(maxWaitTime))
             {
                 response.Fehlercode = DatenpaketFehlercode.Timeout;
                 logger.Debug("Timeout while waiting for Response.", "WaitForResponseFromDevice");
                 return response;
             }
+            ResponseReceivedEvent.Reset();
             // The packet is taken before confirming, and the device is confirmed with the single
             // byte 0x0F, the same value that counts as an acknowledgement in HandleCollectorData.
             var packet = LastReceivedResponsePacket;
