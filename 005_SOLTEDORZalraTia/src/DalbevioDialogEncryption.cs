@@ -105,7 +105,7 @@ namespace SOLTEDOR.ZalraTia
             // only; the old type is restored once the packet is built.
             if (dialog.PacketType != (PacketType)0x0400)
             {
-                orig = this.EncryptionType;
+                orig = this.EncryptionType | (PacketType)this.SolleBex.RTI_bPkt_Type;
                 this.EncryptionType = dialog.PacketType;
             }
 
