@@ -20,14 +20,14 @@ namespace SOLTEDOR.HelpFunctions.Tools
         public static IEnumerable<ManagementObject> GetComPortsByDeviceId(string pnpDeviceId)
         {
             // The device ID is used as a LIKE pattern, so SQL-style wildcards in it still match
-            // more than one device; only single quotes are escaped.
+            // more than one device; only backslashes and single quotes are escaped.
             return FilterComPorts(ExecuteDeviceQuery("SELECT Name FROM Win32_PnPEntity WHERE PNPDeviceID like '" + EscapeWqlQuotes(pnpDeviceId) + "'"));
         }
 
         private static string EscapeWqlQuotes(string value)
         {
             // Null is passed through unchanged, which then concatenates as an empty pattern.
-            return value == null ? null : value.Replace("'", "\\'");
+            return value == null ? null : value.Replace("\\", "\\\\").Replace("'", "\\'");
         }
 
         /// <summary>
