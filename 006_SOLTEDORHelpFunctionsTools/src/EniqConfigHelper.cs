@@ -91,6 +91,8 @@ namespace SOLTEDOR.HelpFunctions.Tools
 			foreach (ServiceController winService in GetAllSOLTEDORService())
 			{
 				var ImagePath = GetServiceApplicationPath(winService);
+				if (ImagePath == null)
+					continue;
 				
 				// The service's executable config is skipped for these services, but the parent
 				// folder search below is skipped too.
@@ -103,7 +105,7 @@ namespace SOLTEDOR.HelpFunctions.Tools
                 //Dann suchen wir noch nach evtl. vorhandenen Desktop + Web Configs.
                 //Diese befinden sich nicht im Ordner der DienstePfade, sondern in den übergeordneten Ordnern.
                 string path = GetServiceApplicationPath(winService);
-                // A null ImagePath, when the registry key is missing, throws here.
+                // Services without a registry key were skipped above, so the path is not null here.
                 string trimmedPath = path.Substring(0, path.LastIndexOf("\\"));
                 List<string> pathsToWatch = new List<string>();
 
