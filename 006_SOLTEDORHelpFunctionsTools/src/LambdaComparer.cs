@@ -3,8 +3,8 @@ using System.Collections.Generic;
 namespace SOLTEDOR.HelpFunctions.Tools
 {
    /// <summary>
-   /// Equality comes from the delegate, but hashing uses the object's own GetHashCode, so items the
-   /// delegate calls equal but with different hashes are treated as distinct by hashed collections.
+   /// Equality comes from the delegate; hashing returns one constant value, so hashed collections
+   /// always fall back to the delegate to decide whether items are equal.
    /// </summary>
    public class LambdaComparer<T> : IEqualityComparer<T>
     {
@@ -22,8 +22,8 @@ namespace SOLTEDOR.HelpFunctions.Tools
               
        public int GetHashCode(T obj)
        {
-           // Throws for null items.
-           return obj.GetHashCode();
+           // Same hash for every item, including null.
+           return 0;
        }
    }
 }
