@@ -27,10 +27,15 @@ namespace SOLTEDOR.HelpFunctions.Tools.SQL
 
         public static bool ExistsIndex(SqlConnection con, string index)
         {
-            // LIKE matches across all tables, so '%' and '_' in the name act as wildcards, and the
-            // drop runs even when the index is on another table.
+            // LIKE matches across all tables, so '%' and '_' in the name act as wildcards.
             var queryString = "SELECT COUNT(*) FROM [sys].[indexes] WHERE [name] like @index";
             return (int) ExecuteQuery(con, queryString, CreateParameter("@index", index)) > 0;
+        }
+
+        private static bool ExistsIndexOnTable(SqlConnection con, string table, string index)
+        {
+            var queryString = "SELECT COUNT(*) FROM [sys].[indexes] WHERE [name] = @index AND [object_id] = Object_ID(@table)";
+            return (int) ExecuteQuery(con, queryString, CreateParameter("@index", index), CreateParameter("@table", "[dbo].[" + QuoteIdentifier(table) + "]")) > 0;
         }
 
         public static bool ExistsObject(SqlConnection con, string objectName)
@@ -60,7 +65,7 @@ namespace SOLTEDOR.HelpFunctions.Tools.SQL
 
         public static void DropIndexIfItExists(SqlConnection con, string table, string index)
         {
-            if (ExistsIndex(con, index))
+            if (ExistsIndexOnTable(con, table, index))
             {
                 var queryString = $"DROP INDEX [{QuoteIdentifier(index)}] ON [dbo].[{QuoteIdentifier(table)}];";
                 ExecuteQuery(con, queryString);
