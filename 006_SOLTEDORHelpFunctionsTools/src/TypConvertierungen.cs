@@ -237,9 +237,9 @@ namespace SOLTEDOR.HelpFunctions.Tools
         // Alles danach wird einfach wegkonvertiert.
         public static byte BitArrayToByte(BitArray BitArray)
         {
-            // Only the first 8 bits are kept. BitArray.CopyTo throws when the BitArray is longer
-            // than 8 bits, because the target holds just one byte.
-            var ByteArray = new byte[1];
+            // Only the first 8 bits are kept. The target is sized to hold every bit, so
+            // BitArray.CopyTo does not throw for longer BitArrays.
+            var ByteArray = new byte[Math.Max(1, (BitArray.Length + 7) / 8)];
             BitArray.CopyTo(ByteArray, 0);
             return ByteArray[0];
         }
@@ -251,9 +251,9 @@ namespace SOLTEDOR.HelpFunctions.Tools
         /// <returns></returns>
         public static byte[] BitArrayToByteArray(BitArray bitArray)
         {
-            // Length / 8 rounds down, so a bit count that is not a multiple of 8 makes the last
-            // partial bits index past the end and throw.
-            byte[] ret = Enumerable.Repeat((byte)0, (bitArray.Length / 8)).ToArray();
+            // The length is rounded up, so a bit count that is not a multiple of 8 fills a last
+            // partial byte.
+            byte[] ret = Enumerable.Repeat((byte)0, ((bitArray.Length + 7) / 8)).ToArray();
             for (int i = 0; i < bitArray.Length; i++)
             {
                 if (bitArray[i])
