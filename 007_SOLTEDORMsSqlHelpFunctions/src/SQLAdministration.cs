@@ -4,6 +4,7 @@ using NLog;
 using System;
 using System.Collections.Generic;
 using System.Data.SqlClient;
+using System.IO;
 
 namespace SOLTEDOR.MsSqlHelpFunctions
 {
@@ -209,8 +210,8 @@ namespace SOLTEDOR.MsSqlHelpFunctions
                     bkpDBFull.SkipTapeHeader = true;
                     bkpDBFull.NoRecovery = true;
                     bkpDBFull.PercentCompleteNotification = 10;
-                    // A relative file name is resolved by the server against its backup directory.
-                    bkpDBFull.Devices.Add(new BackupDeviceItem(BackupFileName, DeviceType.File));
+                    // A relative file name is placed in BackupDirectory.
+                    bkpDBFull.Devices.Add(new BackupDeviceItem(Path.Combine(BackupDirectory, BackupFileName), DeviceType.File));
                     bkpDBFull.SqlBackup(server);
 
                     CloseSQLServerConnection(server);
