@@ -615,6 +615,7 @@ namespace GarmeBex
         public Result DelUserPermission(User user)
         {
             if (user == null) throw new ArgumentNullException("user");
+            if (string.IsNullOrEmpty(user.Login)) throw new ArgumentException("'user.login' cannot be null or empty");
             var url = _EndPoint.GetUrlToUser(user.Login);
             return _Protocol.Del<Result>( url, _Credentials);
         }
