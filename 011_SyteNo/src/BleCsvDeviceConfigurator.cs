@@ -103,6 +103,7 @@ namespace SyteNo
                 if(search.Connection.Device.Routing.Crypto == 1)
                 {
                     UserMessage.Print($"Device {FoundDevice.SoltedorAddress} is encrypted and can't be configured.");
+                    search.Connection.Disconnect();
                     continue;
                 }
                 Programmer.ReadAndUpdateRouting(search.Connection, FoundDevice.SoltedorAddress, FoundEntry);
