@@ -462,7 +462,6 @@ namespace DrareRio {
                 SoltedorBoxRequest request = new SoltedorBoxRequest(_host, _creds);
                 RegisterProgress(request);
                 Result result = request.SetSoltedorBoxBackup(backup);
-                EventsManager.Instance.Init();
                 if (!result.Success)
                 {
                     return new ResultEntity() { Status = "Error", Message = result.ErrorReason };
@@ -473,6 +472,10 @@ namespace DrareRio {
             {
                 Logger.Error(string.Format("RestoreSoltedorBox failed: {0}", ex));
                 return new ResultEntity() { Status = "Error", Message = ex.Message };
+            }
+            finally
+            {
+                EventsManager.Instance.Init();
             }
         }
 

@@ -374,6 +374,8 @@ namespace Soltedor.Tests
             string backup = Path.GetFullPath("box-" + Guid.NewGuid().ToString("N") + ".base64"), logs = Path.ChangeExtension(backup, ".zip");
             Assert.Equal("Success", GarmeBexHelper.BackupSoltedorBox("secret", backup).Status);
             Assert.Equal("Error", GarmeBexHelper.RestoreSoltedorBox(new SoltedorBoxBackup { Password = "guess", Bundle = File.ReadAllText(backup) }).Status);
+            // A refused restore leaves the live events listened to again.
+            Assert.NotNull(EventsManager.Instance.AllEvents);
             Assert.Equal("Success", GarmeBexHelper.RestoreSoltedorBox(new SoltedorBoxBackup { Password = "secret", Bundle = File.ReadAllText(backup) }).Status);
             Assert.Equal("Success", GarmeBexHelper.Getlogs(logs).Status);
             Assert.Contains("POST /api/dombox/config/restore 200", File.ReadAllText(logs));
