@@ -46,7 +46,7 @@ namespace DrareRio.ViewModel
         //Flags to know if it's the first time getting configurations (or after a refresh that we update informations)
         private bool bGetDeviceConfiguration;
         private bool bGetPackId;
-        private bool bGetExternalReadersConfiguration, bDeviceIp, bNetmask, bGateway;
+        private bool bGetExternalReadersConfiguration;
 
         private List<string> _OSSDoors;
 
@@ -68,9 +68,6 @@ namespace DrareRio.ViewModel
             bGetDeviceConfiguration = true;
             bGetPackId = true;
             bGetExternalReadersConfiguration = true;
-            bDeviceIp = true;
-            bNetmask = true;
-            bGateway = true;
 
             _device = device;
             if (_device.Type == DeviceEntity.Devicetype.GUARDIAN)
@@ -1541,14 +1538,7 @@ namespace DrareRio.ViewModel
                 {
                     return;
                 }
-                // Only the first value set after bDeviceIp is raised is stored in _deviceNetwork.
-                // Later values keep the stored address and just raise the change notification. The
-                // constructor, RefreshDeviceScreen and RefreshDevicePackId raise the flag again.
-                if (bDeviceIp)
-                {
-                    _deviceNetwork.WantedNetworkIp = value;
-                    bDeviceIp = false;
-                }
+                _deviceNetwork.WantedNetworkIp = value;
                 this.OnPropertyChanged(new PropertyChangedEventArgs(nameof(DeviceIp)));
             }
         }
@@ -1563,13 +1553,7 @@ namespace DrareRio.ViewModel
                     return;
                 }
 
-                // Same one-shot rule as DeviceIp: only the first value after bNetmask is raised is
-                // stored.
-                if (bNetmask)
-                {
-                    _deviceNetwork.WantedNetworkSubmask = value;
-                    bNetmask = false;
-                }
+                _deviceNetwork.WantedNetworkSubmask = value;
 
                 this.OnPropertyChanged(new PropertyChangedEventArgs(nameof(Netmask)));
             }
@@ -1585,13 +1569,7 @@ namespace DrareRio.ViewModel
                     return;
                 }
 
-                // Same one-shot rule as DeviceIp: only the first value after bGateway is raised is
-                // stored.
-                if (bGateway)
-                {
-                    _deviceNetwork.WantedNetworkGateway = value;
-                    bGateway = false;
-                }
+                _deviceNetwork.WantedNetworkGateway = value;
 
                 this.OnPropertyChanged(new PropertyChangedEventArgs(nameof(Gateway)));
             }
@@ -2225,16 +2203,16 @@ namespace DrareRio.ViewModel
 
         public void RefreshDeviceScreen(bool loadTags = true)
         {
-            // Raises every flag except bGetPackId. The next responses refill the configuration,
-            // reader and network fields, while the pack id fields keep their values.
-            bGetDeviceConfiguration = bGetExternalReadersConfiguration = bDeviceIp = bNetmask = bGateway = true;
+            // Raises every flag except bGetPackId. The next responses refill the configuration
+            // and reader fields, while the pack id fields keep their values.
+            bGetDeviceConfiguration = bGetExternalReadersConfiguration = true;
             RefreshDevice(loadTags);
         }
 
         public void RefreshDevicePackId(bool loadTags = true)
         {
-            // Raises the pack id and network flags, but not the configuration or reader flags.
-            bGetPackId = bDeviceIp = bNetmask = bGateway = true;
+            // Raises the pack id flag, but not the configuration or reader flags.
+            bGetPackId = true;
             RefreshDevice(loadTags);
         }
 
@@ -2582,10 +2560,18 @@ namespace DrareRio.ViewModel
         {
             if (_device.Data.IsAcm)
             {
-                // Pings the device's own network address, read from Details.
-                ResultEntity response = await GarmeBexHelper.PingTest(_device.Details.NetworkAddress);
-                MessageBox.Show(Properties.Resources.PingTestOn + " " + _device.Details.NetworkAddress + "\n" + response.Status);
-                Logger.Info($"Device [{Id}]: Ping test on address [{_device.Details.NetworkAddress}] with result: {response.Status}.");
+                try
+                {
+                    // Pings the device's own network address, read from Details.
+                    ResultEntity response = await GarmeBexHelper.PingTest(_device.Details.NetworkAddress);
+                    MessageBox.Show(Properties.Resources.PingTestOn + " " + _device.Details.NetworkAddress + "\n" + response.Status);
+                    Logger.Info($"Device [{Id}]: Ping test on address [{_device.Details.NetworkAddress}] with result: {response.Status}.");
+                }
+                catch (Exception ex)
+                {
+                    Logger.Error("Ping test failed:", ex);
+                    MessageBox.Show(Properties.Resources.ErrorSendRequest, Properties.Resources.Error, MessageBoxButton.OK);
+                }
             }
         }
 
