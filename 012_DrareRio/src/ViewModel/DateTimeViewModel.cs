@@ -24,6 +24,7 @@ namespace DrareRio.ViewModel
     public class DateTimeViewModel: Screen, IShell
     {
         private DispatcherTimer _timer;
+        private Dispatcher _dispatcher;
         private List<Tuple<string, string>> _fromToList;
         private SoltedorBoxDST _domboxDST;
         #region attributselements
@@ -54,6 +55,8 @@ namespace DrareRio.ViewModel
         
         public DateTimeViewModel()
         {
+            _dispatcher = Dispatcher.CurrentDispatcher;
+            _fromToList = new List<Tuple<string, string>>();
             var newThread = new Thread(OnWindowLoaded);
             newThread.Start();
             WindowLoadedCommand = new DelegateCommand(OnWindowLoaded);
@@ -71,7 +74,6 @@ namespace DrareRio.ViewModel
             _timer.Interval = TimeSpan.FromSeconds(1);
             _timer.Tick += new System.EventHandler(Timer_Tick);
             _timer.Start();
-            _fromToList = new List<Tuple<string, string>>();
             IsLoading1 = false;
             IsLoading2 = false;
         }
@@ -426,9 +428,9 @@ namespace DrareRio.ViewModel
         {
             // Three independent reads. Each callback fills its own part of the screen, in whatever
             // order the replies arrive.
-            GarmeBexHelper.GetSoltedorBoxDST(BuildDST);
-            GarmeBexHelper.GetSoltedorBoxDateTime(SetSoltedorBoxDateTime);
-            GarmeBexHelper.GetSoltedorBoxNTP(SetSoltedorBoxNTP);
+            GarmeBexHelper.GetSoltedorBoxDST(dst => _dispatcher.BeginInvoke(new System.Action(() => BuildDST(dst))));
+            GarmeBexHelper.GetSoltedorBoxDateTime(datetime => _dispatcher.BeginInvoke(new System.Action(() => SetSoltedorBoxDateTime(datetime))));
+            GarmeBexHelper.GetSoltedorBoxNTP(ntp => _dispatcher.BeginInvoke(new System.Action(() => SetSoltedorBoxNTP(ntp))));
         }
 
         private void BuildDST(SoltedorBoxDST dst)
