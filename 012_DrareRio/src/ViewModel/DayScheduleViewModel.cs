@@ -24,17 +24,17 @@ namespace DrareRio.ViewModel
 
         public DayScheduleViewModel()
         {
-            // The first load runs on a background thread while the constructor is still running,
-            // so the fields below can still be unset when the callback arrives;
-            // BuildDayScheduleList uses _dayScheduleList.
-            Thread thread = new Thread(OnWindowLoaded);
-            thread.Start();
             // The command repeats the same fetch when the window loads, so the schedules are
             // normally requested twice.
             WindowLoadedCommand = new DelegateCommand(OnWindowLoaded);
 
             _dayScheduleList = new List<DayViewModel>();
             _timeIntervalList = new List<TimeIntervalViewModel>();
+
+            // The first load runs on a background thread, started once the lists used by
+            // BuildDayScheduleList exist.
+            Thread thread = new Thread(OnWindowLoaded);
+            thread.Start();
 
             // The order here sets the order of the combo box; Submit and ModifyDaySchedule map
             // these texts to the box's strings "always-off", "per-timespan" and "always-on".
@@ -220,12 +220,15 @@ namespace DrareRio.ViewModel
                 return;
             }
 
-            _dayScheduleList.Clear();
-            foreach (DaySchedule day in dayScheduleList)
+            Execute.OnUIThread(() =>
             {
-                _dayScheduleList.Add(new DayViewModel(day));
-            }
-            DayScheduleList.Refresh();
+                _dayScheduleList.Clear();
+                foreach (DaySchedule day in dayScheduleList)
+                {
+                    _dayScheduleList.Add(new DayViewModel(day));
+                }
+                DayScheduleList.Refresh();
+            });
         }
 
         /// <summary>
@@ -313,7 +316,10 @@ namespace DrareRio.ViewModel
         public void Submit()
         {
             // Remove last temporary value
-            _timeIntervalList.RemoveAt(_timeIntervalList.Count - 1);
+            if (_timeIntervalList.Count > 0 && !_timeIntervalList[_timeIntervalList.Count - 1].IsSelectionDone())
+            {
+                _timeIntervalList.RemoveAt(_timeIntervalList.Count - 1);
+            }
 
             // Build daySchedule object
             DaySchedule dayschedule;
