@@ -701,10 +701,18 @@ OSS: {(!string.IsNullOrEmpty(DeviceData?.Data?.Configuration?.OSSConfig) ? Devic
         public bool CanTestPing => DeviceData.IsOnline && (DeviceData.Data.IsRfnm || DeviceData.Data.IsAcm);
         public async void TestPing()
         {
-            // The address comes from DeviceData.Details, not Data.Details as in the tooltips.
-            ResultEntity Result = await GarmeBexHelper.PingTest(DeviceData.Details.NetworkAddress);
-            MessageBox.Show(Resources.PingTestOn + " " + DeviceData.Details.NetworkAddress + "\n" + Result.Status);
-            Logger.Info($"Device [{Id}]: Ping test on address [{DeviceData.Details.NetworkAddress}] with result: {Result.Status}.");
+            try
+            {
+                // The address comes from DeviceData.Details, not Data.Details as in the tooltips.
+                ResultEntity Result = await GarmeBexHelper.PingTest(DeviceData.Details.NetworkAddress);
+                MessageBox.Show(Resources.PingTestOn + " " + DeviceData.Details.NetworkAddress + "\n" + Result.Status);
+                Logger.Info($"Device [{Id}]: Ping test on address [{DeviceData.Details.NetworkAddress}] with result: {Result.Status}.");
+            }
+            catch (Exception e)
+            {
+                Logger.Error("Ping test failed:", e);
+                MessageBox.Show(Resources.RequestSendingFailed, Resources.Error, MessageBoxButton.OK);
+            }
         }
         // forget
         public bool CanForget => State == "new" ;
