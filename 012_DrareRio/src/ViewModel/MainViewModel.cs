@@ -248,7 +248,7 @@ namespace DrareRio.ViewModel
         {
             using (var vm = new ConfigureRFNMViewModel())
             {
-                NavManager.Instance.ShowWindow(vm);
+                NavManager.Instance.ShowDialog(vm);
             }
         }
 
