@@ -703,9 +703,15 @@ namespace DrareRio.ViewModel
                 LoadingVisiblity = Visibility.Visible;
                 Thread t = new Thread(RotateLoadIcon);
                 t.Start();
-                resultImports = import.Import();
-                LoadingVisiblity = Visibility.Hidden;
-                t.Join();
+                try
+                {
+                    resultImports = import.Import();
+                }
+                finally
+                {
+                    LoadingVisiblity = Visibility.Hidden;
+                    t.Join();
+                }
             }).ConfigureAwait(true);
 
             // A null result ends the import without any message.
