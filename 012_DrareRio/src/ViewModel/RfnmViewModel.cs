@@ -141,12 +141,6 @@ namespace DrareRio.ViewModel
             DependOnInput.Add("set");
             DependOnInput.Add("unset");
 
-            // The input configuration is requested off the UI thread so the constructor returns
-            // without waiting. Its callback, GetInputConfiguration, ticks the end-device boxes,
-            // and until it succeeds _inputConfig stays null.
-            System.Threading.Thread thread = new System.Threading.Thread(OnWindowLoaded);
-            thread.Start();
-
             MainInput1EndDevices = new ObservableCollection<Item>();
             MainInput2EndDevices = new ObservableCollection<Item>();
             // Each linked device gets one Item per input, built from the same keys. The Item name
@@ -156,6 +150,12 @@ namespace DrareRio.ViewModel
                 MainInput1EndDevices.Add(new Item(device2.Key));
                 MainInput2EndDevices.Add(new Item(device2.Key));
             }
+
+            // The input configuration is requested off the UI thread so the constructor returns
+            // without waiting. Its callback, GetInputConfiguration, ticks the end-device boxes,
+            // and until it succeeds _inputConfig stays null.
+            System.Threading.Thread thread = new System.Threading.Thread(OnWindowLoaded);
+            thread.Start();
 
             IsLoading1 = false;
         }
@@ -829,6 +829,8 @@ namespace DrareRio.ViewModel
             var details = new ReplaceRfnmDetails();
             // SelectedOldRfnm must be set here, and Switch can leave it null. SubstituteRfnm stays
             // unset when no replacement manager is chosen.
+            if (SelectedOldRfnm == null)
+                return;
             details.OldRfnm = SelectedOldRfnm.Id;
             if (SelectedNewRfnm != null)
                 details.SubstituteRfnm = SelectedNewRfnm.Id;
@@ -915,6 +917,8 @@ namespace DrareRio.ViewModel
             // Both lists are emptied and then rebuilt from the ticked boxes, so a device that is
             // unticked here is dropped from the input on submit. This needs _inputConfig to have
             // been loaded first.
+            if (_inputConfig == null)
+                return;
             _inputConfig.MainInput1.enddevices.Clear();
             _inputConfig.MainInput2.enddevices.Clear();
 
