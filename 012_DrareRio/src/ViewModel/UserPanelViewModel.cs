@@ -482,6 +482,12 @@ namespace DrareRio.ViewModel
             Password = pwd;
             ConfirmPassword = confirm_pwd;
 
+            if (!string.IsNullOrEmpty(Password) && Password != ConfirmPassword)
+            {
+                MessageBox.Show(global::DrareRio.Properties.Resources.MsgConfirmPassword);
+                return;
+            }
+
             if (Active_Check != _modifyUser.Active)
             {
                 IsLoading = true;
@@ -510,7 +516,7 @@ namespace DrareRio.ViewModel
                 GarmeBexHelper.AddUser(_modifyUser, new Action<Result>(UpdateUserAfterRequest));
             }
 
-            // Password mismatches are skipped without any message here, unlike in Add.
+            // Password mismatches are reported at the start of Submit, as in Add.
             if (!string.IsNullOrEmpty(Password) && Password == ConfirmPassword)
             {
                 IsLoading = true;
