@@ -271,6 +271,11 @@ namespace DrareRio.ViewModel
 
         private void BuildWeekScheduleList(object obj, EventArgs e)
         {
+            if (!Application.Current.Dispatcher.CheckAccess())
+            {
+                Application.Current.Dispatcher.BeginInvoke(new System.Action(() => BuildWeekScheduleList(obj, e)));
+                return;
+            }
             // Rebuilt in place so the cached default view keeps pointing at the same list.
             _weekScheduleList.Clear();
             foreach (var week in ScheduleModel.Instance.WeekSchedulelist)
@@ -370,9 +375,12 @@ namespace DrareRio.ViewModel
 
         private void RefreshWeekScheduleList(Result result)
         {
-            // A failed request leaves the list as it was and shows no message.
+            // A failed request leaves the list as it was and shows a message.
             if (!result.Success)
+            {
+                Execute.OnUIThread(() => MessageBox.Show(String.Format(global::DrareRio.Properties.Resources.ErrorWithMessage, result.ErrorReason)));
                 return;
+            }
             ScheduleModel.Instance.RefreshList();
         }
     }
