@@ -37,8 +37,8 @@ namespace DrareRio.Manager
         #endregion
         #region Public methods
         /// <summary>
-        /// Door names come from the gateway. Add throws if two doors share an Id, or if a door has
-        /// the Id "0".
+        /// Door names come from the gateway. A repeated Id, including "0", is stored under
+        /// "Id - Name".
         /// </summary>
         public void Refresh()
         {
@@ -57,7 +57,15 @@ namespace DrareRio.Manager
                 if (dev.Details is DoorDetails d)
                 {
                     //Gets the door name
-                    this.ListOfDoorNames.Add(d.Id, d.Name);
+                    if (this.ListOfDoorNames.ContainsKey(d.Id))
+                    {
+                        //Can be because there are 2 doors with the same identifier
+                        this.ListOfDoorNames[d.Id + " - " + d.Name] = d.Name;
+                    }
+                    else
+                    {
+                        this.ListOfDoorNames.Add(d.Id, d.Name);
+                    }
                 }
             }
             wm.RemoveStatus();
@@ -90,18 +98,14 @@ namespace DrareRio.Manager
 
 
                 // A repeated id with a name is stored under "id - name". If that composite key
-                // already exists, Add throws. A repeated id with an empty name reaches Add(identi,
-                // identi), which throws because identi is already a key.
+                // already exists, Add throws. A repeated id with an empty name keeps the first
+                // entry.
                 if (this.ListOfDoorNames.ContainsKey(identi))
                 {
                     //Can be because there are 2 doors with the same identifier
                     if (!String.IsNullOrEmpty(nom))
                     {
                         this.ListOfDoorNames.Add(identi + " - " + nom, nom);
-                    }
-                    else
-                    {
-                        this.ListOfDoorNames.Add(identi, identi);
                     }
 
                 }
