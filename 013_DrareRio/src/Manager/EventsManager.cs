@@ -58,12 +58,12 @@ namespace DrareRio.Manager
         }
 
         /// <summary>
-        /// _filters is a new EventsFilterManager, a separate object from
-        /// EventsFilterManager.Instance. Settings changed on one are not seen by the other.
+        /// _filters is the shared EventsFilterManager.Instance, so settings changed there
+        /// apply here.
         /// </summary>
         public void Init()
         {
-            this._filters = new EventsFilterManager();
+            this._filters = EventsFilterManager.Instance;
 
             PopupService.Instance.SetMessageBox((string)StringResource.TryFindResource("popupEventConnectionLost"), Message.DOMBRIDGE_CONNECTION_TIMEOUT.ToString());
 
@@ -107,11 +107,10 @@ namespace DrareRio.Manager
             AllEventListUpdate?.Invoke(this, new AllEventsArgs() { Event = event_vm });
             // On conserve en même temps tout les events depuis le lancement d'DrareRio dans _all_events
             _all_events.Insert(0, event_vm);
-            // Caps the list at 200 entries. With 201 entries it removes index 199, the entry just
-            // before the last one.
+            // Caps the list at 200 entries by removing the last (oldest) entry.
             if (_all_events.Count > 200)
             {
-                _all_events.RemoveAt(199);
+                _all_events.RemoveAt(_all_events.Count - 1);
             }
 
             // While the user filter is active, only matching events are kept, and the three quick
@@ -123,7 +122,7 @@ namespace DrareRio.Manager
                     AllEventList.Insert(0, event_vm);
                     if (AllEventList.Count > 200)
                     {
-                        AllEventList.RemoveAt(199);
+                        AllEventList.RemoveAt(AllEventList.Count - 1);
                     }
                 }
             }
@@ -140,7 +139,7 @@ namespace DrareRio.Manager
                 {
                     // On conserve seulement les derniers alive par device dans AllEventList
                     var aliveIndex = AllEventList.IndexOf(AllEventList.FirstOrDefault(elem =>
-                    ((GarmeBex.Entities.StateDetails)elem.Data).DeviceId == ((GarmeBex.Entities.StateDetails)event_vm.Data).DeviceId
+                    elem.Data is GarmeBex.Entities.StateDetails elemState && elemState.DeviceId == ((GarmeBex.Entities.StateDetails)event_vm.Data).DeviceId
                     ));
                     if (aliveIndex != -1)
                     {
@@ -149,7 +148,7 @@ namespace DrareRio.Manager
                     AllEventList.Insert(0, event_vm);
                     if (AllEventList.Count > 200)
                     {
-                        AllEventList.RemoveAt(199);
+                        AllEventList.RemoveAt(AllEventList.Count - 1);
                     }
                 }
 
@@ -162,7 +161,7 @@ namespace DrareRio.Manager
                     AllEventList.Insert(0, event_vm);
                     if (AllEventList.Count > 200)
                     {
-                        AllEventList.RemoveAt(199);
+                        AllEventList.RemoveAt(AllEventList.Count - 1);
                     }
                 }
 
@@ -178,7 +177,7 @@ namespace DrareRio.Manager
                         AllEventList.Insert(0, event_vm);
                         if (AllEventList.Count > 200)
                         {
-                            AllEventList.RemoveAt(199);
+                            AllEventList.RemoveAt(AllEventList.Count - 1);
                         }
                     }
                 }
