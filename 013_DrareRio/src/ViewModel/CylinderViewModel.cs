@@ -153,8 +153,8 @@ namespace DrareRio.ViewModel
 		/// <summary>
 		/// The getter converts the stored device value into display units by device type: divided
 		/// by 100 for the cylinder types, by 10 for other types, and always 0 for the
-		/// identification modules. The setter stores the value unscaled, so Submit multiplies it
-		/// back before SetConfig. Example: a stored 500 reads as 5 on a cylinder and as 50 on other
+		/// identification modules. The setter multiplies an entered value by the same factor, and
+		/// Submit does so again before SetConfig. Example: a stored 500 reads as 5 on a cylinder and as 50 on other
 		/// devices.
 		/// </summary>
 		public int OpenDelay
@@ -175,7 +175,19 @@ namespace DrareRio.ViewModel
 						return _openDelay / 10;
 				}
 			}
-            set { Set(ref _openDelay, value); }
+            set {
+				switch (_device.Device.TypeOfDevice)
+				{
+					case DevicePlaceholder.AceessCylinder:
+					case DevicePlaceholder.AceessCylinderPin:
+					case DevicePlaceholder.AceessCylinderRev1:
+						Set(ref _openDelay, value * 100);
+						break;
+					default:
+						Set(ref _openDelay, value * 10);
+						break;
+				}
+			}
 		}
         public bool EnablePackIdCheck
         {
@@ -255,7 +267,19 @@ namespace DrareRio.ViewModel
 						return _temporaryReleaseDelay;
 				}
 			}
-            set { Set(ref _temporaryReleaseDelay, value); }
+            set {
+				switch (_device.Device.TypeOfDevice)
+				{
+					case DevicePlaceholder.AceessCylinder:
+					case DevicePlaceholder.AceessCylinderPin:
+					case DevicePlaceholder.AceessCylinderRev1:
+						Set(ref _temporaryReleaseDelay, value * 10);
+						break;
+					default:
+						Set(ref _temporaryReleaseDelay, value);
+						break;
+				}
+			}
         }
         public string ExternalReader1
         {
@@ -558,7 +582,7 @@ namespace DrareRio.ViewModel
                     return _timeoutReopening/10;
                 return _timeoutReopening; 
             }
-            set { Set(ref _timeoutReopening, value); }
+            set { Set(ref _timeoutReopening, _device.Device.TypeOfDevice == DevicePlaceholder.MaseterController2 ? value * 10 : value); }
         }
 
         public int BlinkingTime
@@ -573,7 +597,7 @@ namespace DrareRio.ViewModel
                         return _blinkingTime;
 				}
             }
-            set { Set(ref _blinkingTime, value); }
+            set { Set(ref _blinkingTime, _device.Device.TypeOfDevice == DevicePlaceholder.MaseterController2 ? value * 10 : value); }
         }
         public Visibility IOConfigVisibility
         {
@@ -869,18 +893,22 @@ namespace DrareRio.ViewModel
         public void GetDeviceConfiguration(DeviceConfiguration config)
 		{
             PersonalScheduleCheck = config.PersonalSchedule == 1;
-            OpenDelay = config.OpenDelay;
+            _openDelay = config.OpenDelay;
+            NotifyOfPropertyChange(() => OpenDelay);
             AccessModeCheck = config.AccessMode==1;
             PermanentOpeningWeek = config.PermanentOpeningWeek;
             PermanentClosingWeek = config.PermanentClosingWeek;
             TemporaryReleaseWeek = config.TemporaryReleaseWeek;
-            TemporaryReleaseDelay = config.TemporaryReleaseDelay;
+            _temporaryReleaseDelay = config.TemporaryReleaseDelay;
+            NotifyOfPropertyChange(() => TemporaryReleaseDelay);
             // Left-padded with zeros to 10 digits. Example: 12345 is shown as "0000012345".
             ContactLessId = config.ContactLessId.ToString("D10");
             StartSector = config.StartSector;
             WeekScheduleMultiUser = config.WeekScheduleMultiuser;
-            TimeoutReopening = config.TimeoutReopen;
-            BlinkingTime = config.BlinkingTime;
+            _timeoutReopening = config.TimeoutReopen;
+            NotifyOfPropertyChange(() => TimeoutReopening);
+            _blinkingTime = config.BlinkingTime;
+            NotifyOfPropertyChange(() => BlinkingTime);
             ZoneId = config.ZoneId;
             EnablePackIdCheck = config.EnablePackIdCheck == 1;
             WhiteListCheck = config.WhiteListCheck == 1;
@@ -1217,7 +1245,7 @@ namespace DrareRio.ViewModel
         /// <summary>
         /// Scales the displayed values back into device units before sending, reversing the
         /// getters' division. Example: a cylinder OpenDelay of 5 is sent as 500. Calling Submit
-        /// twice without a refresh in between scales the values twice.
+        /// twice without a refresh in between sends the same values again.
         /// </summary>
         public void Submit()
         {
@@ -1226,15 +1254,15 @@ namespace DrareRio.ViewModel
 				case DevicePlaceholder.AceessCylinder:
 				case DevicePlaceholder.AceessCylinderPin:
 				case DevicePlaceholder.AceessCylinderRev1:
-                    OpenDelay = OpenDelay * 100;
-                    TemporaryReleaseDelay = TemporaryReleaseDelay * 10;
+                    _openDelay = OpenDelay * 100;
+                    _temporaryReleaseDelay = TemporaryReleaseDelay * 10;
 					break;
                 case DevicePlaceholder.MaseterController2:
-                    TimeoutReopening = TimeoutReopening * 10;
-                    BlinkingTime = BlinkingTime * 10;
+                    _timeoutReopening = TimeoutReopening * 10;
+                    _blinkingTime = BlinkingTime * 10;
                     break;
                 default:
-                    OpenDelay = OpenDelay * 10;
+                    _openDelay = OpenDelay * 10;
                     // A self-assignment; the default types keep TemporaryReleaseDelay unscaled.
                     TemporaryReleaseDelay = TemporaryReleaseDelay;
 					break;
@@ -1375,9 +1403,9 @@ namespace DrareRio.ViewModel
 			SelectBind(59);
 			if(IOConfigVisibility==Visibility.Visible)
 			{
-				// Each element of the byte array is written as its decimal text in ASCII, not as a
-				// raw byte. Example: value 12 becomes the two bytes for '1' and '2'.
-				var task = _device.WriteCustomData(IOConfig.ToByteArray().SelectMany(x => System.Text.Encoding.ASCII.GetBytes(x.ToString())).ToArray());
+				// Each element of the byte array is written as a raw byte, the same form that
+				// GetDeviceCustomData reads back.
+				var task = _device.WriteCustomData(IOConfig.ToByteArray());
 				Task.Run(async () => { DisplayResult(await task); });
 			}
 
