@@ -189,6 +189,7 @@ namespace DrareRio.ViewModel
             // Copies the device clock into the editable time after converting it with
             // DeviceOffset.
             NewDateTime = SoltedorBoxDateTime.DeviceOffset();
+            NotifyOfPropertyChange(nameof(NewDateTime));
         }
 
         public int Error_CheckTime(int hour, int minute, int second)
@@ -233,8 +234,8 @@ namespace DrareRio.ViewModel
         }
 
         /// <summary>
-        /// Takes the daylight change times from the computer's time zone for the current year and
-        /// the dates from the To extension.
+        /// Takes the daylight change dates and times from the computer's time zone for the current
+        /// year.
         /// </summary>
         public void AutogenerateTimeTransition()
         {
@@ -243,13 +244,15 @@ namespace DrareRio.ViewModel
             _dateFrom= DateTime.SpecifyKind(new DateTime(1, 1, 1), DateTimeKind.Utc) + TimeZone.CurrentTimeZone.GetDaylightChanges(DateTime.Now.Year).Start.TimeOfDay;
             _dateTo= DateTime.SpecifyKind(new DateTime(1, 1, 1), DateTimeKind.Utc) + TimeZone.CurrentTimeZone.GetDaylightChanges(DateTime.Now.Year).End.TimeOfDay;
 
-            _dateFrom = _dateFrom.AddYears(twmonths.Years - 1);
-            _dateFrom = _dateFrom.AddMonths(twmonths.Months - 1);
-            _dateFrom = _dateFrom.AddDays(twmonths.Days - 1);
+            _dateFrom = _dateFrom.AddYears(TimeZone.CurrentTimeZone.GetDaylightChanges(DateTime.Now.Year).Start.Year - 1);
+            _dateFrom = _dateFrom.AddMonths(TimeZone.CurrentTimeZone.GetDaylightChanges(DateTime.Now.Year).Start.Month - 1);
+            _dateFrom = _dateFrom.AddDays(TimeZone.CurrentTimeZone.GetDaylightChanges(DateTime.Now.Year).Start.Day - 1);
 
-            _dateTo = _dateTo.AddYears(twmonths.Years - 1);
-            _dateTo = _dateTo.AddMonths(twmonths.Months - 1);
-            _dateTo = _dateTo.AddDays(twmonths.Days - 1);
+            _dateTo = _dateTo.AddYears(TimeZone.CurrentTimeZone.GetDaylightChanges(DateTime.Now.Year).End.Year - 1);
+            _dateTo = _dateTo.AddMonths(TimeZone.CurrentTimeZone.GetDaylightChanges(DateTime.Now.Year).End.Month - 1);
+            _dateTo = _dateTo.AddDays(TimeZone.CurrentTimeZone.GetDaylightChanges(DateTime.Now.Year).End.Day - 1);
+            NotifyOfPropertyChange(nameof(DateFrom));
+            NotifyOfPropertyChange(nameof(DateTo));
 
             SoltedorBoxDateTimeLocal = SoltedorBoxDateTime.Offset(LocalOffset);
         }
