@@ -151,24 +151,23 @@ namespace DrareRio.ViewModel
 
             _listofbindid = new List<List<TimeSpanEntity>>();
             _listofdays = new Dictionary<int, List<TimeSpanEntity>>();
+            var existingDays = _dayList.Where(t => t != null).ToList();
             _dayList.Clear();
-            // The day list is rebuilt with eight empty days. Only the pending added and deleted
-            // intervals are applied, so days not edited in this session are sent without time
-            // spans.
+            // The day list is rebuilt with eight days, keeping the time spans each day already
+            // has. The pending added and deleted intervals are then applied.
             for (int i = 0; i < 8; i++)
             {
-                _dayList.Add(new DayViewModel(i));
+                _dayList.Add(existingDays.FirstOrDefault(t => t.IndexDay == i) ?? new DayViewModel(i));
             }
             foreach(var time_interval in _timeIntervalList.ToList())
             {
                 if(time_interval.Image == _addvalid_image)
                 {
                     #region add a new day
-                    // An added interval is put into every day, not just the day it was created
-                    // for.
+                    // An added interval is put into the day it was created for.
                     foreach (var group in _dayList)
                     {
-                        if(group != null)
+                        if(group != null && group.IndexDay == time_interval.Day.IndexDay)
                         {
                             group.TimeSpan.Add(
                                 new TimeSpanEntity()
@@ -247,11 +246,11 @@ namespace DrareRio.ViewModel
             #region recompute kind of binding
             // new kind of binding
             int delta = _beginScheduleIndex - (day.IndexDay - day.ScheduleIndex);
-            // FirstOrDefault runs the lazy Select for only the first later day, so only that day's
-            // OldBindIDs are rewritten.
+            // ToList runs the lazy Select for every later day, so all their OldBindIDs are
+            // rewritten.
             _dayList.Where(t => t.IndexDay > day.IndexDay)
                 .Select(t => t.OldBindIDs = t.OldBindIDs.Select(m => m > day.ScheduleIndex ? (byte)(m - delta) : m).ToArray())
-                .FirstOrDefault();
+                .ToList();
             // remove the schedule index
             _dayList.Where(t => t.IndexDay == day.IndexDay).FirstOrDefault().ScheduleIndex = 0;
             // shift succeeding days
@@ -270,13 +269,13 @@ namespace DrareRio.ViewModel
                     if (_beginScheduleIndex == -1)
                     {
                         if (d.IndexDay > 1)
-                            _beginScheduleIndex = day.IndexDay - day.ScheduleIndex;
-                        else if (day.IndexDay == 1)
+                            _beginScheduleIndex = d.IndexDay - d.ScheduleIndex;
+                        else if (d.IndexDay == 1)
                             _beginScheduleIndex = 0;
                     }
-                    else if (_beginScheduleIndex > day.IndexDay - day.ScheduleIndex)
+                    else if (_beginScheduleIndex > d.IndexDay - d.ScheduleIndex)
                     {
-                        _beginScheduleIndex = day.IndexDay - day.ScheduleIndex;
+                        _beginScheduleIndex = d.IndexDay - d.ScheduleIndex;
                     }
                 }
             }
