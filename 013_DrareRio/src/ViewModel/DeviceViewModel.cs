@@ -76,7 +76,7 @@ namespace DrareRio.ViewModel
                 isExpanded = value;
                 if (isExpanded)
                 {
-                    RootExpanded = value;
+                    rootExpanded = value;
                     DevicePanelService.Instance.numberOfExpandedDevices++;
                 }
                 else
