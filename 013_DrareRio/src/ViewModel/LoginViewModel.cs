@@ -37,7 +37,7 @@ namespace DrareRio.ViewModel
         public bool ConnectionSuccess { get; }
         public bool SaveConfig { get; set; }
 
-        public Visibility ErrorVisibility { get; }
+        public Visibility ErrorVisibility => string.IsNullOrEmpty(ErrorMsg) ? Visibility.Collapsed : Visibility.Visible;
         public List<string> IPs { get; }
         public ICollectionView SavedUsernameList { get; }
 
