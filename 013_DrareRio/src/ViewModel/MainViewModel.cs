@@ -62,7 +62,10 @@ namespace DrareRio.ViewModel
         /// between loads.
         /// </summary>
         public void OnWindowLoaded()
-            => MainContent = new OverViewModel();
+        {
+            MainContent = new OverViewModel();
+            NotifyOfPropertyChange(() => MainContent);
+        }
         /// <summary>
         /// Ends the device session when the window unloads.
         /// </summary>
@@ -454,13 +457,8 @@ namespace DrareRio.ViewModel
 
         public void OpenAPILogs()
         {
-            // logs stays null until the callback runs; it is read below after the dialog closes.
+            // logs stays null until the callback runs; it is read inside the callback.
             LogsResponsePage<Message> logs = null;
-            // Offsets 0 and 0 are passed as the range.
-            soltedor.GetSessionLogsAsync(GarmeBex.Endpoints.GarmeBex.Logs.LogFormat.FormatType.Text, 0, 0, Response =>
-            {
-                logs = Response;
-            });
 
             SaveFileDialog saveFileDialog = new SaveFileDialog();
             saveFileDialog.Filter = "*.text|*.text";
@@ -470,12 +468,16 @@ namespace DrareRio.ViewModel
             if (res == true)
             {
                 string FilePath = saveFileDialog.FileName.ToString(CultureInfo.CurrentUICulture);
-                FileStream fileStream = new FileStream(FilePath, FileMode.Create);
-                // logs is read after the dialog; if the callback has not run by then, logs is
-                // still null and this line throws.
-                byte[] data = logs.Data;
-                fileStream.Write(data, 0, data.Length);
-                fileStream.Close();
+                // Offsets 0 and 0 are passed as the range.
+                soltedor.GetSessionLogsAsync(GarmeBex.Endpoints.GarmeBex.Logs.LogFormat.FormatType.Text, 0, 0, Response =>
+                {
+                    logs = Response;
+                    FileStream fileStream = new FileStream(FilePath, FileMode.Create);
+                    // logs is read once the callback has delivered it.
+                    byte[] data = logs.Data;
+                    fileStream.Write(data, 0, data.Length);
+                    fileStream.Close();
+                });
             }
 
         }
