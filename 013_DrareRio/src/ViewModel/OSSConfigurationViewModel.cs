@@ -97,9 +97,9 @@ namespace DrareRio.ViewModel
             if (HostPublicKeyModulus == null || HostPublicKeyExponent == null)
             {
                 // Without host keys the fields are checked: AID is 6 hex digits, start block 2
-                // characters, DESFire key 32 and MIFARE key 12. Only the AID is checked to be hex;
-                // a non-hex start block still throws in Convert.ToInt32 below.
-                if (!Regex.IsMatch(AID, @"^[0-9A-Fa-f]+$") || AID.Length != 6 ||
+                // characters, DESFire key 32 and MIFARE key 12. The AID and start block are
+                // checked to be hex.
+                if (!Regex.IsMatch(AID, @"^[0-9A-Fa-f]+$") || AID.Length != 6 || !Regex.IsMatch(StartBlock, @"^[0-9A-Fa-f]+$") ||
                     StartBlock.Length != 2 || DesfireKey.Length != 32 || StartBlock.Length > DesfireKey.Length ||
                     MifareKey.Length != 12)
                 {
@@ -120,8 +120,14 @@ namespace DrareRio.ViewModel
             //Use the values from the user interface, host keys included
             else
             {
-                // Host keys must be 256 hex digits of modulus and 8 of exponent; the other fields
-                // are not checked in this branch.
+                // Host keys must be 256 hex digits of modulus and 8 of exponent; the AID and
+                // start block must be hex.
+                if (!Regex.IsMatch(AID, @"^[0-9A-Fa-f]+$") || !Regex.IsMatch(StartBlock, @"^[0-9A-Fa-f]+$"))
+                {
+                    dialog.showDialog(Application.Current.MainWindow, Application.Current.FindResource("ManageDevices_Error_Wrong_Configuration").ToString(), Application.Current.FindResource("MesErrSubmit").ToString());
+                    IsLoading = false;
+                    return;
+                }
                 if (HostPublicKeyModulus.Length != 256 || HostPublicKeyExponent.Length != 8 || !Regex.IsMatch(HostPublicKeyModulus, @"^[0-9A-Fa-f]+$") ||
                     !Regex.IsMatch(HostPublicKeyExponent, @"^[0-9A-Fa-f]+$"))
                 {
@@ -140,9 +146,9 @@ namespace DrareRio.ViewModel
                 ossConfiguration.HostPublicKeyModulus = HostPublicKeyModulus;
                 ossConfiguration.HostPublicKeyExponent = HostPublicKeyExponent;
             }
-            // The post response is ignored, and the read below is not ordered after it, so it may
-            // return the settings from before the post.
-            soltedor.PostOSSConfiguration(ossConfiguration, Response => { });
+            // The post response is ignored; the settings are read back once the post has
+            // completed.
+            soltedor.PostOSSConfiguration(ossConfiguration, PostResponse => {
 
             soltedor.GetOSSConfiguration(Response =>
             {
@@ -159,6 +165,7 @@ namespace DrareRio.ViewModel
                     PublicKeyExponent = Response.Result.PublicKeyExponent;
                     IsLoading = false;
                 }
+            });
             });
         }
 
@@ -180,6 +187,8 @@ namespace DrareRio.ViewModel
                     MifareKeyType = Response.Result.MifareKeyType;
                     HostPublicKeyModulus = Response.Result.HostPublicKeyModulus;
                     HostPublicKeyExponent = Response.Result.HostPublicKeyExponent;
+                    PublicKeyModulus = Response.Result.PublicKeyModulus;
+                    PublicKeyExponent = Response.Result.PublicKeyExponent;
                     IsLoading = false;
                 }
             });
