@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Globalization;
+using System.Linq;
 using System.Windows;
 using System.Windows.Input;
 
@@ -104,7 +105,7 @@ namespace DrareRio.ViewModel
             DoorId = door.ID;
             // Only the first group is edited; other groups on the door are not shown and are lost
             // when it is submitted.
-            DoorGroup = door.Groups[0];
+            DoorGroup = door.Groups?.FirstOrDefault();
             DefaultOpenDelay = door.DefaultOpenDelay.ToString();
             ExtendedOpenDelay = door.ExtendedOpenDelay.ToString();
         }
@@ -280,7 +281,7 @@ namespace DrareRio.ViewModel
         //Delete every doors
         public async void DeleteAllDoors()
         {
-            // IsLoading is set here and not cleared in this method.
+            // IsLoading is set here and cleared once the deletion finishes.
             IsLoading = true;
 
             List_Visibility = Visibility.Visible;
@@ -302,6 +303,7 @@ namespace DrareRio.ViewModel
                 }
             }
             soltedor.GetOSSDoors(Response => { });
+            IsLoading = false;
         }
 
         //Export to an xml file
