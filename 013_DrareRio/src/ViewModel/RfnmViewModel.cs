@@ -86,6 +86,7 @@ namespace DrareRio.ViewModel
         {
             // A null device hides the panel.
             this.RfnmVisibility = device == null ? Visibility.Hidden : Visibility.Visible;
+            NotifyOfPropertyChange(() => RfnmVisibility);
         }
 
         public void RefreshDevice()
@@ -199,14 +200,14 @@ namespace DrareRio.ViewModel
         {
             if (result == Result.Success)
             {
-                if (Dispatcher.CurrentDispatcher.CheckAccess())
+                if (Application.Current.Dispatcher.CheckAccess())
                 {
                     dialog.showDialog(Application.Current.MainWindow, Application.Current.FindResource("MesSubmitSuccess").ToString(), Application.Current.FindResource("MesTitleSubmit").ToString());
                     IsLoading1 = false;
                 }
                 else
                 {
-                    Dispatcher.CurrentDispatcher.Invoke(() =>
+                    Application.Current.Dispatcher.Invoke(() =>
                     {
                         dialog.showDialog(Application.Current.MainWindow, Application.Current.FindResource("MesSubmitSuccess").ToString(), Application.Current.FindResource("MesTitleSubmit").ToString());
                         IsLoading1 = false;
@@ -215,7 +216,7 @@ namespace DrareRio.ViewModel
             }
             else
             {
-                if (Dispatcher.CurrentDispatcher.CheckAccess())
+                if (Application.Current.Dispatcher.CheckAccess())
                 {
                     // Any failure is reported as a duplicate.
                     dialog.showDialog(Application.Current.MainWindow, Application.Current.FindResource("SubmitDuplication").ToString(), Application.Current.FindResource("MesErrSubmit").ToString());
@@ -223,7 +224,7 @@ namespace DrareRio.ViewModel
                 }
                 else
                 {
-                    Dispatcher.CurrentDispatcher.Invoke(() =>
+                    Application.Current.Dispatcher.Invoke(() =>
                     {
                         dialog.showDialog(Application.Current.MainWindow, Application.Current.FindResource("SubmitDuplication").ToString(), Application.Current.FindResource("MesErrSubmit").ToString());
                         IsLoading1 = false;
@@ -279,14 +280,14 @@ namespace DrareRio.ViewModel
         {
             if (result == Result.Success)
             {
-                if (Dispatcher.CurrentDispatcher.CheckAccess())
+                if (Application.Current.Dispatcher.CheckAccess())
                 {
                     dialog.showDialog(Application.Current.MainWindow, Application.Current.FindResource("SwitchRfnmSuccess").ToString(), Application.Current.FindResource("MesTitleReplace").ToString());
                     IsLoading1 = false;
                 }
                 else
                 {
-                    Dispatcher.CurrentDispatcher.Invoke(() =>
+                    Application.Current.Dispatcher.Invoke(() =>
                     {
                         dialog.showDialog(Application.Current.MainWindow, Application.Current.FindResource("SwitchRfnmSuccess").ToString(), Application.Current.FindResource("MesTitleReplace").ToString());
                         IsLoading1 = false;
@@ -295,14 +296,14 @@ namespace DrareRio.ViewModel
             }
             else
             {
-                if (Dispatcher.CurrentDispatcher.CheckAccess())
+                if (Application.Current.Dispatcher.CheckAccess())
                 {
                     dialog.showDialog(Application.Current.MainWindow, Application.Current.FindResource("SwitchRfnmFail").ToString(), Application.Current.FindResource("MesErrReplace").ToString());
                     IsLoading1 = false;
                 }
                 else
                 {
-                    Dispatcher.CurrentDispatcher.Invoke(() =>
+                    Application.Current.Dispatcher.Invoke(() =>
                     {
                         dialog.showDialog(Application.Current.MainWindow, Application.Current.FindResource("SwitchRfnmFail").ToString(), Application.Current.FindResource("MesErrReplace").ToString());
                         IsLoading1 = false;
