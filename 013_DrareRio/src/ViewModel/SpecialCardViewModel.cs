@@ -67,6 +67,7 @@ namespace DrareRio.ViewModel
                 // value would invert it.
                 DataManager.Instance.SoltedorBox.AutoDetectMasterCard = !DataManager.Instance.SoltedorBox.AutoDetectMasterCard;
                 NotifyOfPropertyChange(() => AutoDetectMasterCardIsChecked);
+                NotifyOfPropertyChange(() => ToggleColorMasterCard);
             }
         }
 
@@ -78,6 +79,7 @@ namespace DrareRio.ViewModel
             {
                 DataManager.Instance.SoltedorBox.AutoDetectOnlineCard = !DataManager.Instance.SoltedorBox.AutoDetectOnlineCard;
                 NotifyOfPropertyChange(() => AutoDetectOnlineCardIsChecked);
+                NotifyOfPropertyChange(() => ToggleColorOnlineCard);
             }
         }
 
@@ -89,6 +91,7 @@ namespace DrareRio.ViewModel
             {
                 DataManager.Instance.SoltedorBox.AutoDetectBatteryCard = !DataManager.Instance.SoltedorBox.AutoDetectBatteryCard;
                 NotifyOfPropertyChange(() => AutoDetectBatteryCardIsChecked);
+                NotifyOfPropertyChange(() => ToggleColorBatteryCard);
             }
         }       
 
