@@ -188,7 +188,7 @@ namespace ImportExportOSS
 
         public T LoadFromFile<T>(string fileName)
         {
-            using (FileStream fs = new FileStream(fileName, System.IO.FileMode.Open))
+            using (FileStream fs = new FileStream(fileName, System.IO.FileMode.Open, FileAccess.Read))
             {
                 XmlSerializer serializer = new XmlSerializer(typeof(T));
                 return (T)serializer.Deserialize(fs);
