@@ -60,6 +60,10 @@ namespace ImportExportOSS
             signedXml.LoadXml((XmlElement)nodeList[0]);
 
             bool clesVerified = signedXml.CheckSignatureReturningKey(out AsymmetricAlgorithm rsa);
+            if (!clesVerified)
+            {
+                return false;
+            }
 
             var clientParams = ((RSA)rsa).ExportParameters(false);
 
@@ -130,6 +134,7 @@ namespace ImportExportOSS
             {
                 // The digital signature could not be created.
                 Console.WriteLine(e.Message);
+                throw;
             }
         }
 
