@@ -442,7 +442,7 @@ namespace FendeLor
         /// Saves back the configuration data to file. The file is deserialized to check.
         /// </summary>
         /// <returns>True on success</returns>
-        protected bool SaveBase<T>(String fileName, T appconfig)
+        protected bool SaveBase<T>(String fileName, T appconfig) where T : new()
         {
             // checkExistence is false so a file that does not exist yet can be created; a null
             // name resolves through the settings key or assembly name.
@@ -462,7 +462,7 @@ namespace FendeLor
         /// </summary>
         /// <param name="fileName">Real config file name</param>
         /// <returns>True on success</returns>
-        bool SerializeToXmlFile<T>(String fileName, T appconfig)
+        bool SerializeToXmlFile<T>(String fileName, T appconfig) where T : new()
         {
             // Checking null before the path avoids writing an empty temp file for data that cannot
             // be serialized.
@@ -519,10 +519,9 @@ namespace FendeLor
 
             // Deserialize new config and check integrity
             Logger.Info("Checking new configuration file...");
-            ConfigDataType newconfigdata;
-            // The temp file is read back as ConfigDataType with the current IgnoreNamespace
+            // The temp file is read back as T with the current IgnoreNamespace
             // setting, so the live file is replaced only when a reload would succeed.
-            bool successTest = LoadXmlConfigFile(tempFileName, out newconfigdata);
+            bool successTest = LoadXmlConfigFile(tempFileName, out T newconfigdata);
             if (!successTest)
             {
                 // Integrity tests failed
