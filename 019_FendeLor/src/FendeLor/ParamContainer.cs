@@ -111,6 +111,8 @@ namespace FendeLor
             }
             catch(ArgumentException){}
             catch(FormatException){}
+            catch(OverflowException){}
+            catch(InvalidCastException){}
 
             return default(T);
         }
