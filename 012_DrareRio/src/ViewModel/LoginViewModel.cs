@@ -322,10 +322,10 @@ namespace DrareRio.ViewModel
 
         public void ConfigureRFNM()
         {
-            // The view model is disposed once ShowWindow returns.
+            // The view model is disposed once the dialog has closed.
             using (ConfigureRFNMViewModel context = new ConfigureRFNMViewModel())
             {
-                NavManager.Instance.ShowWindow(context);
+                NavManager.Instance.ShowDialog(context);
             }
         }
 
