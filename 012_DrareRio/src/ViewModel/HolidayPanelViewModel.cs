@@ -275,16 +275,19 @@ namespace DrareRio.ViewModel
             if (holidayList == null)
                 return;
 
-            _holidayList.Clear();
-
-            foreach (Holiday holidayData in holidayList)
+            Execute.OnUIThread(() =>
             {
-                _holidayList.Add(new HolidayViewModel(holidayData));
-            }
+                _holidayList.Clear();
 
-            // A plain List raises no change notifications, so the view has to be refreshed by hand
-            // after rebuilding.
-            HolidayList.Refresh();
+                foreach (Holiday holidayData in holidayList)
+                {
+                    _holidayList.Add(new HolidayViewModel(holidayData));
+                }
+
+                // A plain List raises no change notifications, so the view has to be refreshed by hand
+                // after rebuilding.
+                HolidayList.Refresh();
+            });
         }
 
         public void RemoveHoliday(HolidayViewModel holiday)
