@@ -138,12 +138,12 @@ namespace SOLTEDOR.Dialogs.Packet
             writer.Write((byte)this.PacketType);
             writer.Write(this.Timeout);
 
-            int sigLen = 0;
-            int nonceLen = 4;
+            int nonceLen = 0;
+            int sigLen = 4;
             if (this.PacketType.HasFlag(PacketType.Encrypted))
             {
-                sigLen = 24;
-                nonceLen = 16;
+                nonceLen = 24;
+                sigLen = 16;
             }
 
             // Len counts the fixed nonce and signature sizes, not the actual lengths of the
@@ -180,13 +180,13 @@ namespace SOLTEDOR.Dialogs.Packet
             this.Timeout = reader.ReadByte();
             this.Len = reader.ReadByte();
 
-            int sigLen = 0;
-            int nonceLen = 4;
+            int nonceLen = 0;
+            int sigLen = 4;
             if (this.PacketType.HasFlag(PacketType.Encrypted))
             {
-                sigLen = 24;
-                nonceLen = 16;
-                this.Nonce = reader.ReadBytes(sigLen);
+                nonceLen = 24;
+                sigLen = 16;
+                this.Nonce = reader.ReadBytes(nonceLen);
             }
 
             // A Len smaller than the nonce and signature allowance makes this negative, and
@@ -195,7 +195,7 @@ namespace SOLTEDOR.Dialogs.Packet
 
             this.Data = reader.ReadBytes(len);
 
-            this.Signature = reader.ReadBytes(nonceLen);
+            this.Signature = reader.ReadBytes(sigLen);
         }
 
         public static SoltedorPacket FromByteArray(byte[] arr)
