@@ -130,7 +130,7 @@ namespace SOLTEDOR.HelpFunctions.Tools
 			    }
 			}
 
-			#region BUG 21310: fallback alle Config Dateien auf C:\ suchen
+			#region fallback alle Config Dateien auf C:\ suchen
 			// Only when no service produced a path is the whole C: drive searched, which can be
 			// slow.
 			if (allFilePaths.Count == 0)
@@ -167,7 +167,7 @@ namespace SOLTEDOR.HelpFunctions.Tools
 
         public static string GetServiceApplicationPath(ServiceController service)
         {
-			#region bug 20950: Pfadauflösung für Systemdienste wenn der Pfad Leerzeichen enthält (Windows Server 2016)
+			#region Pfadauflösung für Systemdienste wenn der Pfad Leerzeichen enthält (Windows Server 2016)
             /*
              http://stackoverflow.com/questions/34749296/service-restart
              Ueberschrift des Threads: "Searching the registry from a System.ServiceProcess.ServiceBase service"
