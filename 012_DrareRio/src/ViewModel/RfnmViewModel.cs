@@ -715,8 +715,7 @@ namespace DrareRio.ViewModel
         {
             // The ping targets the address the device currently reports, not an unsent edited
             // address.
-            var result1 = await GarmeBexHelper.PingTest(_deviceData.Details.NetworkAddress);
-            var result = result1;
+            var result = await GarmeBexHelper.PingTest(_deviceData.Details.NetworkAddress);
             MessageBox.Show(Properties.Resources.PingTestOn + " " + _deviceData.Details.NetworkAddress + "\n" + result.Status);
             Logger.Info($"Device [{Id}]: Ping test on address [{_deviceData.Details.NetworkAddress}] with result: {result.Status}.");
         }
