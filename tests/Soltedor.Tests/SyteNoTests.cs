@@ -104,7 +104,7 @@ namespace Soltedor.Tests
         {
             string dir = Path.Combine(Path.GetTempPath(), "syteno-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(dir);
-            File.Copy(Path.Combine(Repo, "011_SyteNo", "sample", "devices.csv"), Path.Combine(dir, "devices.csv"));
+            File.Copy(Path.Combine(Repo, "SyteNo", "sample", "devices.csv"), Path.Combine(dir, "devices.csv"));
             var sample = File.ReadAllLines(Path.Combine(Repo, "stubs", "LockSimulator", "locks.csv")).Where(l => !l.StartsWith("#"));
             File.WriteAllLines(Path.Combine(dir, "locks.csv"), sample.Where(l => l.StartsWith("Address") || locks.Any(l.StartsWith)));
             return dir;
@@ -155,7 +155,7 @@ namespace Soltedor.Tests
         [Fact]
         public void DrareRiosBuild_HoldsSyteNoWhereTheRfModuleConfigurationStartsIt()
         {
-            string exe = Path.Combine(Repo, "012_DrareRio", "src", "bin", "Debug", "net48", "SyteNo", "SyteNo.exe");
+            string exe = Path.Combine(Repo, "DrareRio", "bin", "Debug", "net48", "SyteNo", "SyteNo.exe");
             using (var syteNo = new Running(exe, "/h", Folder(), FreePort()))
             {
                 Assert.Equal(0, syteNo.ExitCode());
