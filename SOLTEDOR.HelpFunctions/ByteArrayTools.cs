@@ -49,7 +49,7 @@ namespace SOLTEDOR.HelpFunctions.Tools
 				{
 					if ((temp & 1) == 1)
 					{
-						temp = (uint)((temp >> 1) ^ polynomial32);
+						temp = (temp >> 1) ^ polynomial32;
 					}
 					else
 						temp >>= 1;
@@ -81,7 +81,7 @@ namespace SOLTEDOR.HelpFunctions.Tools
 			{
 				uint index = (crc ^ bytes[i]) & 0xff;
 				crc = (crc >> 8);
-				crc = (uint)(crc ^ table32[index]);
+				crc = crc ^ table32[index];
 			}
 			return crc;
 		}

@@ -35,7 +35,7 @@ namespace Soltedor.Communication.BluetoothDongle
             while (data.Length > curpos)
             {
                 byte len = data[curpos];
-                int dlen = (int)(len - 1);
+                int dlen = len - 1;
                 if (dlen < 0) { break; }
                 BleDataType btype = (BleDataType)data[curpos + 1];
                 byte[] daten = new byte[dlen];

@@ -182,7 +182,7 @@ namespace Soltedor.Communication.BluetoothDongle
             ComPort = port;
             Open(resetUsbDevice);
             // The transmit power is set right after opening, so every connection and scan uses it.
-            ble_cmd_hardware_set_txpower((byte)ConfirmationByte);
+            ble_cmd_hardware_set_txpower(ConfirmationByte);
         }
 
         /// <summary>

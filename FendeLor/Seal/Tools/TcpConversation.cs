@@ -78,7 +78,7 @@ namespace Seal.Tools
                         stream.ReadTimeout = milliseconds - elapse;
 
                         buffer = new Byte[4096];
-                        int len = stream.Read(buffer, (int)0, buffer.Length);
+                        int len = stream.Read(buffer, 0, buffer.Length);
                         if (len == 0)
                         {
                             // The peer closed the connection: no more data can come.
