@@ -8,7 +8,7 @@ namespace SOLTEDOR.Dialogs
     public class SwitchLedStateResponse : SoltedorDialog
     {
         public SwitchLedStateResponse()
-            : base(72, SoltedorDialogAccessRightFlags.Master)
+            : base(Mifare.SwitchLedStateRequest.DialogCommand, SoltedorDialogAccessRightFlags.Master)
         {
         }
 

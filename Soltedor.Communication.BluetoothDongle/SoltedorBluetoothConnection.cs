@@ -114,8 +114,8 @@ namespace Soltedor.Communication.BluetoothDongle
         private IEnumerable<BleService> FindServiceInformations()
         {
             BluetoothServices.Clear();
-            int start = 0x0001;
-            int end = 0xffff;
+            int start = SoltedorBluetoothDongle.MinimumHandle;
+            int end = SoltedorBluetoothDongle.MaximumHandle;
             // Searches the whole handle range 0x0001..0xFFFF; services arrive via AddService, and
             // the result is ready only after ProcedureCompleted signals the event.
             var result = Dongle.ble_cmd_attclient_read_by_group_type(ConnectionHandle, start, end, SoltedorBluetoothDongle.PrimaryServiceUuid);
@@ -131,8 +131,8 @@ namespace Soltedor.Communication.BluetoothDongle
         private IEnumerable<BleAttribute> FindAttributeHandles()
         {
             Attributes.Clear();
-            int start = 0x0001;
-            int end = 0xffff;
+            int start = SoltedorBluetoothDongle.MinimumHandle;
+            int end = SoltedorBluetoothDongle.MaximumHandle;
             // When the tunnelling service was found, discovery is limited to its handle range so
             // attribute UUIDs are matched only inside that service.
             if (DtsService != null)
@@ -206,7 +206,7 @@ namespace Soltedor.Communication.BluetoothDongle
             BluetoothServices.Add(service);
             // Only 16-byte (128-bit) UUIDs can match the tunnelling service; 16-bit UUIDs are
             // stored but skipped here.
-            if (service.Uuid.Length == 16)
+            if (service.Uuid.Length == SoltedorBluetoothDongle.CustomUuidLength)
             {
                 if (service.Uuid.SequenceEqual(SoltedorBluetoothDongle.DtsServiceUuid))
                 {

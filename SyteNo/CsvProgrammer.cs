@@ -65,7 +65,7 @@ namespace SyteNo
                 return;
             }
             // Replaces any other interface type with an ethernet dataset.
-            response.Daten.InterfaceDaten = new RoutingEthernetInterfaceDataset { IPAddresse = deviceEntry.ServerIp, Port = 47119 };
+            response.Daten.InterfaceDaten = new RoutingEthernetInterfaceDataset { IPAddresse = deviceEntry.ServerIp, Port = SOLTEDOR.Communication.CommunicationConstants.DefaultDeviceUdpPort };
             // The shared key is always written as 32 zero bytes.
             response.Daten.SharedKey = new byte[32];
             var write_response = connection.SendDialog(new RoutingWriteRequest { Index = 1, Daten = response.Daten }, true);

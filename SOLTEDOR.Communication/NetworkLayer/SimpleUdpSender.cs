@@ -31,7 +31,7 @@ namespace SOLTEDOR.Communication.NetworkLayer
         /// </summary>
         /// <param name="ipAddress">IpAddress to send to</param>
         /// <param name="port">UDP port of endpoint. 47119 is default.</param>
-        public SimpleUdpSender(string ipAddress, int port = 47119)
+        public SimpleUdpSender(string ipAddress, int port = CommunicationConstants.DefaultDeviceUdpPort)
         {
             // The address must be a literal IP. IPAddress.Parse throws on host names.
             this.IpAddress = new IPEndPoint(IPAddress.Parse(ipAddress), port);

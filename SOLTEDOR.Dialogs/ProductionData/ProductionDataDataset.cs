@@ -209,7 +209,7 @@ namespace SOLTEDOR.Dialogs.ProductionData
             sb.Append(produktionstag.ToString("D3"));
             sb.Append(produktionsSerienNummer.ToString("D3"));
             // Types 83 and 82 get no suffix, so their number is only 8 characters.
-            if (geraetTyp != 83 && geraetTyp != 82)
+            if (geraetTyp != (int)SoltedorGeraeteTyp.ZentraleRfnm && geraetTyp != (int)SoltedorGeraeteTyp.Zentrale)
             {
                 sb.Append(geraetTyp.ToString("X2"));
             }
