@@ -100,10 +100,10 @@ namespace SOLTEDOR.ZalraTia
 
             // 0x0400 works as a "no override" marker, both for the dialog's packet type and for
             // the saved type.
-            PacketType orig = (PacketType)0x0400; //should never be set
+            PacketType orig = PacketType.PacketNotInitialized; //should never be set
             // A dialog with its own packet type overrides the session type for this one packet
             // only; the old type is restored once the packet is built.
-            if (dialog.PacketType != (PacketType)0x0400)
+            if (dialog.PacketType != PacketType.PacketNotInitialized)
             {
                 orig = this.EncryptionType | (PacketType)this.SolleBex.RTI_bPkt_Type;
                 this.EncryptionType = dialog.PacketType;
@@ -130,7 +130,7 @@ namespace SOLTEDOR.ZalraTia
 
             // If Build_AnyPacketData throws, this restore is skipped and the dialog's packet type
             // stays in effect.
-            if (orig != (PacketType)0x0400)
+            if (orig != PacketType.PacketNotInitialized)
             {
                 this.EncryptionType = orig;
             }
@@ -140,19 +140,19 @@ namespace SOLTEDOR.ZalraTia
 
         public SoltedorDialog DecryptPacket(SoltedorPacket packet, bool isResponse = true)
         {
-            byte _bZA = 0; // Konstante 0x0000
+            byte _bCommand = 0;
             string _srData = "";
-            byte _bdevTyp8 = 0x80; // Gerätetyp des Ziels (byte 8/9 im Paket), Uploads forcieren beantwortung vom gateway und default auf 0x80=MDU
-            // _bZA and _bdevTyp8 are filled in by Unpack_Packet; _bZA then selects the dialog
+            byte _bStat = 0x80;
+            // _bCommand and _bStat are filled in by Unpack_Packet; _bCommand then selects the dialog
             // class.
-            int error = this.SolleBex.Unpack_Packet(TypConvertierungen.ByteArrayToHexString(packet.RawPacket, false), ref _bZA, ref _bdevTyp8, ref _srData);
+            int error = this.SolleBex.Unpack_Packet(TypConvertierungen.ByteArrayToHexString(packet.RawPacket, false), ref _bCommand, ref _bStat, ref _srData);
 
             // A non-zero status from Unpack_Packet means the packet could not be unpacked; the
             // status is put in the exception text.
             if (error != 0) throw new SOLTEDORInvalidEncryptionOrPacketException("Paket konnte nicht ausgepackt werden. Status: " + error);
 
             byte[] data = TypConvertierungen.HexStringToByteArray(_srData);
-            SoltedorDialog dialog = SoltedorDialogFactory.GetSoltedorDialogObject(_bZA, this.TargetDevice.Version, isResponse);
+            SoltedorDialog dialog = SoltedorDialogFactory.GetSoltedorDialogObject(_bCommand, this.TargetDevice.Version, isResponse);
                 dialog.FillFromByteData(data);
             dialog.CorrespondingPacket = packet;
             return dialog;
