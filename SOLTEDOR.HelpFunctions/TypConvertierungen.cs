@@ -283,8 +283,7 @@ namespace SOLTEDOR.HelpFunctions.Tools
         public static BitArray ByteArrayToBitArray(byte[] bytes)
         {
             // BitArray(byte[]) puts the LSB of each byte first.
-            BitArray byteArray = new BitArray(bytes);
-            return byteArray;
+            return new BitArray(bytes);
         }
         #endregion
 
@@ -670,8 +669,8 @@ namespace SOLTEDOR.HelpFunctions.Tools
                 // big-endian. Example: value 0x01020304 with length 2 gives {0x03, 0x04}. Above
                 // length 4 the shift count wraps modulo 32, so the extra bytes repeat earlier
                 // ones.
-                int andSmolm = i << 3;
-                byteArray[(ArrayLength - 1) - i] = (byte)((value & (0xff << andSmolm)) >> andSmolm);
+                int shift = i << 3;
+                byteArray[(ArrayLength - 1) - i] = (byte)((value & (0xff << shift)) >> shift);
             }
             return byteArray;
         }
@@ -757,8 +756,7 @@ namespace SOLTEDOR.HelpFunctions.Tools
         {
             // The epoch has DateTimeKind.Unspecified, so value is subtracted as given, with no UTC
             // conversion.
-            var zeroDate = new System.DateTime(1970, 1, 1, 0, 0, 0);
-            return value - zeroDate;
+            return value - DatumUhrzeit.MinGeraeteDate;
         }
         #endregion        
 
