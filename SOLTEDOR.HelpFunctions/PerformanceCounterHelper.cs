@@ -14,8 +14,7 @@ namespace SOLTEDOR.HelpFunctions.Tools
                 return null;
             
             // readOnly defaults to false, so the counter is writable.
-            PerformanceCounter pfc = new PerformanceCounter(categoryName, counterName, readOnly);
-            return pfc;
+            return new PerformanceCounter(categoryName, counterName, readOnly);
         }
 
         public static void IncrementPerformanceCounter(string categoryName, string counterName, int incrementBy = 1)

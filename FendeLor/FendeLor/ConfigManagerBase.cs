@@ -634,8 +634,7 @@ namespace FendeLor
             // With no file argument Find returns a default pair whose Value is null, so LoadBase
             // uses the default configuration file.
             KeyValuePair<String, String> pair = options.Find(p => p.Key == "ini");
-            bool result = LoadBase(pair.Value, out configData);
-            return result;
+            return LoadBase(pair.Value, out configData);
         }
 
         /// <summary>

@@ -165,9 +165,7 @@ namespace GarmeBex.Net
         // instead of a parse error.
         if (what == "[]")
         {
-          what = "{}";
-          returnValue = default(T);
-          return returnValue;
+          return default(T);
         }
         returnValue = JsonConvert.DeserializeObject<T>(what);
       }

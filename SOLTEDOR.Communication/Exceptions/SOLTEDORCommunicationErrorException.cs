@@ -53,9 +53,7 @@ namespace SOLTEDOR.Communication.Exceptions
             string fehlerString = Enum.GetName(typeof(DatenpaketFehlercode), fehlercode);
             string message = String.Format("Es wurde Fehlercode {0} ({1}) zurückgegeben.", (int)fehlercode, fehlerString);
             // Returned rather than thrown, so the caller decides where the throw happens.
-            SOLTEDORCommunicationErrorException exception = new SOLTEDORCommunicationErrorException(fehlercode, message);
-
-            return exception;
+            return new SOLTEDORCommunicationErrorException(fehlercode, message);
         }
     }
 }

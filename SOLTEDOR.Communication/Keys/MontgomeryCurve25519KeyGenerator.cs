@@ -22,9 +22,7 @@ namespace SOLTEDOR.Communication.Keys
 
         public byte[] CreateSharedKey(byte[] myPrivateKey, byte[] someonesPublicKey)
         {
-            var key = SoltedorCrypto.ComputeSharedKey(someonesPublicKey, myPrivateKey);
-
-            return key;
+            return SoltedorCrypto.ComputeSharedKey(someonesPublicKey, myPrivateKey);
         }
 
         public CryptoKey CreatePublicFromPrivateKey(CryptoKey securePrivateKey)

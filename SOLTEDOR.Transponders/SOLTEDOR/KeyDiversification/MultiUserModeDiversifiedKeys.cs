@@ -59,9 +59,7 @@ namespace SOLTEDOR.KeyDiversification
             keyDivToken[11] = mifareTypeId;
 
             // Key diversifizieren
-            var divKey = KeyDiversificator.DiversifyAes128SamAv2(keyDivToken, mifareKey, null, 0);
-
-            return divKey;
+            return KeyDiversificator.DiversifyAes128SamAv2(keyDivToken, mifareKey, null, 0);
         }
 
         /// <summary>
