@@ -622,7 +622,7 @@ Public Class dalbevio52
         Dim arrLen As Integer
 
         ReDim Broadcast(0 To 70)
-        arrLen = CInt(bBroadcastData.Length)
+        arrLen = bBroadcastData.Length
         Select Case arrLen
             Case &H74 'Data From CPUID
             Case &H75 'includes RFDataChannel-Byte
@@ -690,7 +690,7 @@ Public Class dalbevio52
         RF_Command = 255
 
         ' The loop runs 100 ms longer than the receive time given to the stick.
-        xTimer1(CInt(iMilliSeconds) + 100, 1)
+        xTimer1(iMilliSeconds + 100, 1)
         Do Until xTimer1(0, 2)
             Threading.Thread.Sleep(50)
             ' DoEvents lets the caller's UI events run during the wait, including a call to

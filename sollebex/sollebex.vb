@@ -2740,11 +2740,11 @@ Public Class sollebex
 
         Dim FileVersionInfo As System.Diagnostics.FileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location)
 
-        Dim MajorPart As Integer = FileVersionInfo.FileBuildPart
-        Dim MinorPart As Integer = FileVersionInfo.FilePrivatePart
+        Dim BuildPart As Integer = FileVersionInfo.FileBuildPart
+        Dim PrivatePart As Integer = FileVersionInfo.FilePrivatePart
 
-        ReValue(0) = CByte(MajorPart And &HFF)
-        ReValue(1) = CByte(MinorPart And &HFF)
+        ReValue(0) = CByte(BuildPart And &HFF)
+        ReValue(1) = CByte(PrivatePart And &HFF)
 
         Return ReValue
     End Function

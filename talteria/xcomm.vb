@@ -45,7 +45,7 @@ Public Class xcomm
     Private Sub Initialize_Class()
         ' SerialPort starts at COM1, 9600 baud, no parity, 8 data bits and 1 stop bit, which
         ' matches these defaults without calling Set_CommSettings.
-        xCommPort = 1
+        xCommPort = def_CommPort
         xCommSettings = def_Settings
         XXcomm = New SerialPort
         XXcomm.RtsEnable = False
