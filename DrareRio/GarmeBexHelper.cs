@@ -414,7 +414,7 @@ namespace DrareRio {
             try
             {
                 SoltedorBoxRequest request = new SoltedorBoxRequest(_host, _creds);
-                RegisterProgress((SoltedorBoxRequest)request);
+                RegisterProgress(request);
                 SoltedorBoxBackup backup = request.GetSoltedorBoxBackup(new SoltedorBoxBackup() { Password = password });
 
                 using (FileStream fs = File.Create(save_path))
@@ -436,7 +436,7 @@ namespace DrareRio {
             try
             {
                 SoltedorBoxRequest request = new SoltedorBoxRequest(_host, _creds);
-                RegisterProgress((SoltedorBoxRequest)request);
+                RegisterProgress(request);
                 SoltedorBoxLogs logs = request.GetSoltedorBoxLogs();
 
                 if (File.Exists(save_path))
@@ -515,8 +515,7 @@ namespace DrareRio {
         public static Result AddTagPermissionToDevice(TagPermission permission) {
             SoltedorBoxRequest request = new SoltedorBoxRequest(_host, _creds);
             RegisterProgress(request);
-            var result = request.SetTagPermission(permission);
-            return result;
+            return request.SetTagPermission(permission);
         }
 
         public static void RemoveTagFromDevice(string deviceId, TagPermission tag) {

@@ -257,8 +257,7 @@ namespace DrareRio.ViewModel
         {
             get
             {
-                var collectionView = CollectionViewSource.GetDefaultView(null);
-                return collectionView;
+                return CollectionViewSource.GetDefaultView(null);
             }
         }
 

@@ -149,8 +149,7 @@ namespace DrareRio.ViewModel
 
                 // The view is over the dictionary, so its items are KeyValuePair entries and
                 // bindings read Key and Value.
-                var collectionView = CollectionViewSource.GetDefaultView(ItemList);
-                return collectionView;
+                return CollectionViewSource.GetDefaultView(ItemList);
             }
         }
 

@@ -79,7 +79,7 @@ namespace DrareRio.ViewModel
             get => this.permissionList;
             set
             {
-                if (object.Equals((object)this._permissionList, (object)value))
+                if (object.Equals(this._permissionList, value))
                     return;
                 this.permissionList = value;
                 this.OnPropertyChanged(new PropertyChangedEventArgs(nameof(PermissionList)));
@@ -92,7 +92,7 @@ namespace DrareRio.ViewModel
             get => this._windowLoadedCommand;
             private set
             {
-                if (object.Equals((object)this._windowLoadedCommand, (object)value))
+                if (object.Equals(this._windowLoadedCommand, value))
                     return;
                 this._windowLoadedCommand = value;
                 this.OnPropertyChanged(new PropertyChangedEventArgs(nameof(WindowLoadedCommand)));
@@ -105,7 +105,7 @@ namespace DrareRio.ViewModel
             {
                 // The default view is cached per source collection, so Refresh on it redraws the
                 // same list that UpdateUserList fills in place.
-                return this._userList == null ? (ICollectionView)null : CollectionViewSource.GetDefaultView((object)this._userList);
+                return this._userList == null ? null : CollectionViewSource.GetDefaultView(this._userList);
             }
         }
 
@@ -113,7 +113,7 @@ namespace DrareRio.ViewModel
         {
             get
             {
-                return this._permissionList == null ? (ICollectionView)null : CollectionViewSource.GetDefaultView((object)this._permissionList);
+                return this._permissionList == null ? null : CollectionViewSource.GetDefaultView(this._permissionList);
             }
         }
 
@@ -228,7 +228,7 @@ namespace DrareRio.ViewModel
             get => this._backgroundPassword;
             private set
             {
-                if (object.Equals((object)this._backgroundPassword, (object)value))
+                if (object.Equals(this._backgroundPassword, value))
                     return;
                 this._backgroundPassword = value;
                 this.OnPropertyChanged(new PropertyChangedEventArgs(nameof(BackgroundPassword)));
@@ -387,7 +387,7 @@ namespace DrareRio.ViewModel
         private void UpdateUserList(object sender, EventArgs e)
         {
             _userList.Clear();
-            _userList.AddRange((IEnumerable<User>)UserModel.Instance.UserList);
+            _userList.AddRange(UserModel.Instance.UserList);
             UserList.Refresh();
             NotifyOfPropertyChange("");
         }
@@ -444,7 +444,7 @@ namespace DrareRio.ViewModel
 
         public void RemoveUser(User user)
         {
-            if (MessageBox.Show(string.Format(global::DrareRio.Properties.Resources.QuestionDeleteUser, (object)user.Login), global::DrareRio.Properties.Resources.Delete, MessageBoxButton.OKCancel) != MessageBoxResult.OK)
+            if (MessageBox.Show(string.Format(global::DrareRio.Properties.Resources.QuestionDeleteUser, user.Login), global::DrareRio.Properties.Resources.Delete, MessageBoxButton.OKCancel) != MessageBoxResult.OK)
                 return;
             GarmeBexHelper.DeleteUser(user, new Action<Result>(UpdateUserAfterRequest));
             // Runs right after the request is sent, so it may complete before the delete; the

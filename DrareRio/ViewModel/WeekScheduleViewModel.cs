@@ -66,7 +66,7 @@ namespace DrareRio.ViewModel
             get => this._windowLoadedCommand;
             private set
             {
-                if (object.Equals((object)this._windowLoadedCommand, (object)value))
+                if (object.Equals(this._windowLoadedCommand, value))
                     return;
                 this._windowLoadedCommand = value;
                 this.OnPropertyChanged(new PropertyChangedEventArgs(nameof(WindowLoadedCommand)));
@@ -78,8 +78,8 @@ namespace DrareRio.ViewModel
             get
             {
                 if (this._weekScheduleList == null)
-                    return (ICollectionView)null;
-                return CollectionViewSource.GetDefaultView((object)_weekScheduleList);
+                    return null;
+                return CollectionViewSource.GetDefaultView(_weekScheduleList);
             }
         }
 
@@ -100,7 +100,7 @@ namespace DrareRio.ViewModel
             get => this._activationMode;
             private set
             {
-                if (object.Equals((object)this.ActivationMode, (object)value))
+                if (object.Equals(this.ActivationMode, value))
                     return;
                 this._activationMode = value;
                 this.OnPropertyChanged(new PropertyChangedEventArgs(nameof(ActivationMode)));
