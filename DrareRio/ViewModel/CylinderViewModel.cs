@@ -603,7 +603,7 @@ namespace DrareRio.ViewModel
                     _device?.Data?.Details?.FirmwareData?.FirmwareVersion,
                     NumberStyles.AllowDecimalPoint,
                     CultureInfo.GetCultureInfo("en-EN"),
-                    out val) && val >= 3.5)
+                    out val) && val >= DeviceEntity.DeviceOssMinVersion)
                 {
                     return Visibility.Visible;
                 }
@@ -619,7 +619,7 @@ namespace DrareRio.ViewModel
                     _device?.Data?.Details?.FirmwareData?.FirmwareVersion,
                     NumberStyles.AllowDecimalPoint,
                     CultureInfo.GetCultureInfo("en-EN"),
-                    out val) || val < 3.5)
+                    out val) || val < DeviceEntity.DeviceOssMinVersion)
                 {
                     return Visibility.Visible;
                 }
@@ -1341,7 +1341,7 @@ namespace DrareRio.ViewModel
             get
             {
                 // Pack id needs firmware 3.7 or later and API version 14 or later.
-                if (_device.FirmwareVersion >= 3.7 && _apiVersion >= 14)
+                if (_device.FirmwareVersion >= DeviceEntity.DevicePackidMinVersion && _apiVersion >= 14)
                 {
                     return Visibility.Visible;
                 }
@@ -1839,8 +1839,7 @@ namespace DrareRio.ViewModel
                 // Highest event Id first.
                 foreach (Event ev in _eventsHistory.OrderByDescending(num => num.Id))
                 {
-                    EventViewModel eventToAdd = new EventViewModel(ev);
-                    events.Add(eventToAdd);
+                    events.Add(new EventViewModel(ev));
                 }
             }
             EventsHistory = CollectionViewSource.GetDefaultView(events);

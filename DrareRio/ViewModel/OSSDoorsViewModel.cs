@@ -645,8 +645,8 @@ namespace DrareRio.ViewModel
             {
                 SiteId = SiteId,
                 DoorId = DoorId,
-                DefaultOpenDelay = !string.IsNullOrEmpty(DefaultOpenDelay) ? DefaultOpenDelay : "5",
-                ExtendedOpenDelay = !string.IsNullOrEmpty(ExtendedOpenDelay) ? ExtendedOpenDelay : "10",
+                DefaultOpenDelay = !string.IsNullOrEmpty(DefaultOpenDelay) ? DefaultOpenDelay : OSSDoor.DEFAULT_OPENING_TIME,
+                ExtendedOpenDelay = !string.IsNullOrEmpty(ExtendedOpenDelay) ? ExtendedOpenDelay : OSSDoor.DEFAULT_EXTENDED_OPENING_TIME,
                 Name = Name,
                 Description = Description
             };

@@ -24,8 +24,8 @@ namespace DrareRio.ViewModel
         private Dictionary<string, string> _memoryInfoList;
         private List<MountedElement> _montedElementList;
 
-        bool _componentVisibility = false;
-        bool _statusVisibility = false;
+        bool _componentsReceived = false;
+        bool _statusReceived = false;
 
         public SystemInfoViewModel()
         {
@@ -133,7 +133,7 @@ namespace DrareRio.ViewModel
                 mount.PartitionInfo.Total = ConvertToMo(mount.PartitionInfo.Total);
             }
 
-            _statusVisibility = true;
+            _statusReceived = true;
             NotifyOfPropertyChange(string.Empty);
         }
        
@@ -167,7 +167,7 @@ namespace DrareRio.ViewModel
 
             // This is set even when components is null, so a failed version request still ends the
             // loading state.
-            _componentVisibility = true;
+            _componentsReceived = true;
             NotifyOfPropertyChange(string.Empty);
         }
 
@@ -178,7 +178,7 @@ namespace DrareRio.ViewModel
         {
             get
             {
-                if (_componentVisibility && _statusVisibility)
+                if (_componentsReceived && _statusReceived)
                     return Visibility.Visible;
 
                 else
@@ -190,7 +190,7 @@ namespace DrareRio.ViewModel
         {
             get
             {
-                if (_componentVisibility && _statusVisibility)
+                if (_componentsReceived && _statusReceived)
                     return Visibility.Hidden;
 
                 else
