@@ -24,7 +24,6 @@ namespace DrareRio.ViewModel
     public class DateTimeViewModel: Screen, IShell
     {
         private DispatcherTimer _timer;
-        private Dispatcher _dispatcher;
         private List<Tuple<string, string>> _fromToList;
         private SoltedorBoxDST _domboxDST;
         #region attributselements
@@ -55,7 +54,6 @@ namespace DrareRio.ViewModel
         
         public DateTimeViewModel()
         {
-            _dispatcher = Dispatcher.CurrentDispatcher;
             _fromToList = new List<Tuple<string, string>>();
             var newThread = new Thread(OnWindowLoaded);
             newThread.Start();
@@ -428,9 +426,9 @@ namespace DrareRio.ViewModel
         {
             // Three independent reads. Each callback fills its own part of the screen, in whatever
             // order the replies arrive.
-            GarmeBexHelper.GetSoltedorBoxDST(dst => _dispatcher.BeginInvoke(new System.Action(() => BuildDST(dst))));
-            GarmeBexHelper.GetSoltedorBoxDateTime(datetime => _dispatcher.BeginInvoke(new System.Action(() => SetSoltedorBoxDateTime(datetime))));
-            GarmeBexHelper.GetSoltedorBoxNTP(ntp => _dispatcher.BeginInvoke(new System.Action(() => SetSoltedorBoxNTP(ntp))));
+            GarmeBexHelper.GetSoltedorBoxDST(dst => Execute.OnUIThread(() => BuildDST(dst)));
+            GarmeBexHelper.GetSoltedorBoxDateTime(datetime => Execute.OnUIThread(() => SetSoltedorBoxDateTime(datetime)));
+            GarmeBexHelper.GetSoltedorBoxNTP(ntp => Execute.OnUIThread(() => SetSoltedorBoxNTP(ntp)));
         }
 
         private void BuildDST(SoltedorBoxDST dst)

@@ -271,18 +271,16 @@ namespace DrareRio.ViewModel
 
         private void BuildWeekScheduleList(object obj, EventArgs e)
         {
-            if (!Application.Current.Dispatcher.CheckAccess())
+            Execute.OnUIThread(() =>
             {
-                Application.Current.Dispatcher.BeginInvoke(new System.Action(() => BuildWeekScheduleList(obj, e)));
-                return;
-            }
-            // Rebuilt in place so the cached default view keeps pointing at the same list.
-            _weekScheduleList.Clear();
-            foreach (var week in ScheduleModel.Instance.WeekSchedulelist)
-            {
-                _weekScheduleList.Add(new WeekViewModel(week));
-            }
-            WeekScheduleList.Refresh();
+                // Rebuilt in place so the cached default view keeps pointing at the same list.
+                _weekScheduleList.Clear();
+                foreach (var week in ScheduleModel.Instance.WeekSchedulelist)
+                {
+                    _weekScheduleList.Add(new WeekViewModel(week));
+                }
+                WeekScheduleList.Refresh();
+            });
         }
 
         public void RemoveWeekSchedule(WeekViewModel week_vm)
