@@ -300,7 +300,7 @@ L1:     Resume L0
         If u < 0 Then
             Set_DateTimeS_1970 = 0
         Else
-            Set_DateTimeS_1970 = (u And &HFFFFFFFF)
+            Set_DateTimeS_1970 = CInt(((u And &HFFFFFFFFL) Xor &H80000000L) - &H80000000L)
         End If
     End Function
     ''' <summary>
