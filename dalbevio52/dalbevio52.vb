@@ -145,7 +145,7 @@ Public Class dalbevio52
 
     Public Sub CleanUp()
         WriteLogFile("CleanUp")
-        If LogDllData Then
+        If LogDllData OrElse LogSerialPort Then
             If LogSerialPort Then
                 If Not xcomm Is Nothing Then
                     Try
@@ -496,7 +496,7 @@ Public Class dalbevio52
         End If
 
         PowTabledef = PATABLE8(_RF_PowerTx)
-        If _RF_PowerTx = 0 AndAlso _DestRFChannel = 2 Then
+        If _RF_PowerTx = 0 AndAlso RFChannel = 2 Then
             PowTabledef = "00.03.0F.27.50.C8.C5.C0"
         End If
 
