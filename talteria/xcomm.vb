@@ -325,7 +325,7 @@ Public Class xcomm
                 xtempo2 = GetTickCount()
                 ' A start tick above the current tick means the 32-bit tick counter wrapped, and
                 ' that counts as done. On True the start tick moves to now.
-                If xtemp > xtempo2 Or (xtempo2 - xtemp) >= xtempo Then
+                If xtemp > xtempo2 OrElse (xtempo2 - xtemp) >= xtempo Then
                     xtemp = xtempo2
                     Return True
                 End If
