@@ -282,7 +282,9 @@ OnErr:
         If listSock Is Nothing Then
             ' async mode not used
         ElseIf Handle = CInt(listSock.Handle()) Then
-            Return listSock
+            Dim taken As Socket = listSock
+            listSock = Nothing ' now owned by the caller
+            Return taken
         End If
         RaiseEvent xError(WSAENOTCONN, "<connection not available>", "Accept")
         Return Nothing
@@ -309,7 +311,9 @@ OnErr:
             RaiseEvent ConnectionRequest(CInt(listSock.Handle()))
             ' listSock only holds an accepted socket during ConnectionRequest; afterwards it
             ' belongs to whoever took it through Accept.
+            Dim pending As Socket = listSock ' not taken through Accept
             listSock = Nothing ' forget
+            If pending IsNot Nothing Then pending.Close()
         Loop
         ' Reached after an accept error. The listening socket stays open until xClose.
         xSocketState = SocketStateEnum.ssUndefined
@@ -355,6 +359,7 @@ OnErr:
             End Try
             ' The wsock is ready for read
             RaiseEvent DataArrival(cbRecv)
+            If recvThread IsNot Thread.CurrentThread Then Exit Sub ' closed from a handler
             ' wait for more data
         Loop
 
@@ -370,10 +375,10 @@ OnErr:
             End If
             wsock.Close()
             xSocketState = SocketStateEnum.ssClosed
+            wsock = Nothing
 
             RaiseEvent Close()
 
-            wsock = Nothing
         Catch exSE As SocketException
             xSocketState = SocketStateEnum.ssUndefined
             RaiseEvent xError(exSE.ErrorCode, exSE.Message, "ReceiveThread")
@@ -547,7 +552,8 @@ OnErr:
                             isConnected = True ' next actions SendTo
                         End If
                     Else ' Tcp
-                        isConnected = wsock.Connected
+                        Dim cur As Socket = wsock ' read once, the receive thread may clear it
+                        isConnected = cur IsNot Nothing AndAlso cur.Connected
                     End If
                     If isConnected Then
                         Try
@@ -735,6 +741,7 @@ OnErr:
             xdata = ""
         Else
             xdata = System.Text.Encoding.Default.GetString(recvBuffer, 0, cbRecv)
+            xdata = Left(xdata & Space(cbRecv), cbRecv)
             Dim chr1 As Integer
             Dim chr2 As Byte, i As Integer
             ' Mirrors the send loop: each received byte becomes exactly one character. For
@@ -775,7 +782,7 @@ OnErr:
             listThread = Nothing
         End If
         If recvThread IsNot Nothing Then
-            If recvThread.IsAlive Then
+            If recvThread.IsAlive AndAlso recvThread IsNot Thread.CurrentThread Then
                 recvThread.Abort()
             End If
             recvThread = Nothing

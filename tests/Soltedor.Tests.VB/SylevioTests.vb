@@ -136,8 +136,11 @@ Public Class SylevioTests
                 stream.ReadTimeout = 5000
                 Dim n As Integer = stream.Read(buffer, 0, buffer.Length)
                 Assert.Equal("OK HELLO", Encoding.ASCII.GetString(buffer, 0, n))
+                ' Bytes that the default code page reads as one character still give one character each.
+                stream.Write(New Byte() {&HC3, &HA9}, 0, 2)
+                Assert.True(server.Arrived.WaitOne(5000))
             End Using
-            Assert.Equal("HELLO", server.Received.ToString())
+            Assert.Equal("HELLO" & ChrW(&HC3) & ChrW(&HA9), server.Received.ToString())
         Finally
             server.Connection.xClose()
             server.Listener.xClose()
