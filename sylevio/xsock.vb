@@ -113,6 +113,7 @@ Private Sub CleanUp()
     If IPsock IsNot Nothing Then
         CloseSocket()
     End If
+    sConnected = False
     ' Clearing WS_Loaded makes the next PortOpen = True run the socket check again.
     WS_Loaded = False
 
@@ -210,13 +211,9 @@ Public Property PortOpen() As Boolean
                 DisconnectIP()
             ElseIf HasBytes Then
                 ' A socket that is readable but has no bytes waiting has been closed by the remote
-                ' side. When bytes are waiting, one xInput read probes the link, and its text is
-                ' not kept.
-                If InBufferCount > 0 Then
-                    If xInput = "" Then DisconnectIP()
-                Else
-                    DisconnectIP()
-                End If
+                ' side. When bytes are waiting, the link is still open and the bytes are left for
+                ' the caller.
+                If InBufferCount = 0 Then DisconnectIP()
             End If
         End If
         Return sConnected
@@ -552,6 +549,11 @@ Dim IPH  As IPHostEntry
             WS_ErrDesc = ex.Message
             CloseSocket()
             GoTo ConnectIP_Exit
+        Catch ex As System.FormatException
+            WS_ErrNumber = WSAEADDRNOTAVAIL
+            WS_ErrDesc = ex.Message & " (" & LocalIP2 & ")"
+            CloseSocket()
+            GoTo ConnectIP_Exit
         End Try
         LocalEP = Nothing
     End If
@@ -594,6 +596,12 @@ Dim IPH  As IPHostEntry
         Addr = IPAddress.Parse(RemoteIP)
         IPep = New IPEndPoint(addr, RemotePort)
         ipsock.Connect(IPep)
+    Catch ex As System.FormatException
+        WS_ErrNumber = WSAEADDRNOTAVAIL
+        WS_ErrDesc = ex.Message & " (" & RemoteIP & ")"
+        ConnectInProgress = False
+        CloseSocket()
+        GoTo ConnectIP_Exit
     Catch ex As Sockets.SocketException
         ' On a non-blocking socket, Connect reports WSAEWOULDBLOCK (10035) while the connection is
         ' still being made. Only other codes are real failures.
@@ -785,6 +793,7 @@ Private Function sendIP(ByVal cbSend As Integer, ByVal bOut() As Byte) As Boolea
 ' sends a block of bytes
 
 Dim i As Integer
+Dim sent As Integer
 
     If Not Check_Free(True) Then
         Exit Function
@@ -800,7 +809,10 @@ Dim i As Integer
     SendInProgress = True
 
     Try
-        IPsock.Send(bOut, cbSend, SocketFlags.None)
+        Do While sent < cbSend
+            sent = sent + IPsock.Send(bOut, sent, cbSend - sent, SocketFlags.None)
+            If sent < cbSend Then IPsock.Poll(90000, SelectMode.SelectWrite)
+        Loop
     Catch ex As Sockets.SocketException
         WS_ErrNumber = ex.ErrorCode
         WS_ErrDesc = ex.Message
@@ -872,8 +884,8 @@ End Function
 
 Private Function DisconnectIP() As Boolean
 
-    ' The socket is closed even when another call is busy, and the function always returns True.
-    DisconnectIP = Check_Free(true)   ' close regardless of result
+    ' The socket is not closed while another call is busy; then the function returns False.
+    If Not Check_Free(False) Then Exit Function
     CloseSocket()
     sConnected = false
     DisconnectIP = true

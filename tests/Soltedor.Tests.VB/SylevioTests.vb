@@ -36,6 +36,12 @@ Public Class SylevioTests
         sock.PortOpen = True
         Assert.True(sock.PortOpen)
         sock.Output = "OPEN" & Chr(&HE9)
+        Dim waited As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+        Do While sock.InBufferCount = 0 AndAlso waited.ElapsedMilliseconds < 5000
+            Thread.Sleep(20)
+        Loop
+        ' Reading PortOpen while the reply waits leaves the reply for xInput.
+        Assert.True(sock.PortOpen)
         Assert.Equal("ACK:OPEN" & Chr(&HE9), sock.xInput)
         server.Wait()
         ' The peer has closed: the port reads as closed.
@@ -80,6 +86,11 @@ Public Class SylevioTests
         sock.CommPort = port
         Assert.ThrowsAny(Of Exception)(Sub() sock.PortOpen = True)
         Assert.False(sock.PortOpen)
+        ' An octet above 255 passes the dotted check but is no address: an error, and the next connect is not refused as busy.
+        sock.Settings = "127.0.0.300"
+        Assert.Contains("127.0.0.300", Assert.ThrowsAny(Of Exception)(Sub() sock.PortOpen = True).Message)
+        sock.Settings = "127.0.0.1"
+        Assert.DoesNotContain("in progress", Assert.ThrowsAny(Of Exception)(Sub() sock.PortOpen = True).Message)
 
         ' Nothing arrives on a UDP socket: the receive times out after ReceiveTimeout passes.
         Using silent As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
