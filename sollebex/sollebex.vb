@@ -363,7 +363,7 @@ Public Class sollebex
     ''' </summary>
     Public Sub CleanUp()
         WriteLogFile("CleanUp")
-        If LogDllData = True AndAlso LogSerialPort = True Then
+        If LogSerialPort = True Then
             If xcomm IsNot Nothing Then
                 Try
                     If xcomm.IsOpen = True Then
