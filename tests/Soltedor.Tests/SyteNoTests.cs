@@ -310,7 +310,7 @@ namespace Soltedor.Tests
                 var routing = (RoutingReadResponse)connection.SendDialog(new RoutingReadRequest { Index = 1 }, true);
                 Assert.Equal("10.0.0.1:47119", routing.Daten.InterfaceDaten.ToString());
                 Assert.True(routing.CorrespondingPacket.PacketType.HasFlag(PacketType.Encrypted));
-                Assert.Contains("62.00BEEF01: RoutingReadRequest from 01.00000001", simulator.Output);
+                Assert.Contains("62.00BEEF01: RoutingReadRequest from 01.00000001", simulator.WaitFor(o => o.Contains("62.00BEEF01: RoutingReadRequest from 01.00000001")));
 
                 Assert.Throws<SocketException>(() => alive("62.0012AB34"));
             }
@@ -360,7 +360,7 @@ namespace Soltedor.Tests
                 Assert.Contains("# Events[0]:", info);
                 Assert.DoesNotContain("UTC Diff", info);
                 Assert.Contains("# [" + TypConvertierungen.ByteArrayToHexString(broadcast.AliveResponse.PublicKey, false), info);
-                Assert.Contains("62.0012AB34: EventReadRequest from 01.FFFFFFFF", simulator.Output);
+                Assert.Contains("62.0012AB34: EventReadRequest from 01.FFFFFFFF", simulator.WaitFor(o => o.Contains("62.0012AB34: EventReadRequest from 01.FFFFFFFF")));
             }
         }
     }
