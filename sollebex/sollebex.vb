@@ -1364,7 +1364,7 @@ Public Class sollebex
             Err.Raise(10003, , "Valid data length for GETDESFIREFILEDATA is 49 and not " & xLen)
         End If
         If LogDllData = True Then
-            WriteLogFile("  Data = " & sData)
+            WriteLogFile("  Data = " & Left(sData, 34) & "***" & Mid(sData, 99))
         End If
         dalbevio5.Set_DataAddr(xLen)
         dalbevio5.Set_DataHexBuf(sData)
@@ -1405,7 +1405,7 @@ Public Class sollebex
         If xLen <> 49 Then
             Err.Raise(10003, , "Valid data length for GETDESFIREFILEDATA is 49 and not " & xLen)
         End If
-        WriteLogFile("  Data = " & sData)
+        WriteLogFile("  Data = " & Left(sData, 34) & "***" & Mid(sData, 99))
         dalbevio5.Set_DataAddr(xLen)
         dalbevio5.Set_DataHexBuf(sData)
         If _RTI_AutoIncrPktCounter = True Then
@@ -1468,7 +1468,7 @@ Public Class sollebex
             Err.Raise(10003, , "Valid data length for SETDESFIREFILEDATA is " & xLen2 & " and not " & xLen)
         End If
         If LogDllData = True Then
-            WriteLogFile("  Data = " & sData)
+            WriteLogFile("  Data = " & Left(sData, 34) & "***" & Mid(sData, 99))
         End If
         dalbevio5.Set_DataAddr(xLen)
         dalbevio5.Set_DataHexBuf(sData)
@@ -1507,7 +1507,7 @@ Public Class sollebex
         If xLen < 50 Then
             Err.Raise(10003, , "Valid data length for SETDESFIREFILEDATA is >49 and not " & xLen)
         End If
-        WriteLogFile("  Data = " & sData)
+        WriteLogFile("  Data = " & Left(sData, 34) & "***" & Mid(sData, 99))
         dalbevio5.Set_DataAddr(xLen)
         dalbevio5.Set_DataHexBuf(sData)
         If _RTI_AutoIncrPktCounter = True Then
@@ -1564,7 +1564,7 @@ Public Class sollebex
             Err.Raise(10003, , "Valid data length for GETCLASSICSECTORDATA is 38 and not " & xLen)
         End If
         If LogDllData = True Then
-            WriteLogFile("  Data = " & sData)
+            WriteLogFile("  Data = " & Left(sData, 32) & "***" & Mid(sData, 77))
         End If
         dalbevio5.Set_DataAddr(xLen)
         dalbevio5.Set_DataHexBuf(sData)
@@ -1627,7 +1627,7 @@ Public Class sollebex
             Err.Raise(10003, , "Valid data length for SETCLASSICSECTORDATA is " & xLen2 & " and not " & xLen)
         End If
         If LogDllData = True Then
-            WriteLogFile("  Data = " & sData)
+            WriteLogFile("  Data = " & Left(sData, 32) & "***" & Mid(sData, 77))
         End If
         dalbevio5.Set_DataAddr(xLen)
         dalbevio5.Set_DataHexBuf(sData)

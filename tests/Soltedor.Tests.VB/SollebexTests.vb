@@ -171,6 +171,27 @@ Public Class SollebexTests
     End Sub
 
     <Fact>
+    Public Sub TransponderFileAndSectorPackets_AreLoggedWithTheirKeysMasked()
+        Dim logFile As String = My.Application.Info.DirectoryPath & "\sollebex_LogDllData.txt"
+        IO.File.Delete(logFile)
+        Environment.SetEnvironmentVariable("DC51_LOG_DLL_DATA", "txt")
+        Dim sol As sollebex.sollebex
+        Try
+            sol = Dalbevio52Tests.Master()
+        Finally
+            Environment.SetEnvironmentVariable("DC51_LOG_DLL_DATA", Nothing)
+        End Try
+        Dim key As Byte() = Enumerable.Repeat(CByte(&HA5), 16).ToArray()
+        sol.Build_TransponderFileReadData(New Byte(2) {}, 1, 0, 3, 9, &H4782E21801D80L, 0, 0, key, key)
+        sol.Build_TransponderSectorWriteData(1, New Byte(1) {}, 1, 0, 1, 9, &H4782E21801D80L, 0, 0, key.Take(6).ToArray(), key, New Byte(15) {})
+        Dim log As String = IO.File.ReadAllText(logFile)
+        IO.File.Delete(logFile)
+        Assert.Contains("  Data = 000000010000030904782E21801D800000***" & vbCrLf, log)
+        Assert.Contains("  Data = 0100000100010904782E21801D800000***" & New String("0"c, 32) & vbCrLf, log)
+        Assert.DoesNotContain("A5", log)
+    End Sub
+
+    <Fact>
     Public Sub TimeZone_OffsetsAndSummerTimesOfAZone_GoIntoTheRtcConfigPacket()
         Dim sol As sollebex.sollebex = Dalbevio52Tests.Master()
         Dim name As String = ""
