@@ -82,9 +82,7 @@ namespace SOLTEDOR.Dialogs.Mifare.Transponder
         /// <param name="reader"></param>
         public override void FillFromByteData(SoltedorBinaryReader reader)
         {
-            // The parse begins with a status byte that BuildByteData never writes, so what it
-            // reads is one byte longer than what it sends.
-            ReadStatusByte(reader);
+            // This parse mirrors BuildByteData with no status byte.
             TransponderTyp = reader.ReadByte();
             TransponderUID = reader.ReadBytes(7);
             ApplicationId = reader.ReadBytes(3);
