@@ -8,7 +8,7 @@ namespace SOLTEDOR.Dialogs.Mifare
     /// </summary>
     public class SpsHeaderWriteRequest : SoltedorDialog
     {
-        public SpsHeaderWriteRequest() : base(DialogCommand, SoltedorDialogAccessRightFlags.Readable | SoltedorDialogAccessRightFlags.AccessibleOnOEMChannel | SoltedorDialogAccessRightFlags.AccessibleOnManuChannel)
+        public SpsHeaderWriteRequest() : base(DialogCommand, SoltedorDialogAccessRightFlags.Writable | SoltedorDialogAccessRightFlags.AccessibleOnOEMChannel | SoltedorDialogAccessRightFlags.AccessibleOnManuChannel)
         {
             // Daten must be set before building or parsing, since both delegate to it directly.
             Daten = new SpsHeaderWriteDataset();

@@ -436,6 +436,19 @@ namespace Soltedor.Tests
             Assert.StartsWith("EBC1" + "000000 01 0000 03 09".Replace(" ", "") + Uid, Hex(written));
             Assert.Equal(2 + 193, written.Length);
             Assert.Equal(StatusCode.Success, Parse<TransponderWriteDesFireResponse>("00").Status);
+
+            // A key change reads back what it writes, field for field.
+            var change = new ChangeKeyDesfireRequest { TransponderTyp = 9, TransponderUID = H(Uid), ChangeKeyNumber = 1, OldKey = Enumerable.Repeat((byte)0x11, 24).ToArray() };
+            var changed = Parse<ChangeKeyDesfireRequest>(Hex(change.BuildLayer7Data().Skip(2).ToArray()));
+            Assert.Equal(Uid, Hex(changed.TransponderUID));
+            Assert.Equal(change.OldKey, changed.OldKey);
+        }
+
+        [Fact]
+        public void RightsChecker_RefusesAWriteDialogToReadRights()
+        {
+            var checker = new SOLTEDOR.Communication.DialogRightsChecker(null, SoltedorDialogAccessRightFlags.Readable);
+            Assert.Throws<UnauthorizedAccessException>(() => checker.SendDialog(new SpsHeaderWriteRequest()));
         }
 
         [Fact]
