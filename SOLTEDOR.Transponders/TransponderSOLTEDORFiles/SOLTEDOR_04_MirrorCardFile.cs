@@ -37,8 +37,8 @@ namespace SOLTEDOR.Transponders.TransponderSOLTEDORFiles
             this.Week_Shedule = 0;
             this.SF_Byte = 0;
             this.SPS = 0;
-            // 231 bytes pad the file out to byte 253.
-            this.FutureUse = new byte[231];
+            // 232 bytes pad the file out to byte 253.
+            this.FutureUse = new byte[232];
         }
 
         /// <summary>
@@ -74,7 +74,7 @@ namespace SOLTEDOR.Transponders.TransponderSOLTEDORFiles
             this.Week_Shedule = reader.ReadByte();
             this.SF_Byte = reader.ReadByte();
             this.SPS = reader.ReadByte();
-            this.FutureUse = reader.ReadBytes(231);
+            this.FutureUse = reader.ReadBytes(232);
             // The base call reads the 2-byte CRC that follows the data. The CRC is stored as read
             // and not checked here.
             base.FillFromByteData(reader);
@@ -210,8 +210,8 @@ namespace SOLTEDOR.Transponders.TransponderSOLTEDORFiles
 
             set
             {
-                if (value.Length != 231)
-                    throw new ArgumentOutOfRangeException("value", "FutureUse length must by 231 not " + value.Length.ToString());
+                if (value.Length != 232)
+                    throw new ArgumentOutOfRangeException("value", "FutureUse length must by 232 not " + value.Length.ToString());
                 Byte22_to_Byte253_FutureUse = value;
             }
         }

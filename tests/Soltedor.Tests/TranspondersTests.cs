@@ -128,6 +128,7 @@ namespace Soltedor.Tests
                 Valid_To = new byte[] { 4, 5, 6 },
             };
             byte[] bytes = mirror.BuildByteData();
+            Assert.Equal(254 + 2, bytes.Length);
             Assert.Equal(new byte[] { 3, 2, 1, 6, 5, 4 }, bytes.Skip(13).Take(6).ToArray());
 
             var read = ParseBack(mirror, new SOLTEDOR_04_MirrorCardFile(new Transponder(TransponderTypeIdentifier.NULL, new byte[7])));
