@@ -248,8 +248,7 @@ namespace SOLTEDOR.ZalraTia
             this.OutputWrite("# Authoritys[" + this.PermissionCounts.Count + "/" + this.PermissionCounts.CountMax + "]", true);
             foreach (PermissionDataset PB in this.Permissions)
             {
-                // The printed "to" date is GueltigVon, the same field as "from".
-                this.OutputWrite("# card "+TypConvertierungen.ByteToHexString(PB.TransponderTyp) + "." + TypConvertierungen.ByteArrayToHexString(PB.TransponderUID, false) + " from " + PB.GueltigVon.ToString() + " to " + PB.GueltigVon.ToString() + " WS " + PB.Wochenplan + " SF " + PB.Sonderfunktion + " SPS " + PB.SPSBits + " AuthMode [" + PB.AuthMode.ToString() + "]", true);
+                this.OutputWrite("# card "+TypConvertierungen.ByteToHexString(PB.TransponderTyp) + "." + TypConvertierungen.ByteArrayToHexString(PB.TransponderUID, false) + " from " + PB.GueltigVon.ToString() + " to " + PB.GueltigBis.ToString() + " WS " + PB.Wochenplan + " SF " + PB.Sonderfunktion + " SPS " + PB.SPSBits + " AuthMode [" + PB.AuthMode.ToString() + "]", true);
             }
             this.OutputWrite("# ", true);
             this.OutputWrite("# DevicePublicKey : ", true);

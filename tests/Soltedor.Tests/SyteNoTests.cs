@@ -346,7 +346,7 @@ namespace Soltedor.Tests
                 device.WeeklyScheduleCount = programmer.ReadWeeklyScheduleCount(device);
                 device.SpecialTransponders = new List<SpecialTransponderDataset>();
                 device.SpecialDays = new List<VacationDataset>();
-                device.Permissions = new List<PermissionDataset>();
+                device.Permissions = new List<PermissionDataset> { new PermissionDataset { GueltigVon = new DateTime(2030, 1, 1), GueltigBis = new DateTime(2031, 6, 30) } };
                 device.DailySchedules = new List<DailyScheduleDataset>();
                 device.WeeklySchedules = new List<WeeklyScheduleDataset>();
                 device.OutputDeleteFile();
@@ -358,6 +358,7 @@ namespace Soltedor.Tests
                 Assert.Contains("# Firmware Version                  : 2.6", info);
                 Assert.Contains("# Crypto                            : NO", info);
                 Assert.Contains("# Events[0]:", info);
+                Assert.Contains(" to " + new DateTime(2031, 6, 30) + " ", info);
                 Assert.DoesNotContain("UTC Diff", info);
                 Assert.Contains("# [" + TypConvertierungen.ByteArrayToHexString(broadcast.AliveResponse.PublicKey, false), info);
                 Assert.Contains("62.0012AB34: EventReadRequest from 01.FFFFFFFF", simulator.WaitFor(o => o.Contains("62.0012AB34: EventReadRequest from 01.FFFFFFFF")));
