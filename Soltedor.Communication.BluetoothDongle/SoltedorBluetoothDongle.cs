@@ -225,11 +225,11 @@ namespace Soltedor.Communication.BluetoothDongle
         /// <param name="arg">The arguments from the procedure completed event.</param>
         protected override void ble_evt_attclient_procedure_completed(ble_msg_attclient_procedure_completed_evt_t arg)
         {
-            // The warning does not stop the lookup below, which throws KeyNotFoundException for an
-            // unknown connection.
+            // An event for a connection already removed (after a disconnect) is logged and dropped.
             if (!Connections.ContainsKey(arg.connection))
             {
                 logger.Warn("Stick {0}: No connection for the procedure completed event. Connection: {1}", ComPort, arg.connection);
+                return;
             }
 
             // Tells the connection that its pending GATT procedure has finished.
@@ -248,10 +248,10 @@ namespace Soltedor.Communication.BluetoothDongle
             // The handle and the reversed UUID form one attribute entry for that connection.
             var attribute = new BleAttribute() { Handle = arg.chrhandle, Uuid = arg.uuid };
 
-            // Only a warning: the lookup below still throws for an unknown connection.
             if (!Connections.ContainsKey(arg.connection))
             {
                 logger.Warn("Stick {0}: No connection to set the found attribute.", ComPort);
+                return;
             }
 
             var connection = Connections[arg.connection];
@@ -270,11 +270,11 @@ namespace Soltedor.Communication.BluetoothDongle
             var reversed_uuid = uuid.Reverse().ToArray();
             var service = new BleService() { Uuid = reversed_uuid, Start = arg.start, End = arg.end };
 
-            // As in the other handlers, an unknown connection is only logged and the lookup below
-            // throws.
+            // As in the other handlers, an event for an unknown connection is logged and dropped.
             if (!Connections.ContainsKey(arg.connection))
             {
                 logger.Warn("Stick {0}: No connection for the procedure completed event.", ComPort);
+                return;
             }
 
             var connection = Connections[arg.connection];

@@ -52,6 +52,7 @@ namespace Soltedor.Tests
             public readonly List<string> Commands = new List<string>();
             public RecordingDongle() : base("COM7", false) { }
             protected override void log(string msg) => Commands.Add(msg);
+            public void ProcedureCompleted(int connection) => ble_evt_attclient_procedure_completed(new ble_msg_attclient_procedure_completed_evt_t { connection = connection });
         }
 
         [Fact]
@@ -62,6 +63,14 @@ namespace Soltedor.Tests
             dongle.Close();
 
             Assert.Contains(dongle.Commands, c => c.StartsWith("Command gap_set_scan_parameters interval 64 window 600 "));
+        }
+
+        [Fact]
+        public void Events_ForAConnectionAlreadyRemoved_AreDropped()
+        {
+            var dongle = new RecordingDongle();
+            dongle.Close();
+            dongle.ProcedureCompleted(5);
         }
 
         [Fact]
