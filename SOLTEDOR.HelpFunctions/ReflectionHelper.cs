@@ -56,7 +56,7 @@ namespace SOLTEDOR.HelpFunctions.Tools
         /// string strPropName = ReflectionHelper.GetPropertyName<MyForm>(x => x.TextBox1.Text);
         /// strPropName = "Text"
         /// </summary>
-        public static string GetPropertyName<T>(Expression<Action<T>> propExpression)
+        public static string GetPropertyName<T>(Expression<Func<T, object>> propExpression)
         {
             return GetPropertyInfo<T>(propExpression).Name;
         }
@@ -72,11 +72,11 @@ namespace SOLTEDOR.HelpFunctions.Tools
         /// string strPropName = ReflectionHelper.GetPropertyName<MyForm>(x => x.TextBox1.Text);
         /// strPropName = "Text"
         /// </summary>
-        public static MemberInfo GetPropertyInfo<T>(Expression<Action<T>> propExpression)
+        public static MemberInfo GetPropertyInfo<T>(Expression<Func<T, object>> propExpression)
         {
             // Only the outermost member is returned, so x => x.A.B gives B; method calls and
-            // indexers are rejected.
-            var memberEx = propExpression.Body as MemberExpression;
+            // indexers are rejected. A value-type property comes boxed, inside a Convert.
+            var memberEx = ((propExpression.Body as UnaryExpression)?.Operand ?? propExpression.Body) as MemberExpression;
             if (memberEx == null)
             {
                 throw new ArgumentException("Im Lambda-Ausdruck dürfen nur Properties verwendet werden.");

@@ -150,6 +150,13 @@ namespace Soltedor.Tests
         }
 
         [Fact]
+        public void ReflectionHelper_NamesThePropertyOfALambda()
+        {
+            Assert.Equal("Message", ReflectionHelper.GetPropertyName<Exception>(e => e.Message));
+            Assert.Equal("Length", ReflectionHelper.GetPropertyName<string>(s => s.Length));
+        }
+
+        [Fact]
         public void UserMessageConsole_PrintsToTheConsole()
         {
             TextWriter original = Console.Out;
