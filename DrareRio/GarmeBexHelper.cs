@@ -525,7 +525,9 @@ namespace DrareRio {
 
         public static async void Reboot() {
             using (var handler = new HttpClientHandler()) {
-                handler.ServerCertificateCustomValidationCallback = (message, cert, chain, errors) => { return true; };
+                // Accepts any certificate only where GarmeBex's own requests do.
+                if (!GarmeBex.Net.CerticateValidationPolicyConfigurator.IsSecure)
+                    handler.ServerCertificateCustomValidationCallback = (message, cert, chain, errors) => { return true; };
                 using (var client = new HttpClient(handler)) {
                     string credentials = Convert.ToBase64String(
                         Encoding.ASCII.GetBytes(string.Format("{0}:{1}", _creds.UserName, _creds.Password)));
@@ -547,7 +549,9 @@ namespace DrareRio {
 
         public static async void ServiceReboot() {
             using (var handler = new HttpClientHandler()) {
-                handler.ServerCertificateCustomValidationCallback = (message, cert, chain, errors) => { return true; };
+                // Accepts any certificate only where GarmeBex's own requests do.
+                if (!GarmeBex.Net.CerticateValidationPolicyConfigurator.IsSecure)
+                    handler.ServerCertificateCustomValidationCallback = (message, cert, chain, errors) => { return true; };
                 using (var client = new HttpClient(handler)) {
                     string credentials = Convert.ToBase64String(
                         Encoding.ASCII.GetBytes(string.Format("{0}:{1}", _creds.UserName, _creds.Password)));
