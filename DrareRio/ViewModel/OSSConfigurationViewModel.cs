@@ -367,6 +367,12 @@ namespace DrareRio.ViewModel
                 {
                     Aid = AID,
                     Key = !string.IsNullOrEmpty(DesfireKey) ? DesfireKey : null
+                },
+                MifareClassic = new MIFAREClassic
+                {
+                    StartBlock = StartBlock,
+                    Key = !string.IsNullOrEmpty(MifareKey) ? MifareKey : null,
+                    KeyType = !string.IsNullOrEmpty(MifareKeyType) ? MifareKeyType : null
                 }
             };
 
