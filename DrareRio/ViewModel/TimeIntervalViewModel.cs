@@ -142,8 +142,7 @@ namespace DrareRio.ViewModel
 
         /// <summary>
         /// Start must not be after end, and equal times pass. An end hour above 23 is allowed only
-        /// with minute 0, so 24:00 passes and 24:15 is refused. After a refusal IsValid keeps its
-        /// previous value.
+        /// with minute 0, so 24:00 passes and 24:15 is refused. A refusal clears IsValid.
         /// </summary>
         public void SelectionChanged(TimeInterval interval)
         {
@@ -153,6 +152,7 @@ namespace DrareRio.ViewModel
                     || (SelectedHourFrom == SelectedHourTo && SelectedMinuteFrom > SelectedMinuteTo)
                     || (SelectedHourTo > 23 && SelectedMinuteTo > 0))
                 {
+                    IsValid = false;
                     MessageBox.Show(Properties.Resources.ErrorInvalidValueTimespan);
                 }
                 else
