@@ -2636,13 +2636,13 @@ Public Class sollebex
 
 
         If dalbevio5.Build_CommandData(_RTI_dstDeviceTyp, _RTI_dstDeviceSNr, "J6", _RTI_pkt_counter, ToV, _RTI_pkt_type, rdata) = False Then
-            Return bPacket
+            Return Nothing
         End If
 
 
         Dim xToCheck As Integer = rdata.Length
         If xToCheck < 2 Then
-            Return bPacket
+            Return Nothing
         End If
         ReDim bPacket(0 To xToCheck - 2)
         Dim j As Integer = -1
@@ -2691,13 +2691,13 @@ Public Class sollebex
 
 
         If dalbevio5.Build_CommandData(_RTI_dstDeviceTyp, _RTI_dstDeviceSNr, "J6", _RTI_pkt_counter, ToV, _RTI_pkt_type, rdata) = False Then
-            Return bPacket
+            Return Nothing
         End If
 
 
         Dim xToCheck As Integer = rdata.Length
         If xToCheck < 2 Then
-            Return bPacket
+            Return Nothing
         End If
         ReDim bPacket(0 To xToCheck - 2)
         Dim j As Integer = -1
