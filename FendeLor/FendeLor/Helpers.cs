@@ -60,8 +60,9 @@ namespace FendeLor
 
             foreach (PropertyInfo prop in properties)
             {
-                // Arrays are not read; the handler gets the placeholder text in their place.
-                if (prop.PropertyType.IsArray)
+                // Arrays, indexers and write-only properties are not read; the handler gets the
+                // placeholder text in their place.
+                if (prop.PropertyType.IsArray || prop.GetIndexParameters().Length > 0 || !prop.CanRead)
                 {
                     // A handler returning false stops the whole visit, not just this property.
                     if (!vh(prop.Name, prop.PropertyType, "<not displayed>"))

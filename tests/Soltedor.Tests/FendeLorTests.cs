@@ -21,6 +21,12 @@ namespace Soltedor.Tests
         public int Counter;
     }
 
+    public class IndexedSample
+    {
+        public int this[int i] => i;
+        public string Secret { set { } }
+    }
+
     public class SampleConfigManager : ConfigManagerBase<SampleConfig>
     {
     }
@@ -128,6 +134,10 @@ namespace Soltedor.Tests
             Helpers.VisitObject(new SampleConfig(), (name, type, value) => { seen[name] = type; return true; });
             Assert.Equal(typeof(string), seen["Name"]);
             Assert.Equal(typeof(int), seen["Counter"]);
+            // An indexer and a write-only property are visited without being read.
+            Helpers.VisitObject(new IndexedSample(), (name, type, value) => { seen[name] = type; return true; });
+            Assert.Equal(typeof(string), seen["Secret"]);
+            Assert.Equal(typeof(int), seen["Item"]);
         }
 
         [Fact]
