@@ -633,19 +633,24 @@ namespace Soltedor.Communication.BluetoothDongle
                 if (diff.TotalMilliseconds < NotificationThrottlingTimeInMilliseconds) return;
             }
 
-            // Check if the flag is set not to resend the same device multiple times.
-            var alreadyNotified = NotifiedDevices.Contains(device.AddressString);
-            // With OnlyNotifyFoundDeviceOnce off, a device is reported again on each later packet,
-            // limited only by throttling.
-            if (OnlyNotifyFoundDeviceOnce && alreadyNotified) return;
-            
-            // The device has to be in the way so notify the callback.
-            device.LastNotified = DateTime.Now;
+            // Checked and marked under the lock, as scan responses are processed on several
+            // thread-pool workers at once.
+            lock (AdvertisementLock)
+            {
+                // Check if the flag is set not to resend the same device multiple times.
+                var alreadyNotified = NotifiedDevices.Contains(device.AddressString);
+                // With OnlyNotifyFoundDeviceOnce off, a device is reported again on each later packet,
+                // limited only by throttling.
+                if (OnlyNotifyFoundDeviceOnce && alreadyNotified) return;
 
-            // The timestamp and the set are updated before the callback, so a slow callback still
-            // counts as notified.
-            if (!NotifiedDevices.Contains(device.AddressString))
-                NotifiedDevices.Add(device.AddressString);
+                // The device has to be in the way so notify the callback.
+                device.LastNotified = DateTime.Now;
+
+                // The timestamp and the set are updated before the callback, so a slow callback still
+                // counts as notified.
+                if (!NotifiedDevices.Contains(device.AddressString))
+                    NotifiedDevices.Add(device.AddressString);
+            }
 
             // The callback runs on a thread-pool thread, not on the caller's thread.
             DeviceAdvertisementFound(device);
