@@ -56,6 +56,8 @@ namespace DrareRio.Manager {
 
     public void Restart() {
       _timer.Stop();
+      // After Stop the queue is made anew, as Init does.
+      if (_allEvents == null) _allEvents = new Queue<EventViewModel>();
 
       // The old subscription is cancelled before a new one is made, so only one stream feeds
       // EventReceivedRoutine.
@@ -109,8 +111,8 @@ namespace DrareRio.Manager {
         _cancelToken = null;
       }
 
-      // After Stop, AllEvents, ClearEvent, Restart and any event still arriving will fail on the
-      // null queue until Init runs.
+      // After Stop, AllEvents, ClearEvent and any event still arriving will fail on the null queue
+      // until Init or Restart runs.
       _allEvents = null;
 
       Logger.Info("The software stop listenning to the dom bridge events.");

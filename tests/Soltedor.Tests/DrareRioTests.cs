@@ -193,10 +193,11 @@ namespace Soltedor.Tests
                 Assert.DoesNotContain("SoltedorBoxAlive", shown);
                 Assert.Contains("SoltedorDeviceDeniedUnauthorised", shown);
 
-                // A reconnection is listed at this PC's time.
+                // A reconnection, also after a stop, is listed at this PC's time.
                 while (received.TryTake(out _)) { }
                 InZone("Asia/Tokyo", () =>
                 {
+                    EventsManager.Instance.Stop();
                     Run(EventsManager.Instance.Restart);
                     Assert.True(received.TryTake(out var restart, Wait));
                     Assert.InRange(restart.When, DateTime.Now.AddMinutes(-1), DateTime.Now.AddMinutes(1));
