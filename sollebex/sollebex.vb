@@ -46,7 +46,7 @@ Public Class sollebex
         End Function
 
         Public Sub Clear()
-            TagesplanArrayList.Clear()
+            If TagesplanArrayList IsNot Nothing Then TagesplanArrayList.Clear()
             TagesplanArrayList = Nothing
         End Sub
 
@@ -136,7 +136,7 @@ Public Class sollebex
         End Function
 
         Public Sub Clear()
-            WochenplanArrayList.Clear()
+            If WochenplanArrayList IsNot Nothing Then WochenplanArrayList.Clear()
             WochenplanArrayList = Nothing
         End Sub
 
@@ -184,7 +184,7 @@ Public Class sollebex
         End Function
 
         Public Sub Clear()
-            FerienArrayList.Clear()
+            If FerienArrayList IsNot Nothing Then FerienArrayList.Clear()
             FerienArrayList = Nothing
         End Sub
     End Structure
@@ -210,7 +210,7 @@ Public Class sollebex
         End Function
 
         Public Sub Clear()
-            BerechtigungArrayList.Clear()
+            If BerechtigungArrayList IsNot Nothing Then BerechtigungArrayList.Clear()
             BerechtigungArrayList = Nothing
         End Sub
     End Structure

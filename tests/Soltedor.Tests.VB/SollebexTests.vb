@@ -96,6 +96,14 @@ Public Class SollebexTests
     End Sub
 
     <Fact>
+    Public Sub Lists_NeverFilled_ClearAsEmpty()
+        Dim unfilledDays As New sollebex.sollebex.TagesplanArrayStructure, unfilledWeeks As New sollebex.sollebex.WochenplanArrayStructure
+        Dim unfilledHolidays As New sollebex.sollebex.FerienArrayStructure, unfilledPermissions As New sollebex.sollebex.BerechtigungArrayStructure
+        unfilledDays.Clear() : unfilledWeeks.Clear() : unfilledHolidays.Clear() : unfilledPermissions.Clear()
+        Assert.Equal(0, unfilledDays.Count() + unfilledWeeks.Count() + unfilledHolidays.Count() + unfilledPermissions.Count())
+    End Sub
+
+    <Fact>
     Public Sub Holidays_GoByDateAfterTheirDeleteAll()
         Dim holidays As New sollebex.sollebex.FerienArrayStructure
         holidays.Add(New sollebex.sollebex.FerienStructure With {.dtFerienBeginn = #12/24/2026#, .dtFerienEnde = #1/6/2027#, .iFerienLevel = 2})
