@@ -126,9 +126,9 @@ namespace Soltedor.Communication.BluetoothDongle
         private bool IsBaseLogFilteringActive = true;
 
         /// <summary>
-        /// Indicator if the stick is currently within an advertisement scan processing function.
+        /// Number of workers currently within an advertisement scan processing function.
         /// </summary>
-        private bool AdvertisementInProcess = false;
+        private int AdvertisementInProcess = 0;
 
         /// <summary>
         /// Indicator if the stick is currently listening for advertisements.
@@ -418,7 +418,12 @@ namespace Soltedor.Communication.BluetoothDongle
         {
             // Parsing runs on a thread-pool thread so the stick's event loop is not blocked;
             // because of this, several responses may be processed at the same time.
-            ThreadPool.QueueUserWorkItem(state => ProcessScanResponse(arg));
+            ThreadPool.QueueUserWorkItem(state =>
+            {
+                Interlocked.Increment(ref AdvertisementInProcess);
+                try { ProcessScanResponse(arg); }
+                finally { Interlocked.Decrement(ref AdvertisementInProcess); }
+            });
         }
 
          /// <summary>
@@ -685,15 +690,15 @@ namespace Soltedor.Communication.BluetoothDongle
         public IEnumerable<BleDevice> StopListeningForAdvertisements()
         {
             logger.Debug("Stick {0}: Stopping Listening...", ComPort);
-            // Cleared first so workers stop reporting; then waits up to about 1000 sleeps for a
-            // running one.
+            // Cleared first so workers stop reporting; then waits up to about 1000 sleeps for
+            // running ones.
             ListeningForAdvertisements = false;
 
             // Wait until other processes are finished (max 1 s)
             for (int i = 0; i < 1000; i++)
             {
                 Thread.Sleep(SleepTime);
-                if (!AdvertisementInProcess) break;
+                if (AdvertisementInProcess == 0) break;
             }
 
             // void the other gap procedures first.

@@ -53,6 +53,7 @@ namespace Soltedor.Tests
             public RecordingDongle() : base("COM7", false) { }
             protected override void log(string msg) => Commands.Add(msg);
             public void ProcedureCompleted(int connection) => ble_evt_attclient_procedure_completed(new ble_msg_attclient_procedure_completed_evt_t { connection = connection });
+            public void ScanResponse(int packetType, byte[] data) => ble_evt_gap_scan_response(new ble_msg_gap_scan_response_evt_t { packet_type = packetType, sender = new bd_addr(), address_type = 1, data = data });
         }
 
         [Fact]
@@ -63,6 +64,25 @@ namespace Soltedor.Tests
             dongle.Close();
 
             Assert.Contains(dongle.Commands, c => c.StartsWith("Command gap_set_scan_parameters interval 64 window 600 "));
+        }
+
+        [Fact]
+        public void StoppingTheScan_WaitsForAResponseStillInProcess()
+        {
+            var dongle = new RecordingDongle();
+            var reporting = new System.Threading.ManualResetEventSlim();
+            bool reported = false;
+            dongle.DeviceAdvertisementFound = device => { reporting.Set(); System.Threading.Thread.Sleep(300); reported = true; };
+            dongle.StartListeningForAdvertisements();
+            // The advertisement of 66.00ABCDEF, then its scan response, each 23 bytes.
+            dongle.ScanResponse(0, new byte[] { 13, 0xFF, 0, 0, 0x66, 0x00, 0xAB, 0xCD, 0xEF, 0, 0, 0, 1, 0, 8, 0x09, 0, 0, 0, 0, 0, 0, 0 });
+            dongle.ScanResponse(4, new byte[] { 22, 0xFF }.Concat(new byte[21]).ToArray());
+            Assert.True(reporting.Wait(5000));
+
+            var found = dongle.StopListeningForAdvertisements();
+            dongle.Close();
+            Assert.True(reported);
+            Assert.Equal("66.00ABCDEF", found.Single().SoltedorAddress.ToString());
         }
 
         [Fact]
