@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.Linq;
 using NLog;
 using System.Threading;
@@ -668,12 +669,12 @@ namespace Soltedor.Communication.BluetoothDongle
         /// <returns>An IEnumerable of all SOLTEDOR BleDevices.</returns>
         public IEnumerable<BleDevice> FindSoltedorDevices(int timeout = 3000)
         {
-            // Blocks the caller for about the timeout; with a 1 ms sleep, 3000 gives about 3000
-            // Sleep calls, often longer because of timer resolution.
+            // Blocks the caller for about the timeout, measured by the clock and not by the number
+            // of 1 ms sleeps, which timer resolution can make much longer.
             StartListeningForAdvertisements();
 
             // Wait until the time to find others has run out.
-            for (int i = 0; i < timeout / SleepTime; i++)
+            for (var waited = Stopwatch.StartNew(); waited.ElapsedMilliseconds < timeout; )
             {
                 Thread.Sleep(SleepTime);
             }
@@ -690,12 +691,11 @@ namespace Soltedor.Communication.BluetoothDongle
         public IEnumerable<BleDevice> StopListeningForAdvertisements()
         {
             logger.Debug("Stick {0}: Stopping Listening...", ComPort);
-            // Cleared first so workers stop reporting; then waits up to about 1000 sleeps for
-            // running ones.
+            // Cleared first so workers stop reporting; then waits up to 1 s for running ones.
             ListeningForAdvertisements = false;
 
             // Wait until other processes are finished (max 1 s)
-            for (int i = 0; i < 1000; i++)
+            for (var waited = Stopwatch.StartNew(); waited.ElapsedMilliseconds < 1000; )
             {
                 Thread.Sleep(SleepTime);
                 if (AdvertisementInProcess == 0) break;
