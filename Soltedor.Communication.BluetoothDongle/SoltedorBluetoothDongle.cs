@@ -987,7 +987,7 @@ namespace Soltedor.Communication.BluetoothDongle
             {
                 if (disposing)
                 {
-                    // Only the wait event is released; the serial port needs Close().
+                    Close();
                     ConnectEvent.Dispose();
                 }
 
