@@ -44,7 +44,7 @@ namespace DrareRio.ViewModel
 		}
 		public Visibility OnLineSwitchVisibility { get; } = Visibility.Hidden;
 		public Visibility OffLineSwitchVisibility { get; } = Visibility.Hidden;
-        public ICollectionView OnlineRfnms { get; }
+        public ICollectionView OnlineRfnms => CollectionViewSource.GetDefaultView(_onlineRfnms);
         public ICollectionView TagPermissions => CollectionViewSource.GetDefaultView(_tagPermissions);
 		/// <summary>
 		/// Only unchecking has an effect here: a false value stops auto-detection, while setting
