@@ -280,6 +280,7 @@ namespace DrareRio.ViewModel
                 }
             }
             #endregion
+            _daySheduleIndexToDelete = day.IndexDay;
             if (day.TimeSpan.Count > 0)
             {
                 var mday = _dayList.Where(t => t.IndexDay == day.IndexDay).FirstOrDefault();
@@ -290,14 +291,12 @@ namespace DrareRio.ViewModel
             }
             else
             {
-                // A day with no time spans is marked removed by setting its index to 0, so the
-                // index recorded below is 0.
+                // A day with no time spans is marked removed by setting its index to 0, after its
+                // index was recorded above.
                 day.IndexDay = 0;
                 NotifyOfPropertyChange(() => DayScheduleList);
                 NotifyOfPropertyChange(() => DayIndex);
             }
-
-            _daySheduleIndexToDelete = day.IndexDay;
         }
     }
 }
